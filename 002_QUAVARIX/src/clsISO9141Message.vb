@@ -1,0 +1,242 @@
+Option Explicit On
+''' <summary>
+''' This class contains the data bytes for a fully decoded ISO9141 message.
+''' </summary>
+Friend Class clsISO9141Message : Implements IOBDMessage
+
+    ''' <summary>
+    ''' A new instance holds 0 here, which is neither DiagnosticRequest (&amp;H68) nor
+    ''' DiagnosticResponse (&amp;H48), until HeaderType is set.
+    ''' </summary>
+    Private htHeaderType As enumHeaderType
+    Private amAddressMode As enumAddressMode
+    ''' <summary>
+    ''' Stored as given. Nothing here derives HeaderType or AddressMode from it.
+    ''' </summary>
+    Private byteFormat As Byte
+    ''' <summary>
+    ''' The setter keeps the caller's array reference, so later changes to that array show through
+    ''' SourceAddress.
+    ''' </summary>
+    Private byteSourceAddress() As Byte
+    Private strSourceAddressDescription As String
+    Private byteTargetAddress As Byte
+    Private strTargetAddressDescription As String
+    Private byteServiceIdentifier As Byte
+    Private strServiceIdentifierDescription As String
+    ''' <summary>
+    ''' Kept apart from byteDataByte. Assigning one leaves the other unchanged, and no length match
+    ''' with strDataByteDescrption is enforced.
+    ''' </summary>
+    Private intDataByteLength As Integer
+    Private byteDataByte() As Byte
+    Private strDataByteDescrption() As String
+    Private byteChecksum As Byte
+    ''' <summary>
+    ''' Only holds a result. No checksum is computed or compared against byteChecksum in this class.
+    ''' </summary>
+    Private bChecksumValid As Boolean
+    Private byteKW1 As Byte
+    Private byteKW2 As Byte
+    Private strKW1Description As String
+    Private strKW2Description As String
+
+    Private strCompleteMessage As String
+
+    Public Property AddressMode() As enumAddressMode
+        Get
+            Return amAddressMode
+        End Get
+        Set(ByVal value As enumAddressMode)
+            amAddressMode = value
+        End Set
+    End Property
+
+    Public Property HeaderType() As enumHeaderType
+        Get
+            Return htHeaderType
+        End Get
+        Set(ByVal value As enumHeaderType)
+            htHeaderType = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Nested in this class, so it is a separate type from the enum of the same name in
+    ''' clsISO14230Message. Values pass between them only by conversion.
+    ''' </summary>
+    Public Enum enumAddressMode
+        NoAddressInformation
+        ExceptionModeCARB
+        PhysicalAddressing
+        FunctionalAddressing
+    End Enum
+
+    Public Enum enumAddressType
+        PhysicalAddress
+        FunctionalAddress
+    End Enum
+
+    Public Enum enumHeaderType
+        DiagnosticRequest = &H68            ' Diagnostic request header.
+        DiagnosticResponse = &H48           ' Diagnostic response header.
+    End Enum
+
+#Region "Implements IOBDMessage"
+    Public Property Format() As Byte
+        Get
+            Return byteFormat
+        End Get
+        Set(ByVal value As Byte)
+            byteFormat = value
+        End Set
+    End Property
+
+    Public Property SourceAddress() As Byte()
+        Get
+            Return byteSourceAddress
+        End Get
+        Set(ByVal value() As Byte)
+            byteSourceAddress = value
+        End Set
+    End Property
+
+    Public Property SourceAddressDescription() As String
+        Get
+            Return strSourceAddressDescription
+        End Get
+        Set(ByVal value As String)
+            strSourceAddressDescription = value
+        End Set
+    End Property
+
+    Public Property TargetAddress() As Byte
+        Get
+            Return byteTargetAddress
+        End Get
+        Set(ByVal value As Byte)
+            byteTargetAddress = value
+        End Set
+    End Property
+
+    Public Property TargetAddressDescription() As String
+        Get
+            Return strTargetAddressDescription
+        End Get
+        Set(ByVal value As String)
+            strTargetAddressDescription = value
+        End Set
+    End Property
+
+    Public Property ServiceIdentifier() As Byte
+        Get
+            Return byteServiceIdentifier
+        End Get
+        Set(ByVal value As Byte)
+            byteServiceIdentifier = value
+        End Set
+    End Property
+
+    Public Property ServiceIdentifierDescription() As String
+        Get
+            Return strServiceIdentifierDescription
+        End Get
+        Set(ByVal value As String)
+            strServiceIdentifierDescription = value
+        End Set
+    End Property
+
+    Public Property DataByteLength() As Integer
+        Get
+            Return intDataByteLength
+        End Get
+        Set(ByVal value As Integer)
+            intDataByteLength = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Only DataByte and ChecksumValid are bound to IOBDMessage. The other members in this region
+    ''' are reachable through the class type only.
+    ''' </summary>
+    Public Property DataByte() As Byte() Implements IOBDMessage.DataByte
+        Get
+            Return byteDataByte
+        End Get
+        Set(ByVal value() As Byte)
+            byteDataByte = value
+        End Set
+    End Property
+
+    Public Property DataByteDescription() As String()
+        Get
+            Return strDataByteDescrption
+        End Get
+        Set(ByVal value() As String)
+            strDataByteDescrption = value
+        End Set
+    End Property
+
+    Public Property Checksum() As Byte
+        Get
+            Return byteChecksum
+        End Get
+        Set(ByVal value As Byte)
+            byteChecksum = value
+        End Set
+    End Property
+
+    Public Property ChecksumValid() As Boolean Implements IOBDMessage.ChecksumValid
+        Get
+            Return bChecksumValid
+        End Get
+        Set(ByVal value As Boolean)
+            bChecksumValid = value
+        End Set
+    End Property
+
+    Public Property KW1() As Byte
+        Get
+            Return byteKW1
+        End Get
+        Set(ByVal value As Byte)
+            byteKW1 = value
+        End Set
+    End Property
+    Public Property KW1Description() As String
+        Get
+            Return strKW1Description
+        End Get
+        Set(ByVal value As String)
+            strKW1Description = value
+        End Set
+    End Property
+
+    Public Property KW2() As Byte
+        Get
+            Return byteKW2
+        End Get
+        Set(ByVal value As Byte)
+            byteKW2 = value
+        End Set
+    End Property
+    Public Property KW2Description() As String
+        Get
+            Return strKW2Description
+        End Get
+        Set(ByVal value As String)
+            strKW2Description = value
+        End Set
+    End Property
+
+    Public Property CompleteMessage() As String
+        Get
+            Return strCompleteMessage
+        End Get
+        Set(ByVal value As String)
+            strCompleteMessage = value
+        End Set
+    End Property
+#End Region
+
+End Class
