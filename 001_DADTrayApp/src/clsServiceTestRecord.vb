@@ -9,9 +9,9 @@ Imports System.Runtime.Serialization
 <DataContract()>
 Public Class SelfTestServiceRecord
     <DataMember()>
-    Public Property CommResult As PELSARA.Lordanor.CommunicationResult
+    Public Property CommResult As SGS.Testcom.CommunicationResult
     <DataMember()>
-    Public Property Data As PELSARA.Lordanor.SelfTestResult
+    Public Property Data As SGS.Testcom.SelfTestResult
     <DataMember()>
     Public Property strSerialNumber As String
     <DataMember()>

@@ -193,7 +193,7 @@ Public Class frmFirmwareWizard
                 Debug.WriteLine(queryObj("DeviceID"))
                 Debug.WriteLine(queryObj("Name"))
                 Debug.WriteLine(queryObj("PNPDeviceID"))
-                If queryObj("Description") = "SYDERIO Data Acquisition Device" Then
+                If queryObj("Description") = "WEP Data Acquisition Device" Then
                     OtherMethods.strPort = queryObj("DeviceID")
                 End If
             Next

@@ -601,15 +601,15 @@ Public Class frmQuicktest
 		ElseIf TypeOf (e.Result) Is SGS.Testcom.CommunicationResult Then
 			Dim strVendorLog As String = OtherMethods.myQUAVARIX.VendorLog
 			Select Case e.Result
-				Case SGS.Testcom.CommunicationResult.DadError
+				Case SGS.Testcom.CommunicationResult.DADError
 					ProgressIndicator1.Text = "An DAD Error occurred"
-				Case SGS.Testcom.CommunicationResult.DadNotConnected
+				Case SGS.Testcom.CommunicationResult.DADNotConnected
 					ProgressIndicator1.Text = "The DAD is not connected"
-				Case SGS.Testcom.CommunicationResult.DadTimeout
+				Case SGS.Testcom.CommunicationResult.DADTimeOut
 					ProgressIndicator1.Text = "The DAD Timed Out"
-				Case SGS.Testcom.CommunicationResult.Error
+				Case SGS.Testcom.CommunicationResult.Generic_Port_Error
 					ProgressIndicator1.Text = "Error opening port"
-				Case SGS.Testcom.CommunicationResult.InvalidData
+				Case SGS.Testcom.CommunicationResult.InvalidDataFromVehicle
 					ProgressIndicator1.Text = "The Vehicle Returned Invalid Data"
 				Case SGS.Testcom.CommunicationResult.NoSupportedModes
 					ProgressIndicator1.Text = "The Vehicle Returned No Supported"

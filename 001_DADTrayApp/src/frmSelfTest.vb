@@ -221,25 +221,25 @@ Public Class frmSelfTest
                 ' circle already red.
                 Select Case e.Result
 
-                    Case SGS.Testcom.CommunicationResult.Failure
+                    Case SGS.Testcom.CommunicationResult.DADError
                         ProgressIndicator1.Text = "The Self-Test Failed"
-                    Case SGS.Testcom.CommunicationResult.NotConnected
+                    Case SGS.Testcom.CommunicationResult.DADNotConnected
                         ProgressIndicator1.Text = "The DAD is not connected"
-                    Case SGS.Testcom.CommunicationResult.PortAlreadyOpened
+                    Case SGS.Testcom.CommunicationResult.DADTimeOut
                         ProgressIndicator1.Text = "The Self-Test Failed"
-                    Case SGS.Testcom.CommunicationResult.OpenError
+                    Case SGS.Testcom.CommunicationResult.Generic_Port_Error
                         ProgressIndicator1.Text = "Error opening port"
-                    Case SGS.Testcom.CommunicationResult.NoDADResponse
+                    Case SGS.Testcom.CommunicationResult.InvalidDataFromVehicle
                         ProgressIndicator1.Text = "The Self-Test Failed"
-                    Case SGS.Testcom.CommunicationResult.DADResponseOutOfSequence
+                    Case SGS.Testcom.CommunicationResult.NoSupportedModes
                         ProgressIndicator1.Text = "The Self-Test Failed"
                     Case SGS.Testcom.CommunicationResult.PortInUse
                         ProgressIndicator1.Text = "The Communications Port is in use"
-                    Case SGS.Testcom.CommunicationResult.WrongChecksum
+                    Case SGS.Testcom.CommunicationResult.VehicleError
                         ProgressIndicator1.Text = "The Self-Test Failed"
-                    Case SGS.Testcom.CommunicationResult.CommunicationError
+                    Case SGS.Testcom.CommunicationResult.VehicleNotConnected
                         ProgressIndicator1.Text = "The Self-Test Failed"
-                    Case SGS.Testcom.CommunicationResult.BadResponse
+                    Case SGS.Testcom.CommunicationResult.VehicleTimeout
                         ProgressIndicator1.Text = "The Self-Test Failed"
                 End Select
             ElseIf TypeOf e.Result Is SGS.Testcom.SelfTestResult Then

@@ -3,17 +3,17 @@
 ''' fills it. Data holds the default of T until DataSet is assigned.
 ''' </summary>
 Public Class DADResponse(Of T)
-    Implements PELSARA.Lordanor.IDADResponse(Of T)
+    Implements SGS.Testcom.IDADResponse(Of T)
 
-    Private m_CommResult As PELSARA.Lordanor.CommunicationResult
+    Private m_CommResult As SGS.Testcom.CommunicationResult
     Private m_Data As T
 
-    Public ReadOnly Property CommResult As PELSARA.Lordanor.CommunicationResult Implements PELSARA.Lordanor.IDADResponse(Of T).CommResult
+    Public ReadOnly Property CommResult As SGS.Testcom.CommunicationResult Implements SGS.Testcom.IDADResponse(Of T).CommResult
         Get
             Return m_CommResult
         End Get
     End Property
-    Public ReadOnly Property Data As T Implements PELSARA.Lordanor.IDADResponse(Of T).Data
+    Public ReadOnly Property Data As T Implements SGS.Testcom.IDADResponse(Of T).Data
         Get
             Return m_Data
         End Get
@@ -22,11 +22,11 @@ Public Class DADResponse(Of T)
     ''' <summary>
     ''' Write side of CommResult; callers outside the assembly see only the getter.
     ''' </summary>
-    Friend Property CommResultSet As PELSARA.Lordanor.CommunicationResult
+    Friend Property CommResultSet As SGS.Testcom.CommunicationResult
         Get
             Return m_CommResult
         End Get
-        Set(value As PELSARA.Lordanor.CommunicationResult)
+        Set(value As SGS.Testcom.CommunicationResult)
             m_CommResult = value
         End Set
     End Property
@@ -45,28 +45,28 @@ End Class
 ''' hand out the stored arrays themselves, so a consumer can alter their contents.
 ''' </summary>
 Public Class ECUData
-    Implements PELSARA.Lordanor.IECUData
+    Implements SGS.Testcom.IECUData
 
     Private m_Address As Byte()
     Private m_Data As Byte()
     Private m_Mode As Byte
     Private m_PID As Byte
-    Public ReadOnly Property Address As Byte() Implements PELSARA.Lordanor.IECUData.Address
+    Public ReadOnly Property Address As Byte() Implements SGS.Testcom.IECUData.Address
         Get
             Return m_Address
         End Get
     End Property
-    Public ReadOnly Property Data As Byte() Implements PELSARA.Lordanor.IECUData.Data
+    Public ReadOnly Property Data As Byte() Implements SGS.Testcom.IECUData.Data
         Get
             Return m_Data
         End Get
     End Property
-    Public ReadOnly Property Mode As Byte Implements PELSARA.Lordanor.IECUData.Mode
+    Public ReadOnly Property Mode As Byte Implements SGS.Testcom.IECUData.Mode
         Get
             Return m_Mode
         End Get
     End Property
-    Public ReadOnly Property PID As Byte Implements PELSARA.Lordanor.IECUData.PID
+    Public ReadOnly Property PID As Byte Implements SGS.Testcom.IECUData.PID
         Get
             Return m_PID
         End Get
@@ -111,39 +111,39 @@ End Class
 ''' empty array.
 ''' </summary>
 Public Class ModePIDResponse
-    Implements PELSARA.Lordanor.IModePIDResponse
+    Implements SGS.Testcom.IModePIDResponse
 
-    Public ReadOnly Property Data As PELSARA.Lordanor.IECUData() Implements PELSARA.Lordanor.IModePIDResponse.Data
+    Public ReadOnly Property Data As SGS.Testcom.IECUData() Implements SGS.Testcom.IModePIDResponse.Data
         Get
             Return m_Data
         End Get
     End Property
 
-    Public ReadOnly Property CommResult As PELSARA.Lordanor.CommunicationResult Implements PELSARA.Lordanor.IModePIDResponse.CommResult
+    Public ReadOnly Property CommResult As SGS.Testcom.CommunicationResult Implements SGS.Testcom.IModePIDResponse.CommResult
         Get
             Return m_CommResult
         End Get
     End Property
 
-    Friend Property CommResultSet As PELSARA.Lordanor.CommunicationResult
+    Friend Property CommResultSet As SGS.Testcom.CommunicationResult
         Get
             Return m_CommResult
         End Get
-        Set(value As PELSARA.Lordanor.CommunicationResult)
+        Set(value As SGS.Testcom.CommunicationResult)
             m_CommResult = value
         End Set
     End Property
 
-    Friend Property DataSet As PELSARA.Lordanor.IECUData()
+    Friend Property DataSet As SGS.Testcom.IECUData()
         Get
             Return m_Data
         End Get
-        Set(value As PELSARA.Lordanor.IECUData())
+        Set(value As SGS.Testcom.IECUData())
             m_Data = value
         End Set
     End Property
 
-    Private m_CommResult As PELSARA.Lordanor.CommunicationResult
-    Private m_Data As PELSARA.Lordanor.IECUData()
+    Private m_CommResult As SGS.Testcom.CommunicationResult
+    Private m_Data As SGS.Testcom.IECUData()
 
 End Class

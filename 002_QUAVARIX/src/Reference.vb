@@ -15,4 +15,6 @@ Public Interface IOBDMessage
     Property DataByte() As Byte()
     
     Property ChecksumValid() As Boolean
+
+    Property SourceAddress() As Byte()
 End Interface

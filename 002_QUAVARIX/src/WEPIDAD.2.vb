@@ -138,7 +138,7 @@ Partial Public Class WEPIDAD
                 ' A MultiplePidResponses result counts as a connection only when both the CRC
                 ' checksum flag and the two-mode PID flag are set; otherwise the next protocol is
                 ' tried.
-                If myCommResult = SGS.Testcom.CommunicationResult.MultiplePidResponses And bTempCRCChecksumError And bPreviousModePidSuccess Then
+                If myCommResult = SGS.Testcom.CommunicationResult.InvalidDataFromVehicle And bTempCRCChecksumError And bPreviousModePidSuccess Then
                     myCommResult = SGS.Testcom.CommunicationResult.Success
                     Exit For
                 End If
@@ -167,7 +167,7 @@ Partial Public Class WEPIDAD
 
             ' A busy adapter is reported without sending any command and without a log entry.
             If myELMComm.CurrentMode <> enumModes.idle Then
-                Return New DADResponse(Of String) With {.CommResultSet = SGS.Testcom.CommunicationResult.EquipmentBusy, .DataSet = "Not idle."}
+                Return New DADResponse(Of String) With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = "Not idle."}
             End If
 
             Try
@@ -233,7 +233,7 @@ Partial Public Class WEPIDAD
             WriteToDebug("GetSerialNumber:")
 
             If myELMComm.CurrentMode <> enumModes.idle Then
-                Return New DADResponse(Of String) With {.CommResultSet = SGS.Testcom.CommunicationResult.EquipmentBusy, .DataSet = "Not idle."}
+                Return New DADResponse(Of String) With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = "Not idle."}
             End If
 
             ' Up to three attempts. Only an attempt whose command was sent but whose result was

@@ -12,11 +12,6 @@ Partial Public Class WEPIDAD
     'Used to compute how long it takes to receive a response
 
 
-    ''' <summary>
-    ''' Compared with the first byte of each ECU reply. GetModePID also casts it to
-    ''' CommunicationResult to force a retry.
-    ''' </summary>
-    Public Const NegativeResponseCode As Integer = &H7FI
 
     Public Function SelfTest() As IDADResponse(Of SelfTestResult) Implements IDAD.SelfTest
 
@@ -67,13 +62,13 @@ Partial Public Class WEPIDAD
                 Else
 
                     QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "SelfTest",
-                                                        .DADResponse = New DADResponseOfstring With {.CommResultSet = myResponseVoltage.CommResult, .DataSet = SelfTestResult.warning.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                                                        .DADResponse = New DADResponseOfstring With {.CommResultSet = myResponseVoltage.CommResult, .DataSet = SelfTestResult.Fail.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                     ' Finally still runs on this early return, before myEMUComm is created in this
                     ' call. It therefore closes whatever emulator instance an earlier call left in
                     ' the field, if any.
                     Return (New DADResponse(Of SelfTestResult) With
                 {.CommResultSet = myResponseVoltage.CommResult,
-                 .DataSet = SelfTestResult.warning})
+                 .DataSet = SelfTestResult.Fail})
                 End If
                 WriteToDebug("SelfTest: SelfTestVoltage: [" & SelfTestVoltage & "]")
                 Dim intProtocolList As Integer()
@@ -84,16 +79,16 @@ Partial Public Class WEPIDAD
                 myEMUComm.MaxWaitTime = intMaxWaitTimeEmulator
                 myEMUComm.Asynchronous = False
                 myEMUComm.SocketThreadingModel = 1
-                myEMUComm.SYDERIOBoard = False
-                myCommResult = CommunicationResult.FailSend
+                myEMUComm.WEPBoard = False
+                myCommResult = CommunicationResult.Generic_Port_Error
                 Dim strEMUPort As String = DetectSelfTesterPort()
                 If strEMUPort Is Nothing Then
                     WriteToDebug("SelfTest: Error: strEMUPort Is Nothing")
                     QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "SelfTest",
-                                                        .DADResponse = New DADResponseOfstring With {.CommResultSet = CommunicationResult.FailSend, .DataSet = SelfTestResult.warning.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                                                        .DADResponse = New DADResponseOfstring With {.CommResultSet = CommunicationResult.Generic_Port_Error, .DataSet = SelfTestResult.Fail.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                     Return (New DADResponse(Of SelfTestResult) With
-                {.CommResultSet = CommunicationResult.FailSend,
-                 .DataSet = SelfTestResult.warning})
+                {.CommResultSet = CommunicationResult.Generic_Port_Error,
+                 .DataSet = SelfTestResult.Fail})
                 Else
                     WriteToDebug("SelfTest: Calling myEMUComm.OpenComPort")
                     myEMUComm.PortName = strEMUPort
@@ -101,8 +96,8 @@ Partial Public Class WEPIDAD
                     If myEMUComm.OpenComPort(clsELMComm.enumInterface.Serial) = False Then
                         WriteToDebug("SelfTest: Error: myEMUComm.OpenComPort failed")
                         Return (New DADResponse(Of SelfTestResult) With
-                        {.CommResultSet = CommunicationResult.FailSend,
-                         .DataSet = SelfTestResult.warning})
+                        {.CommResultSet = CommunicationResult.Generic_Port_Error,
+                         .DataSet = SelfTestResult.Fail})
                     Else
                         WriteToDebug("SelfTest: Done calling myEMUComm.OpenComPort")
                     End If
@@ -112,7 +107,7 @@ Partial Public Class WEPIDAD
                     ' Cleared per protocol, so a protocol records an empty name unless
                     ' strProtocolName is set again during its own pass.
                     strProtocolName = ""
-                    myCommResult = CommunicationResult.FailNoDataReceivedBeforeTimeout
+                    myCommResult = CommunicationResult.VehicleTimeout
                     For intAttempt As Integer = 1 To intMaxAttempts
                         ' bSuccess is inverted in this block. It stays True only if every send
                         ' attempt fails; a successful send sets it False.
@@ -123,7 +118,7 @@ Partial Public Class WEPIDAD
                                 RaiseEvent SelfTestProgress(dblIntervalPercentage, "SendATCommand;intProtocol=" & intProtocol & ";intAttempt=" & intAttempt & ";intMaxAttempts=" & intMaxAttempts & ";intAttemptComm=" & intAttemptComm & ";intMaxAttemptsComm=" & intMaxAttemptsComm)
                                 WriteToDebug("SelfTest: SendATCommand;intProtocol=" & intProtocol & ";intAttempt=" & intAttempt & ";intMaxAttempts=" & intMaxAttempts & ";intAttemptComm=" & intAttemptComm & ";intMaxAttemptsComm=" & intMaxAttemptsComm)
                                 myEMUComm.ATCommand = "?"
-                                myCommResult = CommunicationResult.FailNoDataReceivedBeforeTimeout
+                                myCommResult = CommunicationResult.VehicleTimeout
                                 AddHandler myEMUComm.DeviceResponse, AddressOf EMUATCommandResponse
                                 If myEMUComm.SendATCommand Then
                                     WriteToDebug("SelfTest: Done calling myEMUComm.SendATCommand")
@@ -145,15 +140,15 @@ Partial Public Class WEPIDAD
                         If bSuccess Then
                             WriteToDebug("SelfTest: Error: myEMUComm.SendATCommand failed - myCommResult: " & myCommResult.ToString())
                             Return (New DADResponse(Of SelfTestResult) With
-                                {.CommResultSet = CommunicationResult.FailNoDataReceivedBeforeTimeout,
-                                 .DataSet = SelfTestResult.warning})
+                                {.CommResultSet = CommunicationResult.VehicleTimeout,
+                                 .DataSet = SelfTestResult.Fail})
                         End If
                         bSuccess = True
                         Try
                             For intAttemptComm As Integer = 1 To intMaxAttemptsComm
                                 RaiseEvent SelfTestProgress(dblIntervalPercentage, "SetProtocolandSave;intProtocol=" & intProtocol & ";intAttempt=" & intAttempt & ";intMaxAttempts=" & intMaxAttempts & ";intAttemptComm=" & intAttemptComm & ";intMaxAttemptsComm=" & intMaxAttemptsComm)
                                 WriteToDebug("SelfTest: SetProtocolandSave;intProtocol=" & intProtocol & ";intAttempt=" & intAttempt & ";intMaxAttempts=" & intMaxAttempts & ";intAttemptComm=" & intAttemptComm & ";intMaxAttemptsComm=" & intMaxAttemptsComm)
-                                myCommResult = CommunicationResult.FailNoDataReceivedBeforeTimeout
+                                myCommResult = CommunicationResult.VehicleTimeout
                                 AddHandler myEMUComm.DeviceResponse, AddressOf SetEmulatorProtocolandSaveResponse
                                 If myEMUComm.SetProtocolandSave(intProtocol.ToString) Then
                                     WriteToDebug("SelfTest: Done calling myEMUComm.SetProtocolandSave(" & intProtocol.ToString & ")")
@@ -173,7 +168,7 @@ Partial Public Class WEPIDAD
                         If bSuccess Then
                             WriteToDebug("SelfTest: Resetting Emulator to unknown protocol")
                             myEMUComm.ATCommand = "ATI"
-                            myCommResult = CommunicationResult.FailNoDataReceivedBeforeTimeout
+                            myCommResult = CommunicationResult.VehicleTimeout
                             AddHandler myEMUComm.DeviceResponse, AddressOf EMResetResponse
                             If myEMUComm.SendATCommand Then
                                 WriteToDebug("SelfTest: Done calling myEMUComm.SendATCommand")
@@ -183,8 +178,8 @@ Partial Public Class WEPIDAD
 
                             WriteToDebug("SelfTest: Error: myEMUComm.SetProtocolandSave failed - myCommResult: " & myCommResult.ToString())
                             Return (New DADResponse(Of SelfTestResult) With
-                                {.CommResultSet = CommunicationResult.FailNoDataReceivedBeforeTimeout,
-                                 .DataSet = SelfTestResult.warning})
+                                {.CommResultSet = CommunicationResult.VehicleTimeout,
+                                 .DataSet = SelfTestResult.Fail})
                         End If
                         Dim bBaud250KMute As Boolean = False
                         If intProtocol = 4 Or intProtocol = 5 Then bBaud250KMute = True
@@ -211,7 +206,7 @@ Partial Public Class WEPIDAD
                     If Not myCommResult = CommunicationResult.Success Then
                         'If protocol selected failed add to log
                         QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "SelfTest",
-                                       .DADResponse = New DADResponseOfstring With {.CommResultSet = CType(myCommResult, CommunicationResult), .DataSet = SelfTestResult.warning.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                                       .DADResponse = New DADResponseOfstring With {.CommResultSet = CType(myCommResult, CommunicationResult), .DataSet = SelfTestResult.Fail.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                     End If
                     ' Results are stored by protocol number, not by list position. Every number in
                     ' intProtocolList needs a matching Case here.
@@ -247,10 +242,10 @@ Partial Public Class WEPIDAD
                 Next
                 '------------- Reset Emulator    ------------
                 QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "SelfTest",
-         .DADResponse = New DADResponseOfstring With {.CommResultSet = CommunicationResult.Success, .DataSet = SelfTestResult.success.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+         .DADResponse = New DADResponseOfstring With {.CommResultSet = CommunicationResult.Success, .DataSet = SelfTestResult.Pass.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                 WriteToDebug("SelfTest: Resetting Emulator to unknown protocol")
                 myEMUComm.ATCommand = "ATI"
-                myCommResult = CommunicationResult.FailNoDataReceivedBeforeTimeout
+                myCommResult = CommunicationResult.VehicleTimeout
                 AddHandler myEMUComm.DeviceResponse, AddressOf EMResetResponse
                 If myEMUComm.SendATCommand Then
                     WriteToDebug("SelfTest: Done calling myEMUComm.SendATCommand")
@@ -265,11 +260,11 @@ Partial Public Class WEPIDAD
                     ' when an earlier protocol is what set bFailure.
                     Return (New DADResponse(Of SelfTestResult) With
                         {.CommResultSet = myCommResult,
-                         .DataSet = SelfTestResult.warning})
+                         .DataSet = SelfTestResult.Fail})
                 Else
                     Return (New DADResponse(Of SelfTestResult) With
                         {.CommResultSet = CommunicationResult.Success,
-                         .DataSet = SelfTestResult.success
+                         .DataSet = SelfTestResult.Pass
                      })
                 End If
             Catch ex As Exception
@@ -290,8 +285,8 @@ Partial Public Class WEPIDAD
             ' This line is reached only after an exception is caught; every other path returns
             ' inside the Try. Finally has already closed the emulator port.
             Return (New DADResponse(Of SelfTestResult) With
-                {.CommResultSet = CommunicationResult.FailNoDataReceivedBeforeTimeout,
-                 .DataSet = SelfTestResult.warning})
+                {.CommResultSet = CommunicationResult.VehicleTimeout,
+                 .DataSet = SelfTestResult.Fail})
         End SyncLock
     End Function
 
@@ -303,7 +298,7 @@ Partial Public Class WEPIDAD
             ' Any mode other than idle returns a failure immediately, without a log entry.
             If Not (myELMComm.CurrentMode = clsELMComm.enumModes.idle) Then
                 Return (New DADResponse(Of Decimal) With
-                    {.CommResultSet = CommunicationResult.FailNoDataReceivedBeforeTimeout})
+                    {.CommResultSet = CommunicationResult.VehicleTimeout})
             Else
                 Try
                     AddHandler myELMComm.DeviceResponse, AddressOf ReadVoltageResponse
@@ -353,12 +348,12 @@ As IModePIDResponse Implements IDAD.GetModePID
             If AllowNonBARModes = False Then
                 If mode = 2 Or mode = 5 Or mode = 8 Then
                     WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
-                    WriteToDebug("Get Mode PID : CommunicationResult = " & CType(CommunicationResult.CommandUnavailableInMode, CommunicationResult).ToString())
+                    WriteToDebug("Get Mode PID : CommunicationResult = " & CType(CommunicationResult.NoSupportedModes, CommunicationResult).ToString())
 
                     QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "GetModePID",
-       .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CType(CommunicationResult.CommandUnavailableInMode, CommunicationResult)}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+       .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CType(CommunicationResult.NoSupportedModes, CommunicationResult)}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                     Return (New ModePIDResponse With
-                        {.CommResultSet = CommunicationResult.CommandUnavailableInMode})
+                        {.CommResultSet = CommunicationResult.NoSupportedModes})
                 End If
             End If
             myModePIDResponnse = New ModePIDResponse()
@@ -425,7 +420,7 @@ As IModePIDResponse Implements IDAD.GetModePID
                             If ecu.Data.Length > 0 Then
                                 If ecu.Data(0) <> NegativeResponseCode Then
                                     If Not ecu.PIDSet = pid Then
-                                        myCommResult = CommunicationResult.FailNoDataReceivedBeforeTimeout
+                                        myCommResult = CommunicationResult.VehicleTimeout
                                         WriteToDebug("Get Mode PID : Error! Expecting PID " & pid.ToString("X2") & " Received PID " & ecu.PIDSet.ToString("X2"))
                                     End If
                                 End If
@@ -450,7 +445,7 @@ As IModePIDResponse Implements IDAD.GetModePID
                     End If
 
                 End If
-            Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.CommandUnavailableInMode Or
+            Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or
             myStopwatch.ElapsedMilliseconds > lngFinishTime
             ' Replies still negative after the loop get this request's mode and pid written into
             ' them, so every negative entry returned names the request.

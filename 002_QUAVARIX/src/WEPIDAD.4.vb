@@ -2,28 +2,21 @@
 Imports System.Xml.Serialization
 Imports System.Threading
 Imports SocketTools.Internet
-Imports PELSARA.Lordanor
+Imports SGS.Testcom
 Imports System.Reflection
 Imports System.ServiceModel
 Imports System.ServiceModel.Description
 #End Region
 
 Partial Public Class WEPIDAD
-    Implements PELSARA.Lordanor.IDAD
+    Implements SGS.Testcom.IDAD
 
 #Region "Declarations"
 #End Region
 
-#Region "Constants"
-    ''' <summary>
-    ''' This is 0x7F, the first data byte of a negative response. It is compared against Data(0) of
-    ''' each ECU entry.
-    ''' </summary>
-    Public Const NegativeResponseCode As Integer = 127
-#End Region
 
 #Region "IDAD Public Functions"
-    Public Function GetModePID(mode As Byte, pid As Byte, ecus As System.Collections.Generic.IList(Of Byte())) As PELSARA.Lordanor.IModePIDResponse Implements PELSARA.Lordanor.IDAD.GetModePID
+    Public Function GetModePID(mode As Byte, pid As Byte, ecus As System.Collections.Generic.IList(Of Byte())) As SGS.Testcom.IModePIDResponse Implements SGS.Testcom.IDAD.GetModePID
         ' The response, ECU list and result are shared fields that the request routines work on.
         ' Calls must not interleave, so lockObject has to be assigned before any call.
         SyncLock lockObject
@@ -49,13 +42,13 @@ Partial Public Class WEPIDAD
                     'of these three modes. It now incumbent upon the ECM to support 
                     'this decision by not calculating 0x5, 0x2, and 0x8 requests.
                     WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
-                    WriteToDebug("Get Mode PID (ecus): " & EcuString & " CommunicationResult = " & CommunicationResult.InvalidDADCommand.ToString)
+                    WriteToDebug("Get Mode PID (ecus): " & EcuString & " CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)
                     QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                       .Method = "GetModePID (ecus): " & EcuString,
-                                                                                      .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.InvalidDADCommand},
+                                                                                      .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes},
                                                                                       .LastError = GetLastError,
                                                                                       .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-                    Return New ModePIDResponse With {.CommResultSet = CommunicationResult.InvalidDADCommand}
+                    Return New ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes}
                 End If
             End If
 
@@ -69,9 +62,9 @@ Partial Public Class WEPIDAD
                 'Setup preffered protocols and connect to vehicle
                 For Each strProtocol As String In myOBDProtocolAttemptOrder
                     myCommResult = VehicleConnect(BARProtocolNameToNumber(strProtocol), False)
-                    If myCommResult = CommunicationResult.Passed Then Exit For
+                    If myCommResult = CommunicationResult.Success Then Exit For
                 Next
-                If myCommResult <> CommunicationResult.Passed Then
+                If myCommResult <> CommunicationResult.Success Then
                     WriteToDebug("Get Mode PID (ecus): " & EcuString & " CommunicationResult = " & myCommResult.ToString())
                     QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                       .Method = "GetModePID (ecus): " & EcuString,
@@ -113,7 +106,7 @@ Partial Public Class WEPIDAD
                 bPreviousModePidSuccess = False
                 RequestDADDiagnosticData(mode, pid)
                 myModePIDResponnse.CommResultSet = myCommResult
-                If myCommResult = CommunicationResult.Passed Then
+                If myCommResult = CommunicationResult.Success Then
                     If Not myModePIDResponnse.DataSet Is Nothing Then
                         For Each dd As ECUData In myModePIDResponnse.DataSet
                             If dd.Data.Length > 0 Then
@@ -122,7 +115,7 @@ Partial Public Class WEPIDAD
                                     ' IncorrectDADResponse. That does not end the loop, so the
                                     ' request repeats until the deadline.
                                     If dd.PIDSet <> pid Then
-                                        myCommResult = CommunicationResult.IncorrectDADResponse
+                                        myCommResult = CommunicationResult.VehicleTimeout
                                         WriteToDebug("Get Mode PID : Error! Expecting PID " & pid.ToString("X2") & " Received PID " & dd.PIDSet.ToString("X2"))
                                     End If
                                 End If
@@ -147,7 +140,7 @@ Partial Public Class WEPIDAD
                         Next
                     End If
                 End If
-            Loop Until myCommResult = CommunicationResult.Passed Or myCommResult = CommunicationResult.InvalidDADCommand Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
+            Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
             If Not myModePIDResponnse.DataSet Is Nothing Then
                 ' Entries holding a negative response are given the requested mode and PID, so
                 ' callers and the log see which request was refused.
@@ -178,7 +171,7 @@ Partial Public Class WEPIDAD
     ''' This overload runs without lockObject, while it changes the same shared response and result
     ''' fields as the locked methods.
     ''' </summary>
-    Public Function GetMultiplePIDs(mode As Byte, pids As System.Collections.Generic.IList(Of Byte)) As PELSARA.Lordanor.IModePIDResponse Implements PELSARA.Lordanor.IDAD.GetMultiplePIDs
+    Public Function GetMultiplePIDs(mode As Byte, pids As System.Collections.Generic.IList(Of Byte)) As SGS.Testcom.IModePIDResponse Implements SGS.Testcom.IDAD.GetMultiplePIDs
         WriteToDebug("Get Multiple PIDS:")
         ' Only mode 1 is accepted for multiple PIDs. Any other mode returns InvalidDADCommand
         ' without contacting the vehicle.
@@ -189,10 +182,10 @@ Partial Public Class WEPIDAD
                 'Setup preffered protocols and connect to vehicle
                 For Each strProtocol As String In myOBDProtocolAttemptOrder
                     myCommResult = VehicleConnect(BARProtocolNameToNumber(strProtocol), False)
-                    If myCommResult = CommunicationResult.Passed Then Exit For
+                    If myCommResult = CommunicationResult.Success Then Exit For
                 Next
 
-                If myCommResult <> CommunicationResult.Passed Then
+                If myCommResult <> CommunicationResult.Success Then
                     WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myCommResult.ToString())
                     QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                       .Method = "GetMultiplePIDs",
@@ -212,7 +205,7 @@ Partial Public Class WEPIDAD
                 bTempCRCChecksumError = False
                 RequestDADDiagnosticDataMultiPID(mode, pids.Cast(Of Byte).ToArray)
                 myModePIDResponnse.CommResultSet = myCommResult
-            Loop Until myCommResult = CommunicationResult.Passed Or myCommResult = CommunicationResult.InvalidDADCommand Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
+            Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
             WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
             QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                               .Method = "GetMultiplePIDs",
@@ -223,17 +216,17 @@ Partial Public Class WEPIDAD
             Return myModePIDResponnse
         Else
             WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
-            WriteToDebug("Get Multiple PIDS: CommunicationResult = " & CommunicationResult.InvalidDADCommand.ToString)
+            WriteToDebug("Get Multiple PIDS: CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)
             QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                               .Method = "GetMultiplePIDs",
-                                                                              .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.InvalidDADCommand},
+                                                                              .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes},
                                                                               .LastError = GetLastError,
                                                                               .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-            Return New ModePIDResponse With {.CommResultSet = CommunicationResult.InvalidDADCommand}
+            Return New ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes}
         End If
     End Function
 
-    Public Function GetMultiplePIDs(mode As Byte, pids As System.Collections.Generic.IList(Of Byte), ecus As System.Collections.Generic.IList(Of Byte())) As PELSARA.Lordanor.IModePIDResponse Implements PELSARA.Lordanor.IDAD.GetMultiplePIDs
+    Public Function GetMultiplePIDs(mode As Byte, pids As System.Collections.Generic.IList(Of Byte), ecus As System.Collections.Generic.IList(Of Byte())) As SGS.Testcom.IModePIDResponse Implements SGS.Testcom.IDAD.GetMultiplePIDs
         SyncLock lockObject
 
             'Create Log output of requested ECUS
@@ -252,10 +245,10 @@ Partial Public Class WEPIDAD
                     'Setup preffered protocols and connect to vehicle
                     For Each strProtocol As String In myOBDProtocolAttemptOrder
                         myCommResult = VehicleConnect(BARProtocolNameToNumber(strProtocol), False)
-                        If myCommResult = CommunicationResult.Passed Then Exit For
+                        If myCommResult = CommunicationResult.Success Then Exit For
                     Next
 
-                    If myCommResult <> CommunicationResult.Passed Then
+                    If myCommResult <> CommunicationResult.Success Then
                         WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & myCommResult.ToString())
                         QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                           .Method = "GetMultiplePIDS (ecus): " & EcuString,
@@ -275,7 +268,7 @@ Partial Public Class WEPIDAD
                     bTempCRCChecksumError = False
                     RequestDADDiagnosticDataMultiPID(mode, pids.Cast(Of Byte).ToArray)
                     myModePIDResponnse.CommResultSet = myCommResult
-                Loop Until myCommResult = CommunicationResult.Passed Or myCommResult = CommunicationResult.InvalidDADCommand Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
+                Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
                 WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
                 QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                   .Method = "GetMultiplePIDS (ecus): " & EcuString,
@@ -286,13 +279,13 @@ Partial Public Class WEPIDAD
                 Return myModePIDResponnse
             Else
                 WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
-                WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & CommunicationResult.InvalidDADCommand.ToString)
+                WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)
                 QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                   .Method = "GetMultiplePIDS (ecus): " & EcuString,
-                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.InvalidDADCommand},
+                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes},
                                                                                   .LastError = GetLastError,
                                                                                   .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-                Return New ModePIDResponse With {.CommResultSet = CommunicationResult.InvalidDADCommand}
+                Return New ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes}
             End If
         End SyncLock
 
@@ -304,14 +297,14 @@ Partial Public Class WEPIDAD
     ''' This is the retry window in milliseconds for the Get methods. OpenComPort does not use it;
     ''' the interpreter gets TIME_OUT instead.
     ''' </summary>
-    Public WriteOnly Property MaxWaitTime As Integer Implements PELSARA.Lordanor.IDAD.MaxWaitTime
+    Public WriteOnly Property MaxWaitTime As Integer Implements SGS.Testcom.IDAD.MaxWaitTime
         Set(value As Integer)
             WriteToDebug("MaxWaitTime: value: " & value)
             intMaxWaitTime = value
         End Set
     End Property
 
-    Public ReadOnly Property OBDProtocol As String Implements PELSARA.Lordanor.IDAD.OBDProtocol
+    Public ReadOnly Property OBDProtocol As String Implements SGS.Testcom.IDAD.OBDProtocol
         Get
             SyncLock lockObject
                 WriteToDebug("Get OBDProtocol: " & strProtocolName)
@@ -320,7 +313,7 @@ Partial Public Class WEPIDAD
         End Get
     End Property
 
-    Public Property Port As String Implements PELSARA.Lordanor.IDAD.Port
+    Public Property Port As String Implements SGS.Testcom.IDAD.Port
         Get
             WriteToDebug("Get Port: " & strPort)
             Return m_strPort
@@ -334,14 +327,14 @@ Partial Public Class WEPIDAD
         End Set
     End Property
 
-    Public ReadOnly Property SerialDataLog As String Implements PELSARA.Lordanor.IDAD.SerialDataLog
+    Public ReadOnly Property SerialDataLog As String Implements SGS.Testcom.IDAD.SerialDataLog
         Get
             WriteToDebug("Get SerialDataLog:")
             Return strSerialDataLog
         End Get
     End Property
 
-    Public ReadOnly Property VendorLog As String Implements PELSARA.Lordanor.IDAD.VendorLog
+    Public ReadOnly Property VendorLog As String Implements SGS.Testcom.IDAD.VendorLog
         Get
             WriteToDebug("Get VendorLog:")
             ' Reading this property uploads log data first, so each read has that side effect.
@@ -363,7 +356,7 @@ Partial Public Class WEPIDAD
                 WriteToDebug("An error occurred opening the TCP/IP port and/or communicating with the OBD Interpreter!")
                 ' A failure to open TCP/IP or serial is reported as InstrumentError, not as a
                 ' vehicle communication result.
-                Return CommunicationResult.InstrumentError
+                Return CommunicationResult.Generic_Port_Error
             End If
         Else
             myELMComm.PortName = strPort
@@ -371,10 +364,10 @@ Partial Public Class WEPIDAD
             myELMComm.BaudRate = "9600"
             If Not myELMComm.OpenComPort(clsELMComm.enumInterface.Serial) Then
                 WriteToDebug("An error occurred opening the comport and/or communicating with the OBD Interpreter!")
-                Return CommunicationResult.InstrumentError
+                Return CommunicationResult.Generic_Port_Error
             End If
         End If
-        Return CommunicationResult.Passed
+        Return CommunicationResult.Success
     End Function
 
     Private Function DetectDADPort() As String

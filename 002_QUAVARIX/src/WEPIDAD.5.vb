@@ -225,12 +225,12 @@ Partial Public Class WEPIDAD
 
             Case clsELMComm.enumConnectionStatus.disconnected
 
-                myCommResult = SGS.Testcom.CommunicationResult.DeviceNotPresent
+                myCommResult = SGS.Testcom.CommunicationResult.DADNotConnected
                 bVehicleConnected = False
 
             Case clsELMComm.enumConnectionStatus.unknown
 
-                myCommResult = SGS.Testcom.CommunicationResult.DeviceNotPresent
+                myCommResult = SGS.Testcom.CommunicationResult.DADNotConnected
                 bVehicleConnected = False
         End Select
 
@@ -242,7 +242,7 @@ Partial Public Class WEPIDAD
             Case clsELMComm.enumModes.receivingdata
             Case clsELMComm.enumModes.timeout
                 ' Only the timeout mode changes the result. The other modes are ignored.
-                myCommResult = SGS.Testcom.CommunicationResult.Timeout
+                myCommResult = SGS.Testcom.CommunicationResult.DADTimeOut
 
             Case clsELMComm.enumModes.waitingforresponse
         End Select
@@ -254,61 +254,61 @@ Partial Public Class WEPIDAD
         Me.WriteToDebug("HandleErrors: " & strDescription)
         Select Case ErrorCode
             Case clsELMComm.enumErrorCodes.BUFFER_FULL
-                myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+                myCommResult = SGS.Testcom.CommunicationResult.DADError
             Case clsELMComm.enumErrorCodes.BUS_BUSY
-                myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+                myCommResult = SGS.Testcom.CommunicationResult.DADError
             Case clsELMComm.enumErrorCodes.BUS_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.CAN_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.CAN_RX_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.COMMAND_NOT_UNDERSTOOD
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.DATA_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.DATA_ERROR_FATAL
                 bVehicleConnected = False
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.ERRxx
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.FB_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.LV_RESET
                 bVehicleConnected = False
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
             Case clsELMComm.enumErrorCodes.NO_DATA
-                myCommResult = SGS.Testcom.CommunicationResult.ValueNotInRange
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleTimeout
             Case clsELMComm.enumErrorCodes.PORT_ERROR
                 bVehicleConnected = False
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidConfiguration
+                myCommResult = SGS.Testcom.CommunicationResult.Generic_Port_Error
             Case clsELMComm.enumErrorCodes.RECEIVE_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+                myCommResult = SGS.Testcom.CommunicationResult.DADError
             Case clsELMComm.enumErrorCodes.SEND_ERROR
-                myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+                myCommResult = SGS.Testcom.CommunicationResult.DADError
             ' STOPPED only drops the vehicle connection and leaves myCommResult as it was.
             Case clsELMComm.enumErrorCodes.STOPPED
                 bVehicleConnected = False
             Case clsELMComm.enumErrorCodes.UNABLE_TO_CONNECT
-                myCommResult = SGS.Testcom.CommunicationResult.ConnectionFailed
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleNotConnected
                 bVehicleConnected = False
             Case clsELMComm.enumErrorCodes.CLOSE_PROTOCOL
-                myCommResult = SGS.Testcom.CommunicationResult.ConnectionFailed
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleNotConnected
                 bVehicleConnected = False
                 ' Protocol Agnostic Errors
             Case 19 To 44
-                myCommResult = SGS.Testcom.CommunicationResult.InvalidDeviceResponse
+                myCommResult = SGS.Testcom.CommunicationResult.VehicleError
         End Select
 
     End Sub
 
     Private Sub ReportTimeout()
-        myCommResult = SGS.Testcom.CommunicationResult.Timeout
+        myCommResult = SGS.Testcom.CommunicationResult.DADTimeOut
         WriteToDebug("A timeout error occurred communicating with the OBD Interpreter.")
     End Sub
 
     Private Sub ResetAllResponse(ByVal strResponse As String)
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ResetAllResponse
         WriteToDebug("Response: " & strResponse)
         myDADBooleanReponse.DataSet = True
@@ -320,13 +320,13 @@ Partial Public Class WEPIDAD
         ' Every response handler first sets a failure result and then detaches itself. Any path
         ' that does not reach a success assignment reports failure, and the next DeviceResponse is
         ' not routed to a handler that has already answered.
-        myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+        myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf VersionIDResponse
         Try
             ' A blank or whitespace reply leaves the result at BufferOverflow and leaves DataSet
             ' and logDADFirmwareVersion unchanged.
             If Not String.IsNullOrWhiteSpace(strResponse) Then
-                If myELMComm.SYDERIOBoard Then
+                If myELMComm.WEPBoard Then
 
                     WriteToDebug("Response: " & strResponse)
                     ' The markers are tested in this order. A reply containing the board banner is
@@ -356,7 +356,7 @@ Partial Public Class WEPIDAD
                             WriteToDebug("Cleaned-Up Version: " & strResponse)
                             myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
                         Else
-                            myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+                            myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
                         End If
                     ElseIf strResponse.Contains("V106-16") Then
                         bHeadersOn = True
@@ -391,12 +391,12 @@ Partial Public Class WEPIDAD
 
             End If
         Catch ex As Exception
-            myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+            myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         End Try
     End Sub
 
     Private Sub InternalVersionIDResponse(ByVal strResponse As String)
-        myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+        myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf InternalVersionIDResponse
         Try
             If Not String.IsNullOrWhiteSpace(strResponse) Then
@@ -409,19 +409,19 @@ Partial Public Class WEPIDAD
                 myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
             End If
         Catch ex As Exception
-            myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+            myDADStringResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         End Try
     End Sub
 
     Private Sub FlashFirmareResponse(ByVal strResponse As String)
-        myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+        myCommResult = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
         ' Any reply counts as a successful flash. The content is not checked.
         myCommResult = SGS.Testcom.CommunicationResult.Success
     End Sub
 
     Private Sub ReadVoltageResponse(ByVal strResponse As String)
-        myDADDecimalResponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+        myDADDecimalResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ReadVoltageResponse
         WriteToDebug("Response: " & strResponse)
         ' A reply such as "12.6V" becomes 12.6. A non-numeric reply leaves DataSet unchanged and
@@ -434,7 +434,7 @@ Partial Public Class WEPIDAD
     End Sub
 
     Private Sub SetProtocolandSaveResponse(ByVal strResponse As String)
-        myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+        myCommResult = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf SetProtocolandSaveResponse
         WriteToDebug("Response: " & strResponse)
         If strResponse.Contains("OK") Then
@@ -444,7 +444,7 @@ Partial Public Class WEPIDAD
 
 
     Private Sub SetHeadersResponse(ByVal strResponse As String)
-        myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+        myCommResult = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf SetHeadersResponse
         WriteToDebug("Response: " & strResponse)
         ' This needs an exact "OK". SetProtocolandSaveResponse accepts any reply containing "OK".
@@ -454,7 +454,7 @@ Partial Public Class WEPIDAD
     End Sub
 
     Private Sub ReadISOKeyWordsResponse(ByVal strResponse As String)
-        myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+        myCommResult = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ReadISOKeyWordsResponse
         WriteToDebug("Response: " & strResponse)
         strISOKeyWords = Trim(strResponse)
@@ -467,7 +467,7 @@ Partial Public Class WEPIDAD
 
     Private Sub DescribeCurrentProtocolbyNumberResponse(ByVal strResponse As String)
         RemoveHandler myELMComm.DeviceResponse, AddressOf DescribeCurrentProtocolbyNumberResponse
-        If myELMComm.SYDERIOBoard Then
+        If myELMComm.WEPBoard Then
             ' Val keeps only the leading number, and the Double is stored back as text. Unparsable
             ' input becomes "0" and falls to Case Else.
             strResponse = Val(strResponse)
@@ -555,13 +555,13 @@ Partial Public Class WEPIDAD
                 WriteToDebug("Response: " & strResponse & " - Unknown Protocol!")
                 ' Only an unrecognised protocol sets a failure here. Recognised protocols leave
                 ' myCommResult as it was.
-                myCommResult = SGS.Testcom.CommunicationResult.BufferOverflow
+                myCommResult = SGS.Testcom.CommunicationResult.DADError
         End Select
     End Sub
 
     Private Sub ProtocolCloseResponse(ByVal strResponse As String)
         myDADBooleanReponse.DataSet = False
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ProtocolCloseResponse
         WriteToDebug("Response: " & strResponse)
 
@@ -577,10 +577,10 @@ Partial Public Class WEPIDAD
 
     Private Sub ResetResponse(ByVal strResponse As String)
         myDADBooleanReponse.DataSet = False
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.BufferOverflow
+        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ResetResponse
         WriteToDebug("Response: " & strResponse)
-        If myELMComm.SYDERIOBoard Then
+        If myELMComm.WEPBoard Then
             ' The SYDERIO board acknowledges a reset with "Close Protocol", and other adapters
             ' with "OK". Both comparisons are exact and case-sensitive.
             If strResponse = "Close Protocol" Then

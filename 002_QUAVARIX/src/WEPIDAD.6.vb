@@ -1,4 +1,4 @@
-Imports PELSARA.Lordanor
+Imports SGS.Testcom
 Imports System.ServiceModel
 Imports SYDERIODiagnostic
 
@@ -12,73 +12,73 @@ Partial Public Class WEPIDAD
     ''' A 'SYDERIO' board serial is cut to 8 characters and must start with "WP". Otherwise the
     ''' value is still stored but the read is reported as failed.
     ''' </summary>
-    Private Sub ReadSYDERIOSerialNumberResponse(ByVal strResponse As String)
+    Private Sub ReadWEPSerialNumberResponse(ByVal strResponse As String)
         ' The result starts as failed so that an exception, such as a reply shorter than two
         ' characters, leaves it failed.
-        myDADStringResponse.CommResultSet = CommunicationResult.CommFailNoResponse
+        myDADStringResponse.CommResultSet = CommunicationResult.DADError
         ' Each response handler removes itself first, so it handles exactly one reply per request.
-        RemoveHandler myELMComm.DeviceResponse, AddressOf ReadSYDERIOSerialNumberResponse
+        RemoveHandler myELMComm.DeviceResponse, AddressOf ReadWEPSerialNumberResponse
         Try
             'Fix to pull serial number properly
             WriteToDebug("Response: " & strResponse)
-            If (myELMComm.SYDERIOBoard) Then
+            If (myELMComm.WEPBoard) Then
                 If (strResponse.Length > 8) Then strResponse = strResponse.Substring(0, 8)
                 If strResponse.Substring(0, 2) = "WP" Then
                     myDADStringResponse.DataSet = strResponse
                     logDADSerial = strResponse
-                    myDADStringResponse.CommResultSet = CommunicationResult.CommSuccess
+                    myDADStringResponse.CommResultSet = CommunicationResult.Success
                 Else
                     myDADStringResponse.DataSet = strResponse
                     logDADSerial = strResponse
-                    myDADStringResponse.CommResultSet = CommunicationResult.CommFailNoResponse
+                    myDADStringResponse.CommResultSet = CommunicationResult.DADError
                 End If
             Else
                 myDADStringResponse.DataSet = strResponse
                 logDADSerial = strResponse
-                myDADStringResponse.CommResultSet = CommunicationResult.CommSuccess
+                myDADStringResponse.CommResultSet = CommunicationResult.Success
             End If
         Catch ex As Exception
-            myDADStringResponse.CommResultSet = CommunicationResult.CommFailNoResponse
+            myDADStringResponse.CommResultSet = CommunicationResult.DADError
         End Try
     End Sub
 
     Private Sub SetEmulatorProtocolandSaveResponse(ByVal strResponse As String)
         WriteToDebug("SetEmulatorProtocolandSaveResponse: strResponse: [" & strResponse & "]")
-        myCommResult = CommunicationResult.CommFailProtocolError
+        myCommResult = CommunicationResult.InvalidDataFromVehicle
         RemoveHandler myEMUComm.DeviceResponse, AddressOf SetEmulatorProtocolandSaveResponse
         ' Select Case True takes the first name the upper-cased reply contains. Any of these
         ' protocol names counts as success.
         Select Case True
-            Case UCase(strResponse).Contains("J1850_PWM"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("J1850_VPW"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("ISO_9141_2"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("ISO_14230_4_KWP_5"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("ISO_14230_4_KWP_FAST"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("CAN_11_500"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("CAN_29_500"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("CAN_11_250"): myCommResult = CommunicationResult.CommSuccess
-            Case UCase(strResponse).Contains("CAN_29_250"): myCommResult = CommunicationResult.CommSuccess
-            Case Else: myCommResult = CommunicationResult.CommFailProtocolError
+            Case UCase(strResponse).Contains("J1850_PWM"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("J1850_VPW"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("ISO_9141_2"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("ISO_14230_4_KWP_5"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("ISO_14230_4_KWP_FAST"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("CAN_11_500"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("CAN_29_500"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("CAN_11_250"): myCommResult = CommunicationResult.Success
+            Case UCase(strResponse).Contains("CAN_29_250"): myCommResult = CommunicationResult.Success
+            Case Else: myCommResult = CommunicationResult.InvalidDataFromVehicle
         End Select
     End Sub
     Private Sub EMUATCommandResponse(ByVal strResponse As String)
         WriteToDebug("EMUATCommandResponse: myEMUComm.ATCommand: [" & myEMUComm.ATCommand & "] strResponse: [" & strResponse & "]")
-        myCommResult = CommunicationResult.CommFailProtocolError
+        myCommResult = CommunicationResult.InvalidDataFromVehicle
         RemoveHandler myEMUComm.DeviceResponse, AddressOf EMUATCommandResponse
         ' Only a reply containing this exact text counts as success.
         If Trim(strResponse).Contains("What is that?") Then
-            myCommResult = CommunicationResult.CommSuccess
+            myCommResult = CommunicationResult.Success
         End If
     End Sub
     Private Sub EMResetResponse(ByVal strResponse As String)
         WriteToDebug("EMResetResponse: strResponse: [" & strResponse & "]")
-        myCommResult = CommunicationResult.CommFailProtocolError
+        myCommResult = CommunicationResult.InvalidDataFromVehicle
         RemoveHandler myELMComm.DeviceResponse, AddressOf EMResetResponse
         WriteToDebug("Response: " & strResponse)
 
         ' The reset succeeds only when the reply contains the simulator's banner text.
         If (Trim(strResponse).Contains("SYDERIO ECU Simu")) Then
-            myCommResult = CommunicationResult.CommSuccess
+            myCommResult = CommunicationResult.Success
         End If
     End Sub
 
@@ -87,9 +87,9 @@ Partial Public Class WEPIDAD
         WriteToDebug("J1979 Error: " & strToWrite)
         ' Error kinds not listed here leave myCommResult as it was.
         Select Case ProtocolError
-            Case clsJ1979.enumProtocolErrors.NotSupported : myCommResult = CommunicationResult.CommFailInvalidBytes
-            Case clsJ1979.enumProtocolErrors.InvalidData : myCommResult = CommunicationResult.CommFailProtocolError
-            Case clsJ1979.enumProtocolErrors.UndefinedError : myCommResult = CommunicationResult.CommFailProtocolError
+            Case clsJ1979.enumProtocolErrors.NotSupported : myCommResult = CommunicationResult.NoSupportedModes
+            Case clsJ1979.enumProtocolErrors.InvalidData : myCommResult = CommunicationResult.InvalidDataFromVehicle
+            Case clsJ1979.enumProtocolErrors.UndefinedError : myCommResult = CommunicationResult.InvalidDataFromVehicle
         End Select
     End Sub
 
@@ -236,7 +236,7 @@ Partial Public Class WEPIDAD
             For Each myECUData In myECUDataArray
                 ' A success is recorded when any stored entry has a mode other than 7F.
                 If myECUData.ModeSet <> NegativeResponseCode Then
-                    myCommResult = CommunicationResult.CommSuccess
+                    myCommResult = CommunicationResult.Success
                 End If
             Next
 
@@ -269,7 +269,7 @@ Partial Public Class WEPIDAD
         If Not NewMessage.ChecksumValid Then
             WriteToDebug("Invalid Checksum/CRC Error!")
             bTempCRCChecksumError = True
-            myCommResult = CommunicationResult.CommFailProtocolError
+            myCommResult = CommunicationResult.InvalidDataFromVehicle
         Else
             Try
                 ' There is one clsJ1979 per source address, created on the first message from that
@@ -304,56 +304,56 @@ Partial Public Class WEPIDAD
                         ' A reply from an ECU that was not asked for counts as success and stops
                         ' here, so it cannot fail the request.
                         If Not bECUFound Then
-                            myCommResult = CommunicationResult.CommSuccess
+                            myCommResult = CommunicationResult.Success
                             Return
                         End If
                     End If
                     ' NotSupported from the J1979 error event sets CommFailInvalidBytes. Any other
                     ' outcome marks a success that this handler never resets.
-                    If myCommResult <> CommunicationResult.CommFailInvalidBytes Then bPreviousModePidSuccess = True
+                    If myCommResult <> CommunicationResult.NoSupportedModes Then bPreviousModePidSuccess = True
 
                     If bPreviousModePidSuccess Then
                         If bTempCRCChecksumError Then
-                            myCommResult = CommunicationResult.CommFailProtocolError
+                            myCommResult = CommunicationResult.InvalidDataFromVehicle
                             Return
                         Else
-                            myCommResult = CommunicationResult.CommSuccess
+                            myCommResult = CommunicationResult.Success
                         End If
                     End If
                 Else
                     'If the device does not support the mode, defined by PreviousMode, return an error
                     'If the decoder fails, but bPreviousModePidSuccess is true, return successful, else return failure
-                    If Not bPreviousModePidSuccess Then myCommResult = CommunicationResult.CommFailProtocolError
+                    If Not bPreviousModePidSuccess Then myCommResult = CommunicationResult.InvalidDataFromVehicle
                 End If
             Catch ex As Exception
                 HandleErrors(clsELMComm.enumErrorCodes.UnknownError, "myDecoderFactory_MessageDecoded: " & ex.Message)
-                myCommResult = CommunicationResult.CommFailProtocolError
+                myCommResult = CommunicationResult.InvalidDataFromVehicle
             End Try
 
         End If
     End Sub
     Public Function GetPIDS() As Boolean
         WriteToDebug("Checking Supported Powertrain Diagnostic Parameters...")
-        If GetModePID(1, &H0).CommResult <> CommunicationResult.CommSuccess Then Return False
+        If GetModePID(1, &H0).CommResult <> CommunicationResult.Success Then Return False
         For Each kvpJ1979Entry As KeyValuePair(Of Byte(), clsJ1979) In dictJ1979Responses
             myJ1979Response = kvpJ1979Entry.Value
             ' PIDs 20, 40, 60 and onward up to E0 are support bitmaps, each listing the next block
             ' of 32. A block is requested only when the previous bitmap lists it. Exit For stops
             ' the walk for all remaining ECUs, not just this one.
             If myJ1979Response.dictSupportedPIDS.ContainsKey(32) Then
-                If GetModePID(1, 32).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                If GetModePID(1, 32).CommResult <> CommunicationResult.Success Then Exit For
                 If myJ1979Response.dictSupportedPIDS.ContainsKey(64) Then
-                    If GetModePID(1, 64).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                    If GetModePID(1, 64).CommResult <> CommunicationResult.Success Then Exit For
                     If myJ1979Response.dictSupportedPIDS.ContainsKey(96) Then
-                        If GetModePID(1, 96).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                        If GetModePID(1, 96).CommResult <> CommunicationResult.Success Then Exit For
                         If myJ1979Response.dictSupportedPIDS.ContainsKey(128) Then
-                            If GetModePID(1, 128).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                            If GetModePID(1, 128).CommResult <> CommunicationResult.Success Then Exit For
                             If myJ1979Response.dictSupportedPIDS.ContainsKey(160) Then
-                                If GetModePID(1, 160).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                                If GetModePID(1, 160).CommResult <> CommunicationResult.Success Then Exit For
                                 If myJ1979Response.dictSupportedPIDS.ContainsKey(192) Then
-                                    If GetModePID(1, 192).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                                    If GetModePID(1, 192).CommResult <> CommunicationResult.Success Then Exit For
                                     If myJ1979Response.dictSupportedPIDS.ContainsKey(224) Then
-                                        If GetModePID(1, 224).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                                        If GetModePID(1, 224).CommResult <> CommunicationResult.Success Then Exit For
                                     End If
                                 End If
                             End If
@@ -386,7 +386,7 @@ Partial Public Class WEPIDAD
                     ' another ECU. A PID that failed is tried again for the next ECU that lists
                     ' it.
                     If Not allPIDS.Contains(kvpPIDEntry.Key) Then
-                        If GetModePID(1, kvpPIDEntry.Key).CommResult = CommunicationResult.CommSuccess Then
+                        If GetModePID(1, kvpPIDEntry.Key).CommResult = CommunicationResult.Success Then
                             allPIDS.Add(kvpPIDEntry.Key)
                         End If
                     End If
@@ -402,23 +402,23 @@ Partial Public Class WEPIDAD
     ''' </summary>
     Public Function GetPIDSTest() As Boolean
         WriteToDebug("Checking Supported Powertrain Diagnostic Parameters...")
-        If GetModePID(1, &H0).CommResult <> CommunicationResult.CommSuccess Then Return False
+        If GetModePID(1, &H0).CommResult <> CommunicationResult.Success Then Return False
         For Each kvpJ1979Entry As KeyValuePair(Of Byte(), clsJ1979) In dictJ1979Responses
             myJ1979Response = kvpJ1979Entry.Value
             If myJ1979Response.dictSupportedPIDS.ContainsKey(32) Then
-                If GetModePID(1, 32).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                If GetModePID(1, 32).CommResult <> CommunicationResult.Success Then Exit For
                 If myJ1979Response.dictSupportedPIDS.ContainsKey(64) Then
-                    If GetModePID(1, 64).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                    If GetModePID(1, 64).CommResult <> CommunicationResult.Success Then Exit For
                     If myJ1979Response.dictSupportedPIDS.ContainsKey(96) Then
-                        If GetModePID(1, 96).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                        If GetModePID(1, 96).CommResult <> CommunicationResult.Success Then Exit For
                         If myJ1979Response.dictSupportedPIDS.ContainsKey(128) Then
-                            If GetModePID(1, 128).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                            If GetModePID(1, 128).CommResult <> CommunicationResult.Success Then Exit For
                             If myJ1979Response.dictSupportedPIDS.ContainsKey(160) Then
-                                If GetModePID(1, 160).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                                If GetModePID(1, 160).CommResult <> CommunicationResult.Success Then Exit For
                                 If myJ1979Response.dictSupportedPIDS.ContainsKey(192) Then
-                                    If GetModePID(1, 192).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                                    If GetModePID(1, 192).CommResult <> CommunicationResult.Success Then Exit For
                                     If myJ1979Response.dictSupportedPIDS.ContainsKey(224) Then
-                                        If GetModePID(1, 224).CommResult <> CommunicationResult.CommSuccess Then Exit For
+                                        If GetModePID(1, 224).CommResult <> CommunicationResult.Success Then Exit For
                                     End If
                                 End If
                             End If
@@ -446,11 +446,11 @@ Partial Public Class WEPIDAD
                     Not kvpPIDEntry.Key = &HC0 And _
                     Not kvpPIDEntry.Key = &HE0 Then
                     If Not allPIDS.Contains(kvpPIDEntry.Key) Then
-                        If GetModePID(1, kvpPIDEntry.Key).CommResult = CommunicationResult.CommSuccess Then
+                        If GetModePID(1, kvpPIDEntry.Key).CommResult = CommunicationResult.Success Then
                             allPIDS.Add(kvpPIDEntry.Key)
                         End If
                         ' The MIL check runs even when the PID request just above failed.
-                        If GetModePID(1, &H1).CommResult <> CommunicationResult.CommSuccess Then Return False
+                        If GetModePID(1, &H1).CommResult <> CommunicationResult.Success Then Return False
                         If myJ1979Response.MILStatusOn Then
                             WriteToDebug("")
                             WriteToDebug("Mil turned on. Last PID = " & kvpPIDEntry.Key.ToString("X"))

@@ -2,14 +2,14 @@ Imports SocketTools.SocketWrench
 Imports System.IO
 Imports System.Data.SqlClient
 Imports System.IO.Ports
-Imports IDAD
+Imports SGS.Testcom
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports QUAVARIX.DADServiceReferences
 Imports System.ServiceModel
 
 Partial Public Class WEPIDAD
-    Implements PELSARA.Lordanor.IDAD
+    Implements SGS.Testcom.IDAD
 
 
 #Region "Constants"
@@ -20,7 +20,7 @@ Partial Public Class WEPIDAD
 
 #Region "Member Variables"
 
-    Public Event SelfTestProgress(ByVal intStep As Integer, ByVal strRequest As String, ByVal strResponse As String, ByVal intSetCount As Integer)
+    Public Event SelfTestProgress As SelfTestProgressEventHandler
 
 
     Private WithEvents myELMComm As clsELMComm
@@ -77,7 +77,7 @@ Partial Public Class WEPIDAD
     Private myDADStringResponse As New DADResponse(Of String)
     Private myDADBooleanReponse As New DADResponse(Of Boolean)
     Private myDADDecimalResponse As New DADResponse(Of Decimal)
-    Private myCommResult As PELSARA.Lordanor.CommunicationResult = Nothing
+    Private myCommResult As SGS.Testcom.CommunicationResult = Nothing
     Private bPreviousModePidSuccess As Boolean = False
     Private myOBDProtocolAttemptOrder As New List(Of String)
     Private myModePIDResponnse As ModePIDResponse
@@ -219,7 +219,7 @@ Partial Public Class WEPIDAD
     ''' <summary>
     ''' re-set strings for VendorLog, SerialDataLog, RawLog, and Loopback variables
     ''' </summary>
-    Public Function Open() As PELSARA.Lordanor.CommunicationResult Implements PELSARA.Lordanor.IDAD.Open
+    Public Function Open() As SGS.Testcom.CommunicationResult Implements SGS.Testcom.IDAD.Open
         ' Every Open starts a new logging session: fresh log paths, a new session key and an
         ' empty log list, so entries gathered before this call are no longer held by
         ' QUAVARIXLogList.
@@ -252,7 +252,7 @@ Partial Public Class WEPIDAD
 
             ' An already open port is reported and logged as Pass without being reopened.
             If Me.myELMComm.CurrentMode = clsELMComm.enumModes.port_not_open Then
-                Dim myComStatus As PELSARA.Lordanor.CommunicationResult = Me.OpenComPort()
+                Dim myComStatus As SGS.Testcom.CommunicationResult = Me.OpenComPort()
                 WriteToDebug("Open: CommunicationResult = " & myComStatus.ToString())
 
                 ' Inside the initializer, .LastError means the value just assigned, so
@@ -262,16 +262,16 @@ Partial Public Class WEPIDAD
 
                 Return myComStatus
             Else
-                WriteToDebug("Open: CommunicationResult = " & PELSARA.Lordanor.CommunicationResult.Pass.ToString())
+                WriteToDebug("Open: CommunicationResult = " & SGS.Testcom.CommunicationResult.Success.ToString())
 
-                Me.QUAVARIXLogList.Add(New QUAVARIXLogElement() With {.TestTime = Now, .Method = "Open", .DADResponse = New DADResponseOfstring() With {.CommResultSet = PELSARA.Lordanor.CommunicationResult.Pass}, .LastError = GetLastError, .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                Me.QUAVARIXLogList.Add(New QUAVARIXLogElement() With {.TestTime = Now, .Method = "Open", .DADResponse = New DADResponseOfstring() With {.CommResultSet = SGS.Testcom.CommunicationResult.Success}, .LastError = GetLastError, .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
 
-                Return PELSARA.Lordanor.CommunicationResult.Pass
+                Return SGS.Testcom.CommunicationResult.Success
             End If
         End SyncLock
     End Function
 
-    Public Sub Close() Implements PELSARA.Lordanor.IDAD.Close
+    Public Sub Close() Implements SGS.Testcom.IDAD.Close
         SyncLock lockObject
             WriteToDebug("Close:")
             ' ProtocolCloseResponse is attached only around this one call. Finally detaches it
@@ -300,7 +300,7 @@ Partial Public Class WEPIDAD
 
     'Typically the DAD would be closed and disconnected from the vehicle, then the DAD connect to a different vehicle, to Reset 
     'should be attempted if the end of line tests pass
-    Public Function Reset() As PELSARA.Lordanor.IDADResponse(Of Boolean) Implements PELSARA.Lordanor.IDAD.Reset
+    Public Function Reset() As SGS.Testcom.IDADResponse(Of Boolean) Implements SGS.Testcom.IDAD.Reset
         ' Close is called below while this lock is held. SyncLock is re-entrant on the same
         ' thread, so that does not deadlock.
         SyncLock lockObject
@@ -311,7 +311,7 @@ Partial Public Class WEPIDAD
                     WriteToDebug("Close Protocol Failed!")
                     ' The field is assigned here only when ProtocolClose fails. Otherwise the
                     ' check below reads whatever was last stored in myDADBooleanReponse.
-                    myDADBooleanReponse = New DADResponse(Of Boolean) With {.CommResultSet = PELSARA.Lordanor.CommunicationResult.Fail, .DataSet = False}
+                    myDADBooleanReponse = New DADResponse(Of Boolean) With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = False}
                 End If
             Finally
                 RemoveHandler myELMComm.DeviceResponse, New clsELMComm.DeviceResponseEventHandler(AddressOf ResetResponse)
@@ -326,16 +326,16 @@ Partial Public Class WEPIDAD
                 WriteToDebug("Calling OpenComPort()...")
                 ' If the reopen fails, the method returns myCommResult without adding a log
                 ' entry.
-                If Me.OpenComPort() = PELSARA.Lordanor.CommunicationResult.Pass Then
+                If Me.OpenComPort() = SGS.Testcom.CommunicationResult.Success Then
                     Try
                         AddHandler myELMComm.DeviceResponse, New clsELMComm.DeviceResponseEventHandler(AddressOf ResetResponse)
                         If Me.myELMComm.ProtocolClose() = False Then
                             WriteToDebug("Close Protocol Failed!")
-                            WriteToDebug("Reset: CommunicationResult = " & PELSARA.Lordanor.CommunicationResult.Fail.ToString())
+                            WriteToDebug("Reset: CommunicationResult = " & SGS.Testcom.CommunicationResult.DADError.ToString())
 
-                            Me.QUAVARIXLogList.Add(New QUAVARIXLogElement() With {.TestTime = Now, .Method = "Reset", .DADResponse = New DADResponseOfstring() With {.CommResultSet = PELSARA.Lordanor.CommunicationResult.Fail, .DataSet = CStr(False)}, .LastError = GetLastError, .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                            Me.QUAVARIXLogList.Add(New QUAVARIXLogElement() With {.TestTime = Now, .Method = "Reset", .DADResponse = New DADResponseOfstring() With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = CStr(False)}, .LastError = GetLastError, .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
 
-                            Return New DADResponse(Of Boolean) With {.CommResultSet = PELSARA.Lordanor.CommunicationResult.Fail, .DataSet = False}
+                            Return New DADResponse(Of Boolean) With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = False}
                         End If
                     Finally
                         RemoveHandler myELMComm.DeviceResponse, New clsELMComm.DeviceResponseEventHandler(AddressOf ResetResponse)
@@ -343,9 +343,9 @@ Partial Public Class WEPIDAD
 
                     ' If myCommResult is not Pass, execution falls through to the final log
                     ' and returns the stored myDADBooleanReponse.
-                    If (Me.myCommResult = PELSARA.Lordanor.CommunicationResult.Pass) Then
-                        WriteToDebug("Reset: CommunicationResult = " & PELSARA.Lordanor.CommunicationResult.Pass.ToString())
-                        Return New DADResponse(Of Boolean) With {.CommResultSet = PELSARA.Lordanor.CommunicationResult.Pass, .DataSet = True}
+                    If (Me.myCommResult = SGS.Testcom.CommunicationResult.Success) Then
+                        WriteToDebug("Reset: CommunicationResult = " & SGS.Testcom.CommunicationResult.Success.ToString())
+                        Return New DADResponse(Of Boolean) With {.CommResultSet = SGS.Testcom.CommunicationResult.Success, .DataSet = True}
                     End If
                 Else
                     WriteToDebug("Reset: CommunicationResult = " & Me.myCommResult.ToString())

@@ -30,8 +30,8 @@ Partial Public Class WEPIDAD
             myELMComm.MaxWaitTime = TIME_OUT 'set max wait time to the vehicle connect wait time defined by the constant.
 
             Try ' difference between found or timeout, which resets after resetall
-                WriteToDebug("VehicleConnect: Calling myELMComm.SYDERIOBoard")
-                If myELMComm.SYDERIOBoard = True Then
+                WriteToDebug("VehicleConnect: Calling myELMComm.WEPBoard")
+                If myELMComm.WEPBoard = True Then
                     'do nothing
                 Else
                     AddHandler myELMComm.DeviceResponse, AddressOf ResetAllResponse
@@ -57,7 +57,7 @@ Partial Public Class WEPIDAD
             If myELMComm.CurrentMode = clsELMComm.enumModes.Idle Then
                 'command can start
             Else
-                Return CommunicationResult.BadParameter
+                Return CommunicationResult.DADError
             End If
 
             '//////////////////////////////////////////////////////////////////////////
@@ -65,8 +65,8 @@ Partial Public Class WEPIDAD
             '//////////////////////////////////////////////////////////////////////////
             Try
                 AddHandler myELMComm.DeviceResponse, AddressOf VersionIDResponse
-                If myELMComm.SYDERIOBoard = True Then
-                    myStatus = myELMComm.SYDERIOVersionID
+                If myELMComm.WEPBoard = True Then
+                    myStatus = myELMComm.WEPVersionID
                     If myStatus = False Then WriteToDebug("Version ID Command Failed!")
                 Else
                     myStatus = myELMComm.VersionID
@@ -95,7 +95,7 @@ Partial Public Class WEPIDAD
                     myStatus = myELMComm.SetProtocolandSave(Protocol.ToString)
                     If myStatus = False Then
                         WriteToDebug("Set Protocol to h and Save Failed!")
-                        Return CommunicationResult.BadParameter
+                        Return CommunicationResult.DADError
                     Else
                         WriteToDebug("VehicleConnect: Done calling myELMComm.SetProtocolandSave(" & Protocol.ToString & ")")
                     End If
@@ -103,7 +103,7 @@ Partial Public Class WEPIDAD
                     RemoveHandler myELMComm.DeviceResponse, AddressOf SetProtocolandSaveResponse
                 End Try
             Else
-                Return CommunicationResult.BadParameter
+                Return CommunicationResult.DADError
             End If
 
             If myCommResult Then
@@ -115,7 +115,7 @@ Partial Public Class WEPIDAD
             '//////////////////////////////////////////////////////////////////////////
             If myELMComm.CurrentMode = clsELMComm.enumModes.Idle Then
                 Try
-                    If myELMComm.SYDERIOBoard = True Then
+                    If myELMComm.WEPBoard = True Then
                         'do nothing
                     Else
                         AddHandler myELMComm.DeviceResponse, AddressOf SetHeadersResponse
@@ -131,7 +131,7 @@ Partial Public Class WEPIDAD
                     Return myCommResult
                 End If
             Else
-                Return CommunicationResult.BadParameter
+                Return CommunicationResult.DADError
             End If
 
             '//////////////////////////////////////////////////////////////////////////
@@ -202,7 +202,7 @@ Partial Public Class WEPIDAD
 
         Catch ex As Exception
             WriteToDebug("VehicleConnect: Unhandled Exception!!")
-            Return CommunicationResult.BadParameter
+            Return CommunicationResult.DADError
         End Try
     End Function
 
@@ -332,17 +332,17 @@ Partial Public Class WEPIDAD
     Private Function CheckforUpdateandFlashFirmware() As Boolean
         Dim strFirmwareToSend() As String
         myCommResult = Reset().CommResult
-        If myCommResult <> CommunicationResult.Fine Then
+        If myCommResult <> CommunicationResult.Success Then
             CheckforUpdateandFlashFirmware = False
             Exit Function
         End If
         myCommResult = GetSerialNumber().CommResult
-        If myCommResult <> CommunicationResult.Fine Then
+        If myCommResult <> CommunicationResult.Success Then
             Return False
 
         End If
         myCommResult = GetFirmwareVersion().CommResult
-        If myCommResult <> CommunicationResult.Fine Then
+        If myCommResult <> CommunicationResult.Success Then
             Return False
 
         End If
@@ -456,11 +456,11 @@ Partial Public Class WEPIDAD
         Try
             AddHandler myELMComm.DeviceResponse, AddressOf DADDiagnosticDataResponse
 
-            myCommResult = CommunicationResult.ResponseNotFound 'response not found
+            myCommResult = CommunicationResult.VehicleTimeout 'response not found
             If myELMComm.SendATCommand = False Then
 
                 WriteToDebug("Send Command Failed!")
-                myCommResult = CommunicationResult.BadParameter
+                myCommResult = CommunicationResult.DADError
                 Return False
             End If
         Finally
@@ -477,11 +477,11 @@ Partial Public Class WEPIDAD
         Try
             AddHandler myELMComm.DeviceResponse, AddressOf DADDiagnosticDataResponse
 
-            myCommResult = CommunicationResult.ResponseNotFound 'response not found
+            myCommResult = CommunicationResult.VehicleTimeout 'response not found
             If myELMComm.SendATCommand = False Then
 
                 WriteToDebug("Send Command Failed!")
-                myCommResult = CommunicationResult.BadParameter
+                myCommResult = CommunicationResult.DADError
                 Return False
             End If
         Finally
@@ -562,7 +562,7 @@ Partial Public Class WEPIDAD
         Else
 
             For Each strResp As String In strResponses
-                If Not myELMComm.SYDERIOBoard Then
+                If Not myELMComm.WEPBoard Then
                     If strProtocolName = "ICAN29bt500" Or strProtocolName = "ICAN29bt250" Then
                         strResp = Replace(Trim(strResp), " ", "")
                     End If
@@ -591,8 +591,8 @@ Partial Public Class WEPIDAD
         'Will sleep based upon input
         'uses application.doevents
         Dim dblOriginalTimer As Double
-        dblOriginalTimer = Timer() 'get Original Timer in seconds
-        Do Until Timer() >= dblOriginalTimer + dblTimeInSeconds
+        dblOriginalTimer = DateAndTime.Timer() 'get Original Timer in seconds
+        Do Until DateAndTime.Timer() >= dblOriginalTimer + dblTimeInSeconds
             Application.DoEvents()
         Loop
     End Sub

@@ -1,6 +1,5 @@
 Imports System.Management
-Imports IDAD.IDAD
-Imports PELSARA.Testcom
+Imports SGS.Testcom
 Imports SocketTools
 
 
@@ -105,7 +104,7 @@ Partial Public Class WEPIDAD
 
             Case CommunicationResult.Success
                 Return True
-            Case CommunicationResult.NoData
+            Case CommunicationResult.VehicleTimeout
                 Return True
 
             Case Else
@@ -128,7 +127,7 @@ Partial Public Class WEPIDAD
             Case CommunicationResult.Success
                 Return True
 
-            Case CommunicationResult.ErrorResponse
+            Case CommunicationResult.NoSupportedModes
                 Return True
 
             Case Else
@@ -150,7 +149,7 @@ Partial Public Class WEPIDAD
             Case CommunicationResult.Success
                 Return True
 
-            Case CommunicationResult.ErrorResponse
+            Case CommunicationResult.NoSupportedModes
                 Return True
 
             Case Else
@@ -173,7 +172,7 @@ Partial Public Class WEPIDAD
             Case CommunicationResult.Success
                 Return True
 
-            Case CommunicationResult.ErrorResponse
+            Case CommunicationResult.NoSupportedModes
                 Return True
 
             Case Else

@@ -122,119 +122,119 @@ Friend Class clsDecodeISO15765
                                     ' key {&H7, &HF1}, so partial messages from those
                                     ' identifiers share one dictionary entry. The others get
                                     ' {&H7, &HE8} through {&H7, &HEF}.
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.FunctionalRequestDiagnostics 'ISO 15765-4 SAE J1979-DA PID frame sent in functional form by the scanner
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.CAN_identifier_for_functionally_addressed_request_messages_sent_by_external_test_equipment) 'ISO 15765-4 SAE J1979-DA PID frame sent in functional form by the scanner
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &H33
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.FunctionalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics00
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_1)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE0 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics00
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_1_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HE8}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics01
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_2)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE1 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics01
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_2_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HE9}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics02
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_3)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE2 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics02
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_3_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HEA}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics03
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_4)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE3 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics03
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_4_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HEB}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics04
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_5)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE4 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics04
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_5_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HEC}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics05
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_6)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE5 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics05
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_6_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HED}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics06
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_7)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE6 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics06
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_7_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HEE}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalResponseAndRequestDiagnostics07
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_request_CAN_identifier_from_external_test_equipment_to_ECU_8)
                                         myMessage.SourceAddress = {&H7, &HF1}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HE7 'Should match the Physical Request address (&H7E0) where x = (0 thru 7)
                                         myMessage.NetworkTargetAddressDescription = ""
                                         myMessage.NetworkTargetAddressType = clsISO15765Message.enumNetworkTargetAddressType.PhysicalAddress
                                         bCANIdentifierDecoded = True
-                                    Case clsISO15765Message.enum11bitCANIdentifiers.PhysicalRequestAndResponseDiagnostics07
+                                    Case CUInt(clsISO15765Message.enum11bitCANIdentifiers.Physical_response_CAN_identifier_from_ECU_8_to_external_test_equipment)
                                         myMessage.SourceAddress = {&H7, &HEF}
                                         myMessage.NetworkSourceAddressDescription = ""
                                         myMessage.NetworkTargetAddress = &HF1

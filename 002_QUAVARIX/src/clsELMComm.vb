@@ -2241,6 +2241,8 @@ Class clsELMComm
         ISO_KWP_P2_TIMEOUT
         CLOSE_PROTOCOL
         RETRY_FLASH
+        UnknownError
+        BAD_HEADER
     End Enum
 
     Public Enum enumVehicleConnectionStatus

@@ -102,7 +102,7 @@ Friend Class clsISO14230Message : Implements IOBDMessage
         End Set
     End Property
 
-    Public Property SourceAddress() As Byte()
+    Public Property SourceAddress() As Byte() Implements IOBDMessage.SourceAddress
         Get
             Return byteSourceAddress
         End Get

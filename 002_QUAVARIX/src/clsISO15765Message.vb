@@ -161,7 +161,7 @@ Friend Class clsISO15765Message : Implements IOBDMessage
 
 #Region "ISO15765 related"
 
-    Public Property SourceAddress() As Byte()
+    Public Property SourceAddress() As Byte() Implements IOBDMessage.SourceAddress
         Get
             Return byteNetworkSourceAddress
         End Get

@@ -92,7 +92,7 @@ Friend Class clsISO9141Message : Implements IOBDMessage
         End Set
     End Property
 
-    Public Property SourceAddress() As Byte()
+    Public Property SourceAddress() As Byte() Implements IOBDMessage.SourceAddress
         Get
             Return byteSourceAddress
         End Get

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Holds the fields of one SAE J1850 message as separate properties. Setters store values as given,
-''' with no range or consistency checks. Only DataByte and ChecksumValid are reachable through
-''' IOBDMessage.
+''' with no range or consistency checks. Only DataByte, ChecksumValid and SourceAddress are reachable
+''' through IOBDMessage.
 ''' </summary>
 Class clsSAEJ1850Message
     Implements IOBDMessage
@@ -140,7 +140,7 @@ Class clsSAEJ1850Message
     ''' Kept as an array, unlike TargetAddress. The array reference itself is stored and returned,
     ''' so a caller changing its contents changes them here too.
     ''' </summary>
-    Public Property SourceAddress As Byte() '1 byte address
+    Public Property SourceAddress As Byte() Implements IOBDMessage.SourceAddress '1 byte address
         Get
             Return byteSourceAddress
         End Get

@@ -401,11 +401,11 @@ Namespace DADServiceReferences
         Private extensionDataField As System.Runtime.Serialization.ExtensionDataObject
         
         ''' <summary>
-        ''' Stored as PELSARA.Lordanor.CommunicationResult. That type must stay known to the
+        ''' Stored as SGS.Testcom.CommunicationResult. That type must stay known to the
         ''' serializer on both sides for this member to cross the wire.
         ''' </summary>
         <System.Runtime.Serialization.OptionalFieldAttribute()>  _
-        Private CommResultSetField As PELSARA.Lordanor.CommunicationResult
+        Private CommResultSetField As SGS.Testcom.CommunicationResult
         
         <System.Runtime.Serialization.OptionalFieldAttribute()>  _
         Private DataSetField As String
@@ -421,7 +421,7 @@ Namespace DADServiceReferences
         End Property
         
         <System.Runtime.Serialization.DataMemberAttribute()>  _
-        Public Property CommResultSet() As PELSARA.Lordanor.CommunicationResult
+        Public Property CommResultSet() As SGS.Testcom.CommunicationResult
             Get
                 Return Me.CommResultSetField
             End Get
@@ -473,7 +473,7 @@ Namespace DADServiceReferences
      System.Runtime.Serialization.KnownTypeAttribute(GetType(ECUData)),  _
      System.Runtime.Serialization.KnownTypeAttribute(GetType(QuickTestRecord)),  _
      System.Runtime.Serialization.KnownTypeAttribute(GetType(FirmwareUpdate)),  _
-     System.Runtime.Serialization.KnownTypeAttribute(GetType(PELSARA.Lordanor.CommunicationResult)),  _
+     System.Runtime.Serialization.KnownTypeAttribute(GetType(SGS.Testcom.CommunicationResult)),  _
      System.Runtime.Serialization.KnownTypeAttribute(GetType(Object())),  _
      System.SerializableAttribute()>  _
     Public Class ModePIDResponse
@@ -484,7 +484,7 @@ Namespace DADServiceReferences
         Private extensionDataField As System.Runtime.Serialization.ExtensionDataObject
         
         <System.Runtime.Serialization.OptionalFieldAttribute()>  _
-        Private CommResultSetField As PELSARA.Lordanor.CommunicationResult
+        Private CommResultSetField As SGS.Testcom.CommunicationResult
         
         ''' <summary>
         ''' Elements are typed only as Object on the wire. Each one carries its own type marker and
@@ -504,7 +504,7 @@ Namespace DADServiceReferences
         End Property
         
         <System.Runtime.Serialization.DataMemberAttribute()>  _
-        Public Property CommResultSet() As PELSARA.Lordanor.CommunicationResult
+        Public Property CommResultSet() As SGS.Testcom.CommunicationResult
             Get
                 Return Me.CommResultSetField
             End Get
