@@ -3,3 +3,4 @@
 set -e
 cd "$(dirname "$0")"
 gcc -shared -fPIC -O2 -o kernel32ini/libkernel32ini.so kernel32ini/kernel32ini.c
+gcc -shared -fPIC -O2 -o ptyshim/libptyshim.so ptyshim/ptyshim.c -ldl

@@ -32,8 +32,8 @@ Partial Public Class WEPIDAD
             End If
             WriteToDebug("Get Mode PID (ecus): " & EcuString)
 
-            If AllowNonBARModes = True Then
-                ' These three modes are refused only while AllowNonBARModes is True. The vehicle
+            If AllowNonBARModes = False Then
+                ' These three modes are refused while AllowNonBARModes is False. The vehicle
                 ' is not contacted for them.
                 If mode = &H2 Or mode = &H5 Or mode = &H8 Then
                     'MODES

@@ -651,7 +651,7 @@ Class clsELMComm
         RaiseEvent DeviceDebug("SerialReceiveDataBlocking: Me.CurrentMode: [" & DecodeCurrentMode(Me.CurrentMode) & "]")
 
         Try
-            mySerial.ReceivedBytesThreshold = 1
+            ' ReceivedBytesThreshold stays at its default of 1 (Mono's SerialPort throws NotImplementedException on it).
 
             ' Only the timer started in SendData can end this loop without a complete reply.
             ' SendData starts it only when CurrentMode was waitingforresponse before sending.

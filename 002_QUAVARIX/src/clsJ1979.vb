@@ -401,6 +401,8 @@ Public Class clsJ1979
                         byte_count_index = (i + 1)
                     Loop While i < Me.res_service_specific_data_byte.GetUpperBound(0)
                 Case enumSIDPR.Request_Powertrain_Freeze_Frame_Data_Response_Response
+                    single_pid_res_service_specific_data_byte = Me.res_service_specific_data_byte
+                    If Me.res_service_specific_data_byte(enumDataByte.DataByte2) Mod &H20 = 0 Then Me.SupportedPIDS()
                     RaiseEvent GenericCurrentPowerTrainDiagnosticResponse(Me.ECU, Me.res_service_specific_data_byte(enumDataByte.DataByte2), Me.res_service_specific_data_byte, False)
                 Case enumSIDPR.Request_Emission_Related_Diagnostic_Trouble_Codes_Response
 
@@ -765,13 +767,13 @@ Public Class clsJ1979
                             pid = CType((1 << j), Byte)
                             valid_pid = Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(i) And pid)
                             If valid_pid Then
-                                dictSupportedPIDS(PID_Base) = New clsPID
+                                dictSupportedFFPIDS(PID_Base) = New clsPID
                                 Dim pid_lookup_row As DataRow()
                                 Dim pid_lookup_string As String = "SID = '2' and PID = '" & (PID_Base).ToString("X2") & "'"
                                 pid_lookup_row = tableDADData.Select(pid_lookup_string)
                                 If pid_lookup_row IsNot Nothing Then
                                     If pid_lookup_row.Length <> 0 Then
-                                        dictSupportedPIDS(PID_Base).Description = pid_lookup_row(0)("Description")
+                                        dictSupportedFFPIDS(PID_Base).Description = pid_lookup_row(0)("Description")
                                     End If
                                 End If
                                 RaiseEvent SupportedPIDSResponse(Me.ECU, PID_Base, dictSupportedFFPIDS(PID_Base))

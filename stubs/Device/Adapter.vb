@@ -1,0 +1,140 @@
+' Stand-in for the DAD's command interpreter (see Program.vb): the AT, ST and BD commands that
+' clsELMComm sends and the OBD requests (hex bytes) it passes on to the vehicle.
+Imports System.Globalization
+
+Public Class Adapter
+
+    ' The board banner VersionIDResponse looks for, followed by the firmware version.
+    Private Const Banner As String = "SYDERIO OBDII DAD "
+
+    Private ReadOnly strVehicleFile As String
+    Private myVehicle As Vehicle
+    ' 0 asks for a search of all protocols; 1 to 9 fix one (numbers as in ATSP).
+    Private intProtocol As Integer = 0
+    ' The protocol of the session with the vehicle; Nothing until an ECU has answered.
+    Private mySession As ObdProtocol
+    Private bEcho As Boolean = False
+    Private bTimeStamps As Boolean = False
+    Private myClock As Stopwatch = Stopwatch.StartNew()
+
+    Public Sub New(ByVal vehicleFile As String)
+        strVehicleFile = vehicleFile
+    End Sub
+
+    ''' <summary>
+    ''' Answers one command line. Spaces are ignored and letters may be in either case, as the
+    ''' adapter takes them.
+    ''' </summary>
+    Public Function Execute(ByVal strLine As String) As String
+        myVehicle = Vehicle.Load(strVehicleFile, myVehicle)
+        Dim cmd As String = strLine.Replace(" ", "").ToUpperInvariant()
+        Dim lines As New List(Of String)
+        Select Case True
+            Case cmd = "ATZ", cmd = "ATWS"
+                mySession = Nothing
+                lines.Add(Banner & myVehicle.Firmware)
+            Case cmd = "ATI", cmd = "BDTV", cmd = "STI"
+                lines.Add(Banner & myVehicle.Firmware)
+            Case cmd = "BDSNR", cmd = "STSN"
+                lines.Add(myVehicle.Serial)
+            Case cmd = "ATRV", cmd = "BDRV"
+                lines.Add(myVehicle.Voltage.ToString("0.0", CultureInfo.InvariantCulture) & "V")
+            Case cmd = "ATE0", cmd = "ATE1"
+                bEcho = (cmd = "ATE1")
+                lines.Add("OK")
+            Case cmd = "ATH1"
+                lines.Add("OK")
+            Case cmd Like "ATSP[0-9]", cmd Like "ATSPA[0-9]", cmd Like "BDSP[0-9]"
+                intProtocol = CInt(cmd.Substring(cmd.Length - 1))
+                mySession = Nothing
+                lines.Add("OK")
+            Case cmd = "ATDPN"
+                lines.Add(If(intProtocol = 0, "A", "") & CurrentProtocolNumber())
+            Case cmd = "BDDPN"
+                lines.Add(CurrentProtocolNumber())
+            Case cmd = "ATKW", cmd = "BDKW"
+                Dim strKeyWords As String = If(mySession Is Nothing, Nothing, mySession.KeyWords)
+                lines.Add(If(strKeyWords, "?"))
+            Case cmd = "ATPC"
+                mySession = Nothing
+                lines.Add("OK")
+            Case cmd = "BDPC"
+                mySession = Nothing
+                lines.Add("Close Protocol")
+            Case cmd = "BDTSC"
+                myClock.Restart()
+                lines.Add("OK")
+            Case cmd = "BDTSQ0", cmd = "BDTSQ1"
+                bTimeStamps = (cmd = "BDTSQ1")
+                lines.Add("OK")
+            Case cmd.Length >= 2 AndAlso cmd.Length Mod 2 = 0 AndAlso IsHex(cmd)
+                lines.AddRange(VehicleRequest(cmd))
+            Case Else
+                lines.Add("?")
+        End Select
+        Dim reply As String = If(bEcho, strLine & vbCrLf, "")
+        For Each strLine2 As String In lines
+            reply &= strLine2 & vbCrLf
+        Next
+        Return reply & ">"
+    End Function
+
+    Private Function CurrentProtocolNumber() As String
+        If mySession IsNot Nothing Then Return mySession.Number.ToString()
+        Return intProtocol.ToString()
+    End Function
+
+    Private Shared Function IsHex(ByVal s As String) As Boolean
+        For Each c As Char In s
+            If Not Uri.IsHexDigit(c) Then Return False
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Sends a request on the vehicle's bus and gives the frames the ECUs answer with. The first
+    ''' request after a protocol is set opens the session: with protocol 0 the adapter searches
+    ''' (and says so), and a bus the vehicle does not use, or no ECU answering, gives UNABLE TO
+    ''' CONNECT. Within a session a request no ECU answers gives NO DATA.
+    ''' </summary>
+    Private Function VehicleRequest(ByVal cmd As String) As List(Of String)
+        Dim request(cmd.Length \ 2 - 1) As Byte
+        For i As Integer = 0 To request.Length - 1
+            request(i) = Convert.ToByte(cmd.Substring(2 * i, 2), 16)
+        Next
+        Dim lines As New List(Of String)
+        If bTimeStamps Then lines.Add(TimeStamp())
+        Dim protocol As ObdProtocol = mySession
+        If protocol Is Nothing Then
+            If intProtocol = 0 Then lines.Add("SEARCHING...")
+            If intProtocol = 0 Or intProtocol = myVehicle.Protocol Then protocol = ObdProtocol.ByNumber(myVehicle.Protocol)
+        End If
+        Dim bAnswered As Boolean = False
+        If protocol IsNot Nothing Then
+            For Each myEcu As Ecu In myVehicle.Ecus
+                Dim response As Byte() = myEcu.Answer(request)
+                If response Is Nothing Then Continue For
+                bAnswered = True
+                For Each strFrame As String In protocol.Frames(myEcu.Address, response)
+                    If bTimeStamps Then lines.Add(TimeStamp())
+                    lines.Add(strFrame)
+                Next
+            Next
+        End If
+        If bAnswered Then
+            mySession = protocol
+        Else
+            lines.Add(If(mySession Is Nothing, "UNABLE TO CONNECT", "NO DATA"))
+        End If
+        Return lines
+    End Function
+
+    ''' <summary>
+    ''' The adapter's time stamp: counts of 0.2 microseconds since BDTSC, as 8 hex digits.
+    ''' </summary>
+    Private Function TimeStamp() As String
+        Dim counts As Long = myClock.Elapsed.Ticks \ 2
+        Return "TS:" & (counts And &HFFFFFFFFL).ToString("X8")
+    End Function
+
+End Class
