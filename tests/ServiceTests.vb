@@ -1,0 +1,81 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Runtime.Serialization
+Imports QUAVARIX
+Imports QUAVARIX.DADServiceReferences
+
+' The library's calls to the logging service, made as WEPIDAD makes them, on the service stand-in
+' (stubs/Service). stubs/service-start.sh must be running and the tests must run with
+' http_proxy=http://127.0.0.1:$DAD_SERVICE_PORT and the HOME it ran with (Mono trusts its
+' certificate there). The stand-in stores each upload in $DAD_SERVICE_DIR/store (default
+' /tmp/dad-service/store) as <key>.xml. No device is needed: Open on a port that does not exist
+' fails, and still logs its element.
+<Collection("Service stand-in")>
+Public Class ServiceTests
+    Implements IDisposable
+
+    Private ReadOnly strStore As String = Path.Combine(Setting("DAD_SERVICE_DIR", "/tmp/dad-service"), "store")
+    Private ReadOnly strDir As String = Path.Combine(Path.GetTempPath(), "ServiceTests-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly dad As WEPIDAD
+
+    Public Sub New()
+        Directory.CreateDirectory(strDir)
+        dad = New WEPIDAD(Path.Combine(strDir, "quavarix.ini"), strDir)
+        dad.Port = Path.Combine(strDir, "no-such-port")
+        dad.Open()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(strDir, True)
+    End Sub
+
+    Private Shared Function Setting(strName As String, strDefault As String) As String
+        Dim strValue As String = Environment.GetEnvironmentVariable(strName)
+        Return If(String.IsNullOrEmpty(strValue), strDefault, strValue)
+    End Function
+
+    ''' <summary>
+    ''' The log elements the stand-in stored under the session key the library got back.
+    ''' </summary>
+    Private Function Stored() As QUAVARIXLogElement()
+        Using fs As FileStream = File.OpenRead(Path.Combine(strStore, dad.guidSessionKey.ToString() & ".xml"))
+            Return CType(New DataContractSerializer(GetType(QUAVARIXLogElement())).ReadObject(fs), QUAVARIXLogElement())
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub VendorLogUploadsTheSessionsLogElements()
+        Dim strLog As String = dad.VendorLog
+
+        Assert.NotEqual(Guid.Empty, dad.guidSessionKey)
+        Dim elements As QUAVARIXLogElement() = Stored()
+        Assert.Equal("Open", elements.Single().Method)
+        Assert.Contains("Get VendorLog:", elements.Single().VendorLog)
+        Assert.DoesNotContain("UploadLogData:", strLog)
+    End Sub
+
+    <Fact>
+    Public Sub FailedUploadGoesToVendorLogAndIsSentAgainLater()
+        ' The setting points at a port where nothing listens, as when the stand-in is stopped.
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim intClosedPort As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim proxy As IWebProxy = WebRequest.DefaultWebProxy
+        Dim strLog As String
+        Try
+            WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & intClosedPort)
+            strLog = dad.VendorLog
+        Finally
+            WebRequest.DefaultWebProxy = proxy
+        End Try
+
+        Assert.Contains("Get VendorLog:", strLog)
+        Assert.Contains("UploadLogData: ", strLog)
+        Assert.Equal(Guid.Empty, dad.guidSessionKey)
+
+        ' The entries stay and go with the next upload.
+        strLog = dad.VendorLog
+        Assert.Equal("Open", Stored().Single().Method)
+    End Sub
+End Class
