@@ -13,8 +13,8 @@ Public Class DeviceJobsTests
     Private Shared ReadOnly Engine As Byte() = {&H7, &HE8}
     Private Shared ReadOnly Transmission As Byte() = {&H7, &HE9}
 
-    Private ReadOnly strPort As String = Setting("DAD_PORT", "/dev/ttyUSB-DAD")
-    Private ReadOnly strVehicleFile As String = Setting("DAD_VEHICLE_FILE", "/tmp/dad-standin/vehicle.txt")
+    Friend Shared ReadOnly strPort As String = Setting("DAD_PORT", "/dev/ttyUSB-DAD")
+    Friend Shared ReadOnly strVehicleFile As String = Setting("DAD_VEHICLE_FILE", "/tmp/dad-standin/vehicle.txt")
     Private ReadOnly strDir As String = Path.Combine(Path.GetTempPath(), "DeviceJobsTests-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly dad As WEPIDAD
     Private bOpened As Boolean
@@ -37,7 +37,7 @@ Public Class DeviceJobsTests
     ''' <summary>
     ''' A value of the adapter as the vehicle file gives it, e.g. "serial".
     ''' </summary>
-    Private Function VehicleValue(strKey As String) As String
+    Friend Shared Function VehicleValue(strKey As String) As String
         Return File.ReadAllLines(strVehicleFile).Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).
             First(Function(w) w.Length > 1 AndAlso w(0) = strKey)(1)
     End Function
@@ -45,7 +45,7 @@ Public Class DeviceJobsTests
     ''' <summary>
     ''' Runs a test on another vehicle, then puts the stand-in's vehicle back.
     ''' </summary>
-    Private Sub OnVehicle(strText As String, test As Action)
+    Friend Shared Sub OnVehicle(strText As String, test As Action)
         Dim strOriginal As String = File.ReadAllText(strVehicleFile)
         File.WriteAllText(strVehicleFile, strText)
         Try

@@ -112,12 +112,14 @@ Public Class Adapter
         Dim bAnswered As Boolean = False
         If protocol IsNot Nothing Then
             For Each myEcu As Ecu In myVehicle.Ecus
-                Dim response As Byte() = myEcu.Answer(request)
-                If response Is Nothing Then Continue For
+                Dim messages As List(Of Byte()) = myEcu.Answer(request, protocol.IsCan)
+                If messages Is Nothing Then Continue For
                 bAnswered = True
-                For Each strFrame As String In protocol.Frames(myEcu.Address, response)
-                    If bTimeStamps Then lines.Add(TimeStamp())
-                    lines.Add(strFrame)
+                For Each message As Byte() In messages
+                    For Each strFrame As String In protocol.Frames(myEcu.Address, message)
+                        If bTimeStamps Then lines.Add(TimeStamp())
+                        lines.Add(strFrame)
+                    Next
                 Next
             Next
         End If

@@ -60,7 +60,8 @@ End Class
 ''' <summary>
 ''' One ECU: answers services 01, 02, 03, 04, 07, 09 and 0A from its data; any other service gets
 ''' the negative response "service not supported" (7F sid 11). A PID or info type it does not
-''' support gets no answer, as ECUs do on a functional request.
+''' support gets no answer, as ECUs do on a functional request. SAE J1979 lays the responses out
+''' one way on CAN and another on the other buses, whose messages hold at most 7 data bytes.
 ''' </summary>
 Public Class Ecu
 
@@ -78,26 +79,35 @@ Public Class Ecu
     Public CalIds As New List(Of String)
     Public Cvns As New List(Of Byte())
 
-    Public Function Answer(ByVal request As Byte()) As Byte()
+    ''' <summary>
+    ''' The messages the ECU answers a request with, Nothing when it stays silent.
+    ''' </summary>
+    Public Function Answer(ByVal request As Byte(), ByVal bCan As Boolean) As List(Of Byte())
         Select Case request(0)
-            Case &H1 : Return CurrentData(request)
-            Case &H2 : Return FreezeFrame(request)
-            Case &H3 : Return DtcResponse(&H43, Stored)
+            Case &H1 : Return One(CurrentData(request, bCan))
+            Case &H2 : Return One(FreezeFrame(request))
+            Case &H3 : Return DtcResponse(&H43, Stored, bCan)
             Case &H4
                 Clear()
-                Return {&H44}
-            Case &H7 : Return DtcResponse(&H47, Pending)
-            Case &H9 : Return VehicleInformation(request)
-            Case &HA : Return DtcResponse(&H4A, Permanent)
-            Case Else : Return {&H7F, request(0), &H11}
+                Return One({&H44})
+            Case &H7 : Return DtcResponse(&H47, Pending, bCan)
+            Case &H9 : Return VehicleInformation(request, bCan)
+            Case &HA : Return DtcResponse(&H4A, Permanent, bCan)
+            Case Else : Return One({&H7F, request(0), &H11})
         End Select
     End Function
 
+    Private Shared Function One(ByVal message As Byte()) As List(Of Byte())
+        Return If(message Is Nothing, Nothing, New List(Of Byte()) From {message})
+    End Function
+
     ''' <summary>
-    ''' Service 01, up to six PIDs in one request; the answer holds those supported, in order.
+    ''' Service 01, up to six PIDs in one request on CAN, one on the other buses (a longer request
+    ''' gets no answer there); the answer holds those supported, in order.
     ''' </summary>
-    Private Function CurrentData(ByVal request As Byte()) As Byte()
+    Private Function CurrentData(ByVal request As Byte(), ByVal bCan As Boolean) As Byte()
         If request.Length < 2 Then Return {&H7F, &H1, &H13}
+        If Not bCan AndAlso request.Length > 2 Then Return Nothing
         Dim response As New List(Of Byte) From {&H41}
         For Each pid As Byte In request.Skip(1).Take(6)
             Dim data As Byte() = Pid01(pid)
@@ -148,37 +158,43 @@ Public Class Ecu
 
     ''' <summary>
     ''' Service 09: 00 lists the info types held, 02 is the VIN, 04 the calibration IDs (16 bytes
-    ''' each, padded with 00) and 06 the CVNs (4 bytes each).
+    ''' each, padded with 00) and 06 the CVNs (4 bytes each). On CAN one message holds the info
+    ''' type, the number of items and their bytes. On the other buses the bytes, padded in front
+    ''' with 00 to a multiple of 4 (the VIN to 20), go 4 to a message numbered from 1; the odd info
+    ''' type before each (01, 03, 05) gives that number of messages, and 00 carries the message
+    ''' count 01 before its bitmap.
     ''' </summary>
-    Private Function VehicleInformation(ByVal request As Byte()) As Byte()
-        If request.Length < 2 Then Return {&H7F, &H9, &H13}
-        Dim supported As New List(Of Byte)
-        If Vin IsNot Nothing Then supported.Add(2)
-        If CalIds.Count > 0 Then supported.Add(4)
-        If Cvns.Count > 0 Then supported.Add(6)
+    Private Function VehicleInformation(ByVal request As Byte(), ByVal bCan As Boolean) As List(Of Byte())
+        If request.Length < 2 Then Return One({&H7F, &H9, &H13})
+        Dim items As New SortedDictionary(Of Byte, List(Of Byte()))
+        If Vin IsNot Nothing Then items(2) = New List(Of Byte()) From {Text.Encoding.ASCII.GetBytes(Vin)}
+        If CalIds.Count > 0 Then items(4) = CalIds.Select(Function(c) Text.Encoding.ASCII.GetBytes(c.PadRight(16, Chr(0)))).ToList()
+        If Cvns.Count > 0 Then items(6) = Cvns
+        Dim supported As New List(Of Byte)(items.Keys)
+        If Not bCan Then supported.AddRange(items.Keys.Select(Function(t) CByte(t - 1)))
         Dim infoType As Byte = request(1)
-        Dim response As New List(Of Byte) From {&H49, infoType}
+        Dim header As New List(Of Byte) From {&H49, infoType}
         If infoType Mod 32 = 0 Then
             Dim bitmap As Byte() = SupportBitmap(infoType, supported)
             If bitmap Is Nothing Then Return Nothing
-            response.AddRange(bitmap)
+            If Not bCan Then header.Add(1)
+            Return One(header.Concat(bitmap).ToArray())
         ElseIf Not supported.Contains(infoType) Then
             Return Nothing
-        ElseIf infoType = 2 Then
-            response.Add(1)
-            response.AddRange(Text.Encoding.ASCII.GetBytes(Vin))
-        ElseIf infoType = 4 Then
-            response.Add(CByte(CalIds.Count))
-            For Each strCalId As String In CalIds
-                response.AddRange(Text.Encoding.ASCII.GetBytes(strCalId.PadRight(16, Chr(0))))
-            Next
-        Else
-            response.Add(CByte(Cvns.Count))
-            For Each cvn As Byte() In Cvns
-                response.AddRange(cvn)
-            Next
         End If
-        Return response.ToArray()
+        Dim itemBytes As List(Of Byte()) = items(CByte(infoType + (infoType And 1)))
+        If bCan Then
+            header.Add(CByte(itemBytes.Count))
+            Return One(header.Concat(itemBytes.SelectMany(Function(i) i)).ToArray())
+        End If
+        Dim data As New List(Of Byte)(itemBytes.SelectMany(Function(i) i))
+        data.InsertRange(0, New Byte((4 - data.Count Mod 4) Mod 4 - 1) {})
+        If (infoType And 1) = 1 Then Return One(header.Concat({CByte(data.Count \ 4)}).ToArray())
+        Dim messages As New List(Of Byte())
+        For number As Integer = 1 To data.Count \ 4
+            messages.Add(header.Concat({CByte(number)}).Concat(data.Skip(4 * (number - 1)).Take(4)).ToArray())
+        Next
+        Return messages
     End Function
 
     ''' <summary>
@@ -199,14 +215,24 @@ Public Class Ecu
     End Function
 
     ''' <summary>
-    ''' Services 03, 07 and 0A on CAN: the count of DTCs, then two bytes per DTC.
+    ''' Services 03, 07 and 0A. On CAN one message: the count of DTCs, then two bytes per DTC. On
+    ''' the other buses three DTCs to a message, the last one filled up with 00 00, and one message
+    ''' of 00s when there is none.
     ''' </summary>
-    Private Shared Function DtcResponse(ByVal sid As Byte, ByVal dtcs As List(Of String)) As Byte()
-        Dim response As New List(Of Byte) From {sid, CByte(dtcs.Count)}
+    Private Shared Function DtcResponse(ByVal sid As Byte, ByVal dtcs As List(Of String), ByVal bCan As Boolean) As List(Of Byte())
+        Dim data As New List(Of Byte)
         For Each strDtc As String In dtcs
-            response.AddRange(DtcBytes(strDtc))
+            data.AddRange(DtcBytes(strDtc))
         Next
-        Return response.ToArray()
+        If bCan Then Return One(New Byte() {sid, CByte(dtcs.Count)}.Concat(data).ToArray())
+        While data.Count = 0 OrElse data.Count Mod 6 <> 0
+            data.Add(0)
+        End While
+        Dim messages As New List(Of Byte())
+        For offset As Integer = 0 To data.Count - 1 Step 6
+            messages.Add(New Byte() {sid}.Concat(data.Skip(offset).Take(6)).ToArray())
+        Next
+        Return messages
     End Function
 
     ''' <summary>
