@@ -1,5 +1,6 @@
 ' Stand-in for the DAD's command interpreter (see Program.vb): the AT, ST and BD commands that
-' clsELMComm sends and the OBD requests (hex bytes) it passes on to the vehicle.
+' clsELMComm sends and the OBD requests (hex bytes) it passes on to the vehicle, and the firmware
+' download (BDDL) that the tray's firmware wizard sends its Intel HEX records in.
 Imports System.Globalization
 
 Public Class Adapter
@@ -16,6 +17,12 @@ Public Class Adapter
     Private bEcho As Boolean = False
     Private bTimeStamps As Boolean = False
     Private myClock As Stopwatch = Stopwatch.StartNew()
+    ' The self-test module wired to the vehicle side; while it plays a vehicle, that is the bus.
+    Public ReadOnly Tester As New SelfTester
+    ' The records of a download under way (BDDL); Nothing when none is.
+    Private myDownload As List(Of String)
+    ' The version of the firmware last downloaded; Nothing until a download completes.
+    Private strFlashedFirmware As String
 
     Public Sub New(ByVal vehicleFile As String)
         strVehicleFile = vehicleFile
@@ -28,6 +35,12 @@ Public Class Adapter
     Public Function Execute(ByVal strLine As String) As String
         myVehicle = Vehicle.Load(strVehicleFile, myVehicle)
         Dim cmd As String = strLine.Replace(" ", "").ToUpperInvariant()
+        If myDownload IsNot Nothing Then
+            If cmd.StartsWith(":") Then Return DownloadRecord(cmd) & vbCrLf
+            ' Any other line abandons the download; the firmware stays as it was.
+            myDownload = Nothing
+        End If
+        If strFlashedFirmware IsNot Nothing Then myVehicle.Firmware = strFlashedFirmware
         Dim lines As New List(Of String)
         Select Case True
             Case cmd = "ATZ", cmd = "ATWS"
@@ -67,6 +80,10 @@ Public Class Adapter
             Case cmd = "BDTSQ0", cmd = "BDTSQ1"
                 bTimeStamps = (cmd = "BDTSQ1")
                 lines.Add("OK")
+            Case cmd = "BDDL"
+                ' Download mode answers each line with one line, "*" when ready for the next.
+                myDownload = New List(Of String)
+                Return "*" & vbCrLf
             Case cmd.Length >= 2 AndAlso cmd.Length Mod 2 = 0 AndAlso IsHex(cmd)
                 lines.AddRange(VehicleRequest(cmd))
             Case Else
@@ -104,14 +121,20 @@ Public Class Adapter
         Next
         Dim lines As New List(Of String)
         If bTimeStamps Then lines.Add(TimeStamp())
+        Dim intBus As Integer = myVehicle.Protocol
+        Dim ecus As List(Of Ecu) = myVehicle.Ecus
+        If Tester.Protocol <> 0 Then
+            intBus = Tester.Protocol
+            ecus = Tester.Ecus(myVehicle.SelfTestFail)
+        End If
         Dim protocol As ObdProtocol = mySession
         If protocol Is Nothing Then
             If intProtocol = 0 Then lines.Add("SEARCHING...")
-            If intProtocol = 0 Or intProtocol = myVehicle.Protocol Then protocol = ObdProtocol.ByNumber(myVehicle.Protocol)
+            If intProtocol = 0 Or intProtocol = intBus Then protocol = ObdProtocol.ByNumber(intBus)
         End If
         Dim bAnswered As Boolean = False
         If protocol IsNot Nothing Then
-            For Each myEcu As Ecu In myVehicle.Ecus
+            For Each myEcu As Ecu In ecus
                 Dim messages As List(Of Byte()) = myEcu.Answer(request, protocol.IsCan)
                 If messages Is Nothing Then Continue For
                 bAnswered = True
@@ -129,6 +152,48 @@ Public Class Adapter
             lines.Add(If(mySession Is Nothing, "UNABLE TO CONNECT", "NO DATA"))
         End If
         Return lines
+    End Function
+
+    ''' <summary>
+    ''' One Intel HEX record of a download: ":", the data length, the address (2 bytes), the type,
+    ''' the data, and a checksum that makes all the bytes sum to 0 modulo 256. A record whose
+    ''' checksum is wrong is asked for again ("<"), one that is no record is refused ("?"). The end
+    ''' record (type 01) completes the download and gives the prompt back (">"): the firmware is
+    ''' then the image downloaded, whose version is that of the firmware file holding the same
+    ''' records (see FirmwareVersion).
+    ''' </summary>
+    Private Function DownloadRecord(ByVal cmd As String) As String
+        Dim hex As String = cmd.Substring(1)
+        If hex.Length < 10 OrElse hex.Length Mod 2 = 1 OrElse Not IsHex(hex) Then Return "?"
+        Dim bytes As Byte() = Enumerable.Range(0, hex.Length \ 2).Select(Function(i) Convert.ToByte(hex.Substring(2 * i, 2), 16)).ToArray()
+        If bytes(0) <> bytes.Length - 5 Then Return "?"
+        If bytes.Sum(Function(b) CInt(b)) Mod 256 <> 0 Then Return "<"
+        myDownload.Add(cmd)
+        If bytes(3) <> 1 Then Return "*"
+        Dim strVersion As String = FirmwareVersion(myDownload)
+        Console.WriteLine("download of " & myDownload.Count & " records complete, version " & If(strVersion, "not known"))
+        If strVersion IsNot Nothing Then strFlashedFirmware = strVersion
+        myDownload = Nothing
+        Return ">"
+    End Function
+
+    ''' <summary>
+    ''' The version of a firmware image: its records are those of a firmware file in the folder
+    ''' DAD_FIRMWARE_DIR (lines starting with "#" left out), whose name ends in "-" and the version,
+    ''' as the service stand-in names the file it serves (DAD-1.06.17.hex). Nothing when none is.
+    ''' </summary>
+    Private Shared Function FirmwareVersion(ByVal records As List(Of String)) As String
+        Dim strDir As String = Environment.GetEnvironmentVariable("DAD_FIRMWARE_DIR")
+        If String.IsNullOrEmpty(strDir) OrElse Not Directory.Exists(strDir) Then Return Nothing
+        For Each strFile As String In Directory.GetFiles(strDir, "*-*.hex")
+            Dim fileRecords As IEnumerable(Of String) = File.ReadAllLines(strFile).Select(Function(l) l.Trim().ToUpperInvariant()).
+                Where(Function(l) l <> "" AndAlso Not l.StartsWith("#"))
+            If fileRecords.SequenceEqual(records) Then
+                Dim strName As String = Path.GetFileNameWithoutExtension(strFile)
+                Return strName.Substring(strName.LastIndexOf("-"c) + 1)
+            End If
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>

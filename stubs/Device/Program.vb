@@ -4,29 +4,46 @@
 ' each ended by CR LF, then the ">" prompt. What it answers is worked out by Adapter (commands),
 ' Vehicle (the vehicle file) and ObdProtocol (the frames on the vehicle's bus).
 ' Usage: mono Device.exe <pty the stand-in serves> <port the host opens> <vehicle file>
-' At start it registers the host's port for the WMI stand-in (stubs/Management): a file in
-' DAD_WMI_DIR (default /tmp/dad-standin/wmi) holding the port and its Description.
+'        [<self-tester pty> <self-tester port the host opens>]
+' With the last two it also serves the self-test module (SelfTester) on a second pty pair.
+' At start it registers the host's ports for the WMI stand-in (stubs/Management): a file per
+' port in DAD_WMI_DIR (default /tmp/dad-standin/wmi) holding the port and its Description.
 Imports System.IO.Ports
 Imports System.Text
 
 Module Program
 
     Public Const Description As String = "WEP Data Acquisition Device"
+    Private ReadOnly lockCommands As New Object
 
     Function Main(ByVal args As String()) As Integer
-        If args.Length <> 3 Then
-            Console.Error.WriteLine("usage: Device.exe <pty> <host port> <vehicle file>")
+        If args.Length <> 3 And args.Length <> 5 Then
+            Console.Error.WriteLine("usage: Device.exe <pty> <host port> <vehicle file> [<self-tester pty> <self-tester host port>]")
             Return 2
         End If
+        Dim adapter As New Adapter(args(2))
+        If args.Length = 5 Then
+            Dim tester As New Threading.Thread(Sub() Serve(args(3), args(4), SelfTester.Description, AddressOf adapter.Tester.Execute))
+            tester.IsBackground = True
+            tester.Start()
+        End If
+        Serve(args(0), args(1), Description, AddressOf adapter.Execute)
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' Registers the host's port and answers the commands on the pty, one at a time for both
+    ''' ports, since the self-tester's protocol decides what the DAD's vehicle answers.
+    ''' </summary>
+    Private Sub Serve(ByVal strPty As String, ByVal strHostPort As String, ByVal strDescription As String, ByVal execute As Func(Of String, String))
         Dim strWmiDir As String = Environment.GetEnvironmentVariable("DAD_WMI_DIR")
         If String.IsNullOrEmpty(strWmiDir) Then strWmiDir = "/tmp/dad-standin/wmi"
         Directory.CreateDirectory(strWmiDir)
-        File.WriteAllLines(Path.Combine(strWmiDir, Path.GetFileName(args(1)) & ".port"), {args(1), Description})
+        File.WriteAllLines(Path.Combine(strWmiDir, Path.GetFileName(strHostPort) & ".port"), {strHostPort, strDescription})
 
-        Dim adapter As New Adapter(args(2))
-        Using port As New SerialPort(args(0), 9600, Parity.None, 8, StopBits.One)
+        Using port As New SerialPort(strPty, 9600, Parity.None, 8, StopBits.One)
             port.Open()
-            Console.WriteLine("DAD stand-in on " & args(0) & " (host port " & args(1) & "), vehicle " & args(2))
+            Console.WriteLine(strDescription & " stand-in on " & strPty & " (host port " & strHostPort & ")")
             Dim command As New StringBuilder
             Dim buffer(255) As Byte
             Do
@@ -34,7 +51,10 @@ Module Program
                 For i As Integer = 0 To n - 1
                     Dim c As Char = Chr(buffer(i))
                     If c = vbCr Then
-                        Dim reply As String = adapter.Execute(command.ToString())
+                        Dim reply As String
+                        SyncLock lockCommands
+                            reply = execute(command.ToString())
+                        End SyncLock
                         command.Clear()
                         Dim bytes As Byte() = Encoding.ASCII.GetBytes(reply)
                         port.Write(bytes, 0, bytes.Length)
@@ -44,6 +64,6 @@ Module Program
                 Next
             Loop
         End Using
-    End Function
+    End Sub
 
 End Module

@@ -8,6 +8,8 @@ Public Class Vehicle
     Public Serial As String = ""
     Public Voltage As Decimal
     Public Protocol As Integer
+    ' The protocol the self-test module fails (selftest-fail), 0 for none.
+    Public SelfTestFail As Integer
     Public Ecus As New List(Of Ecu)
     Private strText As String
 
@@ -31,6 +33,7 @@ Public Class Vehicle
                 Case "serial" : result.Serial = args(0)
                 Case "voltage" : result.Voltage = Decimal.Parse(args(0), Globalization.CultureInfo.InvariantCulture)
                 Case "protocol" : result.Protocol = CInt(args(0))
+                Case "selftest-fail" : result.SelfTestFail = CInt(args(0))
                 Case "ecu"
                     myEcu = New Ecu With {.Address = args(0).ToUpperInvariant()}
                     result.Ecus.Add(myEcu)
