@@ -10,7 +10,7 @@ Imports QUAVARIX.DADServiceReferences
 ' certificate there). The stand-in stores each upload in $DAD_SERVICE_DIR/store (default
 ' /tmp/dad-service/store) as <key>.xml. No device is needed: Open on a port that does not exist
 ' fails, and still logs its element.
-<Collection("Service stand-in")>
+<Collection("DAD stand-in")>
 Public Class ServiceTests
     Implements IDisposable
 
@@ -52,6 +52,26 @@ Public Class ServiceTests
         Assert.Equal("Open", elements.Single().Method)
         Assert.Contains("Get VendorLog:", elements.Single().VendorLog)
         Assert.DoesNotContain("UploadLogData:", strLog)
+    End Sub
+
+    ' A vehicle reply in the log: the ECU data travel in ModePIDResponse's Object array.
+    <Fact>
+    Public Sub VendorLogUploadsVehicleReplies()
+        Dim device As New WEPIDAD(Path.Combine(strDir, "device.ini"), strDir) With {.Port = DeviceJobsTests.strPort}
+        Assert.Equal(SGS.Testcom.CommunicationResult.Success, device.Open())
+        Try
+            Assert.Equal(SGS.Testcom.CommunicationResult.Success, device.Initialize(New List(Of String) From {"ICAN11BT500"}, ""))
+            Assert.Equal(SGS.Testcom.CommunicationResult.Success, device.GetModePID(1, &HD).CommResult)
+            Dim strLog As String = device.VendorLog
+            Using fs As FileStream = File.OpenRead(Path.Combine(strStore, device.guidSessionKey.ToString() & ".xml"))
+                Dim elements = CType(New DataContractSerializer(GetType(QUAVARIXLogElement())).ReadObject(fs), QUAVARIXLogElement())
+                Dim ecus = elements.Where(Function(e) e.ModePIDResponse IsNot Nothing AndAlso e.ModePIDResponse.DataSet IsNot Nothing).
+                    SelectMany(Function(e) e.ModePIDResponse.DataSet).Cast(Of DADServiceReferences.ECUData)()
+                Assert.Contains(ecus, Function(e) e.PIDSet = &HD AndAlso e.AddressSet.SequenceEqual({&H7, &HE8}))
+            End Using
+        Finally
+            device.Close()
+        End Try
     End Sub
 
     <Fact>

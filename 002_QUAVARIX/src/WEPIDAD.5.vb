@@ -71,7 +71,7 @@ Partial Public Class WEPIDAD
         strRawEmuLog = strRawEmuLog & (DateTime.Now.ToString("MM/dd/yy HH:mm:ss:ff") & strUpdatedText) & vbCrLf
     End Sub
 
-    Private Function CopyModePidResponseToLogData(ByVal request_mode As Byte, ByVal request_pids As System.Collections.Generic.IList(Of Byte)) As DADServiceReferences.ECUData()
+    Private Function CopyModePidResponseToLogData(ByVal request_mode As Byte, ByVal request_pids As System.Collections.Generic.IList(Of Byte)) As Object()
         Try
             ' Starts with one entry per requested PID holding only mode and PID. The array is
             ' empty when no PIDs are given.
@@ -102,8 +102,9 @@ Partial Public Class WEPIDAD
                     End If
                 Next
             End If
-            ' Any exception falls through the Catch, and the function returns Nothing.
-            Return result
+            ' Any exception falls through the Catch, and the function returns Nothing. A plain
+            ' Object array, as ModePIDResponse.DataSet declares it (Mono serializes no ECUData array there).
+            Return result.Cast(Of Object).ToArray()
         Catch ex As Exception
 
         End Try
