@@ -46,9 +46,8 @@ Public Class SelfTestTests
                       "ICAN11bt500", "ICAN29bt500", "ICAN11bt250", "ICAN29bt250"}, Names())
     End Sub
 
-    ' No ECU answers on KWP 5 baud init: that protocol fails, the others still pass. The library
-    ' names a protocol only from the DAD's report once it has connected on it, so the failed one
-    ' keeps the empty name it starts with.
+    ' On KWP 5 baud init the DAD connects and reports the protocol, but the ECU's answers break
+    ' off after their first byte: that protocol fails under its name, the others still pass.
     <Fact>
     Public Sub AFailingProtocolFailsTheTest()
         DeviceJobsTests.OnVehicle(File.ReadAllText(DeviceJobsTests.strVehicleFile) & vbLf & "selftest-fail 4" & vbLf,
@@ -57,7 +56,7 @@ Public Class SelfTestTests
                 Assert.Equal(SelfTestResult.Fail, result.Data)
                 Dim flags As Boolean() = Successes()
                 Assert.False(flags(3))
-                Assert.Equal("", dad.SelfTestNameProtocol4)
+                Assert.Equal("KWPS1:E9 2:8F", dad.SelfTestNameProtocol4)
                 Assert.True(flags.Where(Function(b, i) i <> 3).All(Function(b) b))
             End Sub)
     End Sub

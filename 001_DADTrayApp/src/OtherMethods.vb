@@ -253,14 +253,16 @@ Module OtherMethods
         Dim strHostName As String = System.Net.Dns.GetHostName()
         Dim iphe As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(strHostName)
         Dim i As Integer
+        Dim strAddresses As String() = Nothing
         For Each ipheal As System.Net.IPAddress In iphe.AddressList
             If ipheal.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
                 ' Grows the array by one for each IPv4 address found.
-                ReDim Preserve GetIPv4Address(i)
-                GetIPv4Address(i) = ipheal.ToString()
+                ReDim Preserve strAddresses(i)
+                strAddresses(i) = ipheal.ToString()
                 i = i + 1
             End If
         Next
+        GetIPv4Address = strAddresses
     End Function
     Public Sub StartDADStausUpdates()
         GetDADPortInfo()

@@ -79,7 +79,7 @@ Public Class frmFirmwareWizard
             }
             EndpointAddress = New System.ServiceModel.EndpointAddress(New Uri("https://dadapp.example/DADApp/QUAVARIXServiceLibrary.QUAVARIXLoggingService.svc/wsHTTPSEndPoint"), System.ServiceModel.EndpointIdentity.CreateDnsIdentity("localhost"), New System.ServiceModel.Channels.AddressHeader(-1) {})
             Dim theService As DADServiceReferences.IWEPDADLoggingService = New DADServiceReferences.QUAVARIXLoggingServiceClient(binding, EndpointAddress)
-            Dim objUploadFirmware As New DADServiceReferences.FirmwareUpdate
+            Dim objUploadFirmware As New QUAVARIX.DADServiceReferences.FirmwareUpdate
 
             objUploadFirmware = theService.UpdateFirmware("WP000428", "1.05.8", "1.05.8")
 

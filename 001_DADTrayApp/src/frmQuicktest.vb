@@ -2,7 +2,7 @@ Imports System.IO
 
 Public Class frmQuicktest
 	Private QUAVARIXLogService As DADServiceReferences.QUAVARIXLoggingServiceClient
-	Private myQuickTestRecord As DADServiceReferences.QuickTestRecord
+	Private myQuickTestRecord As QUAVARIX.DADServiceReferences.QuickTestRecord
 
 	Private myCommResult As SGS.Testcom.CommunicationResult = 0
 	Private strVIN As String
@@ -67,7 +67,7 @@ Public Class frmQuicktest
 		InitializeComponent()
 
 		Me.Icon = My.Resources.TrayIcon
-		myQuickTestRecord = New DADServiceReferences.QuickTestRecord
+		myQuickTestRecord = New QUAVARIX.DADServiceReferences.QuickTestRecord
 		listProtocols = Nothing
 
 		mainToolStripMenuItem.Text = "Protocol"

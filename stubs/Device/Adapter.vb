@@ -123,9 +123,13 @@ Public Class Adapter
         If bTimeStamps Then lines.Add(TimeStamp())
         Dim intBus As Integer = myVehicle.Protocol
         Dim ecus As List(Of Ecu) = myVehicle.Ecus
+        ' On the protocol the self-test module fails (selftest-fail) its ECU's answers break off
+        ' after their first byte, the response service ID.
+        Dim bBroken As Boolean = False
         If Tester.Protocol <> 0 Then
             intBus = Tester.Protocol
-            ecus = Tester.Ecus(myVehicle.SelfTestFail)
+            ecus = Tester.Ecus()
+            bBroken = (Tester.Protocol = myVehicle.SelfTestFail)
         End If
         Dim protocol As ObdProtocol = mySession
         If protocol Is Nothing Then
@@ -139,7 +143,7 @@ Public Class Adapter
                 If messages Is Nothing Then Continue For
                 bAnswered = True
                 For Each message As Byte() In messages
-                    For Each strFrame As String In protocol.Frames(myEcu.Address, message)
+                    For Each strFrame As String In protocol.Frames(myEcu.Address, If(bBroken, message.Take(1).ToArray(), message))
                         If bTimeStamps Then lines.Add(TimeStamp())
                         lines.Add(strFrame)
                     Next

@@ -35,10 +35,10 @@ Public Class SelfTester
     ''' <summary>
     ''' The ECUs on the bus the simulator plays: one engine ECU, addressed in the form of its
     ''' protocol (source address 10, CAN ID 7E8 or 18DAF110), holding no data but its PID
-    ''' support; none on the protocol the vehicle file tells it to fail (selftest-fail).
+    ''' support. On the protocol the vehicle file tells it to fail (selftest-fail) the ECU's
+    ''' answers break off after their first byte (see Adapter.VehicleRequest).
     ''' </summary>
-    Public Function Ecus(ByVal failing As Integer) As List(Of Ecu)
-        If Protocol = failing Then Return New List(Of Ecu)
+    Public Function Ecus() As List(Of Ecu)
         Dim strAddress As String = If(Protocol < 6, "10", If(Protocol Mod 2 = 1, "18DAF110", "7E8"))
         Return New List(Of Ecu) From {New Ecu With {.Address = strAddress}}
     End Function

@@ -1,6 +1,7 @@
 Option Strict On
 Option Explicit On
 
+Imports QUAVARIX.DADServiceReferences
 
 Namespace DADServiceReferences
     
