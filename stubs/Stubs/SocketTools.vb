@@ -86,10 +86,9 @@ Namespace SocketTools
         ''' </summary>
         Public Property Blocking As Boolean = True
         Public Property ThreadModel As ThreadingModel = ThreadingModel.Single_Thread
-        ''' <summary>When True, each operation appends a line to TraceFile.</summary>
+        ''' <summary>The trace settings are kept for the caller; nothing is traced.</summary>
         Public Property Trace As Boolean
         Public Property TraceFile As String = ""
-        ''' <summary>Kept for the caller; the trace is the same whatever the flags.</summary>
         Public Property TraceFlags As Integer
         ''' <summary>Milliseconds for Connect, Read and Write; 0 or less waits without limit.</summary>
         Public Property Timeout As Integer = DefaultTimeout
@@ -139,7 +138,6 @@ Namespace SocketTools
                 Return False
             End If
             Disconnect()
-            TraceLine("Connect " & address & ":" & port)
 
             Dim client As New TcpClient()
             Try
@@ -184,7 +182,6 @@ Namespace SocketTools
                 m_Client = Nothing
             End SyncLock
             If client IsNot Nothing Then
-                TraceLine("Disconnect")
                 client.Close()
             End If
         End Sub
@@ -234,7 +231,6 @@ Namespace SocketTools
                     Return -1
                 End If
                 buffer = Latin1.GetString(bytes, 0, count)
-                TraceLine("Read " & count & " bytes")
                 Return count
             Catch ex As SocketException
                 Fail(CInt(ex.SocketErrorCode), ex.Message)
@@ -251,7 +247,6 @@ Namespace SocketTools
             If socket Is Nothing Then Return -1
             Try
                 Dim count As Integer = socket.Send(Latin1.GetBytes(If(text, "")))
-                TraceLine("Write " & count & " bytes")
                 Return count
             Catch ex As SocketException When ex.SocketErrorCode = SocketError.TimedOut
                 SetError(ErrorCode.errorTimeout, ex.Message)
@@ -330,21 +325,11 @@ Namespace SocketTools
         Private Sub SetError(code As Integer, text As String)
             m_LastError = code
             m_LastErrorString = text
-            If code <> ErrorCode.errorNone Then TraceLine("Error " & code & ": " & text)
         End Sub
 
         Private Sub Fail(code As Integer, text As String)
             SetError(code, text)
             RaiseEvent OnError(Me, New ErrorEventArgs(CType(code, ErrorCode), text))
-        End Sub
-
-        Private Sub TraceLine(text As String)
-            If Not Trace OrElse String.IsNullOrEmpty(TraceFile) Then Return
-            Try
-                IO.File.AppendAllText(TraceFile, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & " " & text & Environment.NewLine)
-            Catch ex As Exception
-                ' An unwritable trace file must not break the connection.
-            End Try
         End Sub
 
         Private Shared ReadOnly Latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
