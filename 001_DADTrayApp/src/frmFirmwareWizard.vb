@@ -41,6 +41,7 @@ Public Class frmFirmwareWizard
     Private Sub cmdFlashComplete(ByVal strTemp As String)
         MsgBox(strTemp)
         ProgressBar1.Value = 0
+        Me.Enabled = True ' Mono does not close a disabled form; the Next click disabled it.
         Me.Close()
 
     End Sub
@@ -214,7 +215,7 @@ Public Class frmFirmwareWizard
             Me.BeginInvoke(New FlashComplete(AddressOf cmdFlashComplete), "Flash hardware has failed." & vbCrLf & "Error opening communications port." & vbCrLf & Err.Number & " - " & Err.Description)
             Exit Sub
         End Try
-        MSComm1.DiscardNull = False
+        ' DiscardNull stays at its default of False (Mono's SerialPort throws NotImplementedException on it).
         MSComm1.DiscardInBuffer()
         MSComm1.DiscardOutBuffer()
         MSComm1.WriteTimeout = 15000

@@ -21,8 +21,6 @@ Public Class Adapter
     Public ReadOnly Tester As New SelfTester
     ' The records of a download under way (BDDL); Nothing when none is.
     Private myDownload As List(Of String)
-    ' The version of the firmware last downloaded; Nothing until a download completes.
-    Private strFlashedFirmware As String
 
     Public Sub New(ByVal vehicleFile As String)
         strVehicleFile = vehicleFile
@@ -40,7 +38,6 @@ Public Class Adapter
             ' Any other line abandons the download; the firmware stays as it was.
             myDownload = Nothing
         End If
-        If strFlashedFirmware IsNot Nothing Then myVehicle.Firmware = strFlashedFirmware
         Dim lines As New List(Of String)
         Select Case True
             Case cmd = "ATZ", cmd = "ATWS"
@@ -164,7 +161,7 @@ Public Class Adapter
     ''' checksum is wrong is asked for again ("<"), one that is no record is refused ("?"). The end
     ''' record (type 01) completes the download and gives the prompt back (">"): the firmware is
     ''' then the image downloaded, whose version is that of the firmware file holding the same
-    ''' records (see FirmwareVersion).
+    ''' records (see FirmwareVersion), until the vehicle file changes.
     ''' </summary>
     Private Function DownloadRecord(ByVal cmd As String) As String
         Dim hex As String = cmd.Substring(1)
@@ -176,7 +173,7 @@ Public Class Adapter
         If bytes(3) <> 1 Then Return "*"
         Dim strVersion As String = FirmwareVersion(myDownload)
         Console.WriteLine("download of " & myDownload.Count & " records complete, version " & If(strVersion, "not known"))
-        If strVersion IsNot Nothing Then strFlashedFirmware = strVersion
+        If strVersion IsNot Nothing Then myVehicle.Firmware = strVersion
         myDownload = Nothing
         Return ">"
     End Function
