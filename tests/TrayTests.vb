@@ -1,6 +1,7 @@
 ' The tray program's own pieces: the Protocol menu's radio items, the report texts and the
-' Configuration dialog as ShowConfiguration uses it. Forms need a display (xvfb-run).
-<Collection("Tray")>
+' Configuration dialog as ShowConfiguration uses it. Forms need a display (xvfb-run). In the stand-in
+' collection, since the library's constructor also sets modUtility's INI path.
+<Collection("DAD stand-in")>
 Public Class TrayTests
 
     <Fact>

@@ -156,7 +156,7 @@ Public Class frmQuicktest
 
 	Private Sub ToolStripItem_Click(sender As Object, e As EventArgs)
 
-		If CType(sender, ToolStripMenuItem).Name = "AUTO" Then
+		If CType(sender, ToolStripMenuItem).Text = "AUTO" Then
 			listProtocols = Nothing
 		Else
 			listProtocols = New List(Of String)
@@ -201,6 +201,8 @@ Public Class frmQuicktest
 		strOverallResult = "P"
 
 		listDTC.Clear()
+		listPendingDTC.Clear()
+		listPermanentDTC.Clear()
 		strFuelSystemMonitoringReady = ""
 		strComprehensiveComponentMonitoringReady = ""
 		strCatalystMonitoringReady = ""
@@ -945,6 +947,7 @@ Public Class frmQuicktest
 
 	Private Function TestResultsToPDF() As Boolean
 		Dim invoice = New PdfSharp.Pdf.PdfDocument
+		PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
 		Try
 			invoice = PdfSharp.Pdf.IO.PdfReader.Open(Application.StartupPath & "\Data\" & Resources.GetValue(ResourceName.VIR), PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify)
 		Catch ex As Exception
@@ -1110,11 +1113,11 @@ Public Class frmQuicktest
 			securitySettings.OwnerPassword = "OWNER_PASSWORD_PLACEHOLDER"
 
 
-			Dim filename As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal) & "\Report-" & DateTime.Now.ToString("yyyyMMddHHmmssfff") & ".pdf"
+			Dim filename As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal) & Path.DirectorySeparatorChar & "Report-" & DateTime.Now.ToString("yyyyMMddHHmmssfff") & ".pdf"
 
 			invoice.Save(filename)
 
-			Process.Start(filename)
+			If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", """" & filename & """") Else Process.Start(filename)
 
 		Catch ex As Exception
 			Return False
