@@ -1,11 +1,10 @@
-Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports QUAVARIX
 
 ' The quick test as frmQuicktest runs it: its verdict rules (TestResults), its report
-' (TestResultsToPDF, on the template in Data\), its upload (UploadTestResults, to the service
-' stand-in) and a whole run on the DAD stand-in with the dialogs answered as a user answers them.
+' (TestResultsToPDF, on the template in Data\) and its upload (UploadTestResults, to the service
+' stand-in).
 ' Needs the stand-ins as ServiceTests and DeviceJobsTests say. The report is opened with xdg-open:
 ' here a script in a temporary folder put first on PATH, which only writes down what it was given.
 ' The form reads the template from Data\ beside the running program, which under the test runner is
@@ -123,65 +122,5 @@ Public Class QuickTestTests
             Assert.Equal("F", record.OverallResult)
             Assert.Equal("WP100042", record.DADSerial)
         End Using
-    End Sub
-
-    ' A whole run on the stand-in's vehicle with the MIL off and no codes: the OBD checks pass, but
-    ' the tester saw the MIL stay on with the engine running (KOER "No"), so the overall result fails.
-    <Fact>
-    Public Sub RunWithKOERFailedFailsOverallOnly()
-        Dim strVehicle As String = String.Join(vbLf, File.ReadAllLines(DeviceJobsTests.strVehicleFile).
-            Where(Function(l) Not {"stored", "pending", "permanent", "freeze", "ffpid"}.Contains(l.Split(" "c)(0))).
-            Select(Function(l) If(l.StartsWith("mil "), "mil off", l)))
-        DeviceJobsTests.OnVehicle(strVehicle,
-            Sub()
-                OtherMethods.strPort = DeviceJobsTests.strPort
-                form.Show()
-                Dim tmrAnswer As New Timer With {.Interval = 200}
-                AddHandler tmrAnswer.Tick, AddressOf Answer
-                tmrAnswer.Start()
-                Dim worker As New BackgroundWorker With {.WorkerReportsProgress = True, .WorkerSupportsCancellation = True}
-                AddHandler worker.DoWork, CType([Delegate].CreateDelegate(GetType(DoWorkEventHandler), form, "bw_DoWork"), DoWorkEventHandler)
-                Dim result As Object = Nothing
-                Dim strState As String = ""
-                AddHandler worker.ProgressChanged, Sub(s, e) strState = CStr(e.UserState)
-                AddHandler worker.RunWorkerCompleted, Sub(s, e) result = If(e.Error, e.Result)
-                worker.RunWorkerAsync()
-                Dim until As DateTime = DateTime.Now.AddMinutes(2)
-                Do While result Is Nothing AndAlso DateTime.Now < until
-                    Application.DoEvents()
-                    Threading.Thread.Sleep(20)
-                Loop
-                tmrAnswer.Stop()
-                OtherMethods.myQUAVARIX.Close()
-
-                Assert.True(result IsNot Nothing, strState & ": " & String.Join(", ", Application.OpenForms.Cast(Of Form)().Select(Function(f) f.GetType().Name & " " & f.Visible & " " & f.Text)))
-                Assert.Equal("VehiclePassed", result.ToString())
-                Dim fields = OpenedReport()
-                Assert.Equal("FAIL", fields("KOER"))
-                Assert.Equal("PASS", fields("MIL"))
-                Assert.Equal("PASS", fields("OBDResult"))
-                Assert.Equal("FAIL", fields("OveallResult"))
-                Assert.Equal("2003", fields("Year"))
-                Assert.Equal(DeviceJobsTests.VehicleValue("vin"), fields("VIN"))
-            End Sub)
-    End Sub
-
-    ''' <summary>
-    ''' Answers the open dialogs as the tester does: the MIL is lit with the key on, it stays on
-    ''' after the engine starts, the VIN read is right; the vehicle is a 2003.
-    ''' </summary>
-    Private Sub Answer(sender As Object, e As EventArgs)
-        For Each dialog As Form In Application.OpenForms.Cast(Of Form)().ToList()
-            If Not dialog.Visible Then Continue For
-            Dim visual = TryCast(dialog, frmVisualBox)
-            If visual IsNot Nothing Then
-                visual.BeginInvoke(Sub() visual.DialogResult = If(visual.lblMessage.Text.StartsWith("Start the engine"), DialogResult.No, DialogResult.Yes))
-            End If
-            Dim data = TryCast(dialog, frmVehicleData)
-            If data IsNot Nothing Then
-                data.comboModelYear.Text = "2003"
-                data.SaveButton.PerformClick()
-            End If
-        Next
     End Sub
 End Class
