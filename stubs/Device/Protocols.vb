@@ -8,7 +8,14 @@
 
 Public MustInherit Class ObdProtocol
 
-    Public MustOverride ReadOnly Property Number As Integer
+    ''' <summary>
+    ''' The adapter's protocol number (ATSP/BDSP, ATDPN/BDDPN).
+    ''' </summary>
+    Public ReadOnly Number As Integer
+
+    Protected Sub New(ByVal number As Integer)
+        Me.Number = number
+    End Sub
 
     ''' <summary>
     ''' True on ISO 15765-4, where SAE J1979 lays out the responses differently (see Ecu.Answer).
@@ -73,20 +80,12 @@ End Class
 Public Class SaeJ1850
     Inherits ObdProtocol
 
-    Private ReadOnly intNumber As Integer
-
     Public Sub New(ByVal number As Integer)
-        intNumber = number
+        MyBase.New(number)
     End Sub
 
-    Public Overrides ReadOnly Property Number As Integer
-        Get
-            Return intNumber
-        End Get
-    End Property
-
     Public Overrides Function Frames(ByVal ecuAddress As String, ByVal message As Byte()) As List(Of String)
-        Dim frame As New List(Of Byte) From {If(intNumber = 1, CByte(&H41), CByte(&H48)), &H6B, Convert.ToByte(ecuAddress, 16)}
+        Dim frame As New List(Of Byte) From {If(Number = 1, CByte(&H41), CByte(&H48)), &H6B, Convert.ToByte(ecuAddress, 16)}
         frame.AddRange(message)
         frame.Add(Crc(frame))
         Return New List(Of String) From {HexBytes(frame)}
@@ -112,11 +111,9 @@ End Class
 Public Class Iso9141
     Inherits ObdProtocol
 
-    Public Overrides ReadOnly Property Number As Integer
-        Get
-            Return 3
-        End Get
-    End Property
+    Public Sub New()
+        MyBase.New(3)
+    End Sub
 
     Public Overrides ReadOnly Property KeyWords As String
         Get
@@ -142,17 +139,9 @@ End Class
 Public Class Iso14230
     Inherits ObdProtocol
 
-    Private ReadOnly intNumber As Integer
-
     Public Sub New(ByVal number As Integer)
-        intNumber = number
+        MyBase.New(number)
     End Sub
-
-    Public Overrides ReadOnly Property Number As Integer
-        Get
-            Return intNumber
-        End Get
-    End Property
 
     Public Overrides ReadOnly Property KeyWords As String
         Get
@@ -178,17 +167,9 @@ End Class
 Public Class Iso15765
     Inherits ObdProtocol
 
-    Private ReadOnly intNumber As Integer
-
     Public Sub New(ByVal number As Integer)
-        intNumber = number
+        MyBase.New(number)
     End Sub
-
-    Public Overrides ReadOnly Property Number As Integer
-        Get
-            Return intNumber
-        End Get
-    End Property
 
     Public Overrides ReadOnly Property IsCan As Boolean
         Get
