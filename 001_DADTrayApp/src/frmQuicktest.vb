@@ -203,6 +203,7 @@ Public Class frmQuicktest
 		listDTC.Clear()
 		listPendingDTC.Clear()
 		listPermanentDTC.Clear()
+		strMisfireMonitoringReady = ""
 		strFuelSystemMonitoringReady = ""
 		strComprehensiveComponentMonitoringReady = ""
 		strCatalystMonitoringReady = ""
@@ -591,7 +592,7 @@ Public Class frmQuicktest
 					ProgressIndicator1.Text = "Vehicle Failed"
 					ProgressIndicator1.CircleColor = Color.Red
 				Case enumTestResult.VehicleNotReady
-					ProgressIndicator1.Text = "Vehicle Passed"
+					ProgressIndicator1.Text = Resources.GetValue(ResourceName.NOT_READY_RESULT)
 					ProgressIndicator1.CircleColor = Color.Yellow
 				Case enumTestResult.DADError
 					ProgressIndicator1.Text = "An DAD Error occurred"

@@ -55,10 +55,10 @@ Partial Public Class WEPIDAD
                     WriteToDebug("Comprehensive Component Monitoring Ready: " & myJ1979Response.ComprehensiveComponentMontioringReady)
                     WriteToDebug("Catalyst Monitoring Ready: " & myJ1979Response.CatalystMonitoringReady)
                     WriteToDebug("Heated Catalyst Monitoring Ready: " & myJ1979Response.HeatedCatalystMonitoringReady)
-                    WriteToDebug("Evaporative System Monitoring Ready: " & myJ1979Response.CatalystMonitoringReady)
+                    WriteToDebug("Evaporative System Monitoring Ready: " & myJ1979Response.EvaporativeSystemMonitoringReady)
                     WriteToDebug("Secondary Air System Monitoring Ready: " & myJ1979Response.SecondayAirSystemMonitoringReady)
                     WriteToDebug("Oxygen Sensor Monitoring Ready: " & myJ1979Response.OxygenSensorMonitoringReady)
-                    WriteToDebug("Oxygen Sensor Heater Monitoring Ready: " & myJ1979Response.OxygenSensorMonitoringReady)
+                    WriteToDebug("Oxygen Sensor Heater Monitoring Ready: " & myJ1979Response.OxygenSendorHeaderMonitoringReady)
                     WriteToDebug("EGR and/or VVT Monitoring Ready: " & myJ1979Response.EGRandorVVTSystemMonitoringReady)
 
                 Else

@@ -1257,12 +1257,12 @@ Public Class clsJ1979
                 CVN = ""
             End If
 
-            ' Hex does not zero pad, so one byte gives one or two characters. Example: 12 0A 00 FF
-            ' becomes "12A0FF". A space ends each frame's group.
-            CVN = CVN & Hex(Me.res_service_specific_data_byte(enumDataByte.DataByte4))
-            CVN = CVN & Hex(Me.res_service_specific_data_byte(enumDataByte.DataByte5))
-            CVN = CVN & Hex(Me.res_service_specific_data_byte(enumDataByte.DataByte6))
-            CVN = CVN & Hex(Me.res_service_specific_data_byte(enumDataByte.DataByte7))
+            ' Each byte gives two hex digits. Example: 12 0A 00 FF becomes "120A00FF". A space ends
+            ' each frame's group.
+            CVN = CVN & Me.res_service_specific_data_byte(enumDataByte.DataByte4).ToString("X2")
+            CVN = CVN & Me.res_service_specific_data_byte(enumDataByte.DataByte5).ToString("X2")
+            CVN = CVN & Me.res_service_specific_data_byte(enumDataByte.DataByte6).ToString("X2")
+            CVN = CVN & Me.res_service_specific_data_byte(enumDataByte.DataByte7).ToString("X2")
             CVN = CVN & " "
 
             MessageCount = MessageCount + 1
@@ -1289,10 +1289,9 @@ Public Class clsJ1979
                 Return False
             End If
 
-            ' As in the non-CAN form, Hex does not pad, so the result length depends on the byte
-            ' values. No separators are added.
+            ' As in the non-CAN form, each byte gives two hex digits. No separators are added.
             For index = enumDataByte.DataByte4 To Me.res_service_specific_data_byte.GetUpperBound(0)
-                CVN = CVN & Hex(Me.res_service_specific_data_byte(index))
+                CVN = CVN & Me.res_service_specific_data_byte(index).ToString("X2")
             Next
 
             dictLookUpInfotype.Value = CVN
