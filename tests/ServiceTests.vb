@@ -98,4 +98,24 @@ Public Class ServiceTests
         strLog = dad.VendorLog
         Assert.Equal("Open", Stored().Single().Method)
     End Sub
+
+    ' VendorLog read on a thread that has a WinForms SynchronizationContext, as the forms read it
+    ' on their UI thread: each upload returns as soon as the service answers, none waits out the
+    ' binding's five-minute time-out.
+    <Fact>
+    Public Sub VendorLogOnAWinFormsThreadReturnsWhenTheServiceAnswers()
+        Dim strLog As String = Nothing
+        Dim ui As New Threading.Thread(Sub()
+                                           Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                                           For i As Integer = 1 To 20
+                                               dad.Open()
+                                               strLog = dad.VendorLog
+                                           Next
+                                       End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(Threading.ApartmentState.STA)
+        ui.Start()
+
+        Assert.True(ui.Join(TimeSpan.FromSeconds(60)), "an upload waited for its time-out")
+        Assert.DoesNotContain("UploadLogData:", strLog)
+    End Sub
 End Class

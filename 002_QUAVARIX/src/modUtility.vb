@@ -103,4 +103,22 @@ strValue, Len(strValue), strIniFilename)
         strValue = Trim(strValue)
         GetTempString = Left(strValue, Len(strValue) - 1)
     End Function
+
+    ''' <summary>
+    ''' Makes a synchronous service call with no SynchronizationContext on the calling thread and
+    ''' puts the thread's context back afterwards. Works around Mono's HttpWebRequest: when a call
+    ''' reuses a kept-alive connection, the request can be sent on the calling thread, and the wait
+    ''' for the reply (an await without ConfigureAwait(False)) then resumes on that thread's context.
+    ''' On a WinForms UI thread, blocked in the call, that never runs, so the call waits out its
+    ''' time-out even though the service has answered.
+    ''' </summary>
+    Friend Function WithoutSynchronizationContext(Of T)(serviceCall As Func(Of T)) As T
+        Dim context As Threading.SynchronizationContext = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(Nothing)
+        Try
+            Return serviceCall()
+        Finally
+            Threading.SynchronizationContext.SetSynchronizationContext(context)
+        End Try
+    End Function
 End Module

@@ -67,7 +67,7 @@ Namespace DADServiceReferences
         End Function
         
         Public Function UpdateFirmware(ByVal strDADSerial As String, ByVal strFirmwareVersion As String, ByVal strFirmwareInternal As String) As Global.QUAVARIX.DADServiceReferences.FirmwareUpdate Implements Global.DADTrayApp.DADServiceReferences.IWEPDADLoggingService.UpdateFirmware
-            Return MyBase.Channel.UpdateFirmware(strDADSerial, strFirmwareVersion, strFirmwareInternal)
+            Return Global.QUAVARIX.modUtility.WithoutSynchronizationContext(Function() MyBase.Channel.UpdateFirmware(strDADSerial, strFirmwareVersion, strFirmwareInternal))
         End Function
         
         Public Function UpdateFirmwareAsync(ByVal strDADSerial As String, ByVal strFirmwareVersion As String, ByVal strFirmwareInternal As String) As System.Threading.Tasks.Task(Of Global.QUAVARIX.DADServiceReferences.FirmwareUpdate) Implements Global.DADTrayApp.DADServiceReferences.IWEPDADLoggingService.UpdateFirmwareAsync

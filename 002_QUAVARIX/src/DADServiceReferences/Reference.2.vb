@@ -695,7 +695,7 @@ Namespace DADServiceReferences
         End Function
         
         Public Function UploadLogDataGuid(ByVal QUAVARIXLogElement() As Global.QUAVARIX.DADServiceReferences.QUAVARIXLogElement) As System.Guid Implements Global.QUAVARIX.DADServiceReferences.IWEPDADLoggingService.UploadLogDataGuid
-            Return MyBase.Channel.UploadLogDataGuid(QUAVARIXLogElement)
+            Return WithoutSynchronizationContext(Function() MyBase.Channel.UploadLogDataGuid(QUAVARIXLogElement))
         End Function
         
         ''' <summary>
