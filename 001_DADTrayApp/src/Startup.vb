@@ -27,7 +27,7 @@ Module Startup
         menu.Items.Add("Firmware Update Wizard", Nothing, AddressOf ShowFirmwareWizard)
         menu.Items.Add("Configuration", Nothing, AddressOf ShowConfiguration)
         menu.Items.Add("About", Nothing, AddressOf ShowAbout)
-        menu.Items.Add("Exit", Nothing, AddressOf ExitApplication)
+        menu.Items.Add("Exit", Nothing, AddressOf ExitProgram)
 
         GlobalTray.Icon = myOfflineIcon
         GlobalTray.Text = My.Application.Info.ProductName
@@ -40,4 +40,22 @@ Module Startup
 
         StartDADStausUpdates()
     End Sub
+
+    ''' <summary>
+    ''' The menu's Exit: ExitApplication. Works around Mono's WinForms: Application.Exit also closes
+    ''' the forms of other threads, such as the licence message that the status polling shows from
+    ''' its own thread, and that close from this thread can leave the two threads waiting on each
+    ''' other, or the message's End then aborts this thread in the middle of an X call; the runtime's
+    ''' shutdown can then wait on a lock the suspended thread holds. So when such a form is about to
+    ''' be closed, ExitApplication has done its steps and the process ends there, at once.
+    ''' </summary>
+    Private Sub ExitProgram(sender As Object, e As EventArgs)
+        For Each openForm As Form In Application.OpenForms
+            If openForm.InvokeRequired Then AddHandler openForm.FormClosing, Sub() EndProcess(0)
+        Next
+        ExitApplication()
+    End Sub
+
+    ''' <summary>The C runtime's _exit: ends the process without the runtime's shutdown.</summary>
+    Private Declare Sub EndProcess Lib "msvcrt" Alias "_exit" (ByVal status As Integer)
 End Module
