@@ -29,7 +29,7 @@ Public Class DeviceJobsTests
         Directory.Delete(strDir, True)
     End Sub
 
-    Private Shared Function Setting(strName As String, strDefault As String) As String
+    Friend Shared Function Setting(strName As String, strDefault As String) As String
         Dim strValue As String = Environment.GetEnvironmentVariable(strName)
         Return If(String.IsNullOrEmpty(strValue), strDefault, strValue)
     End Function

@@ -115,7 +115,7 @@ Public Class QuickTestTests
 
         Assert.True(CallPrivate("UploadTestResults"))
 
-        Dim strStore As String = Path.Combine(If(Environment.GetEnvironmentVariable("DAD_SERVICE_DIR"), "/tmp/dad-service"), "store")
+        Dim strStore As String = Path.Combine(DeviceJobsTests.Setting("DAD_SERVICE_DIR", "/tmp/dad-service"), "store")
         Dim records = Directory.GetFiles(strStore).Where(Function(f) File.ReadAllText(f).Contains(strVIN)).ToList()
         Using fs As FileStream = File.OpenRead(records.Single())
             Dim record = CType(New DataContractSerializer(GetType(QUAVARIX.DADServiceReferences.QuickTestRecord)).ReadObject(fs), QUAVARIX.DADServiceReferences.QuickTestRecord)

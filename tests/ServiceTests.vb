@@ -14,7 +14,7 @@ Imports QUAVARIX.DADServiceReferences
 Public Class ServiceTests
     Implements IDisposable
 
-    Private ReadOnly strStore As String = Path.Combine(Setting("DAD_SERVICE_DIR", "/tmp/dad-service"), "store")
+    Private ReadOnly strStore As String = Path.Combine(DeviceJobsTests.Setting("DAD_SERVICE_DIR", "/tmp/dad-service"), "store")
     Private ReadOnly strDir As String = Path.Combine(Path.GetTempPath(), "ServiceTests-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly dad As WEPIDAD
 
@@ -28,11 +28,6 @@ Public Class ServiceTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(strDir, True)
     End Sub
-
-    Private Shared Function Setting(strName As String, strDefault As String) As String
-        Dim strValue As String = Environment.GetEnvironmentVariable(strName)
-        Return If(String.IsNullOrEmpty(strValue), strDefault, strValue)
-    End Function
 
     ''' <summary>
     ''' The log elements the stand-in stored under the session key the library got back.
