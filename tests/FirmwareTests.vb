@@ -100,4 +100,26 @@ Public Class FirmwareTests
             Assert.False(SendAndWaitForReply(port, strBad, 5))
         End Using
     End Sub
+
+    ' A reply whose line never ends makes the read time out: the record fails, nothing is thrown.
+    ' The DAD here is the other end of a pty pair of the test's own.
+    <Fact>
+    Public Sub AReplyWithoutALineEndFails()
+        Dim strLink As String = Path.Combine(Path.GetTempPath(), "FirmwareTests-" & Guid.NewGuid().ToString("N"))
+        Dim socat As Process = Process.Start("socat", "pty,raw,echo=0,link=" & strLink & "A pty,raw,echo=0,link=" & strLink & "B")
+        Try
+            Do Until File.Exists(strLink & "A") AndAlso File.Exists(strLink & "B")
+                Threading.Thread.Sleep(20)
+            Loop
+            Using dad As New SerialPort(strLink & "B"), port As New SerialPort(strLink & "A") With {.ReadTimeout = 500}
+                dad.Open()
+                port.Open()
+                Dim answer As Task = Task.Run(Sub() dad.Write(dad.ReadTo(vbLf).Substring(0, 2)))
+                Assert.False(SendAndWaitForReply(port, "BDDL", 1))
+                answer.Wait()
+            End Using
+        Finally
+            socat.Kill()
+        End Try
+    End Sub
 End Class

@@ -123,4 +123,66 @@ Public Class QuickTestTests
             Assert.Equal("WP100042", record.DADSerial)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Presses Start as the user does and answers the questions the test asks: Yes to each visual
+    ''' check and to the VIN, strModelYear in the vehicle data. Returns when the test has ended.
+    ''' </summary>
+    Private Sub RunTest(strModelYear As String)
+        Dim answer As New Timer With {.Interval = 100}
+        AddHandler answer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If TypeOf f Is frmVisualBox Then f.DialogResult = DialogResult.Yes
+                    If TypeOf f Is frmVehicleData AndAlso f.Visible Then
+                        CType(f, frmVehicleData).comboModelYear.Text = strModelYear
+                        CType(f, frmVehicleData).SaveButton.PerformClick()
+                    End If
+                Next
+            End Sub
+        answer.Start()
+        GetType(frmQuicktest).GetMethod("StartTestButton_Click", Flags).Invoke(form, {Nothing, EventArgs.Empty})
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do Until form.StartTestButton.Enabled OrElse watch.Elapsed.TotalSeconds > 180
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop
+        answer.Dispose()
+    End Sub
+
+    ' The whole test on a vehicle with two monitors not complete: too many for the model year
+    ' entered (2005), which the verdict must use. A second run in the same window, with the service
+    ' out of reach, says that the results were not uploaded.
+    <Fact>
+    Public Sub StartTestUsesTheEnteredModelYearAndTellsOfAFailedUpload()
+        Dim strVehicle As String = File.ReadAllText(DeviceJobsTests.strVehicleFile)
+        DeviceJobsTests.OnVehicle(strVehicle.Substring(0, strVehicle.IndexOf(vbLf & "ecu ")) & vbLf & "ecu 7E8" & vbLf & "mil off" & vbLf & "readiness 07 65 05" & vbLf,
+            Sub()
+                OtherMethods.strPort = DeviceJobsTests.strPort
+                form.Show()
+                RunTest("2005")
+                Assert.Equal(Resources.GetValue(ResourceName.NOT_READY_RESULT), form.ProgressIndicator1.Text)
+                Dim fields = OpenedReport()
+                Assert.Equal("2005", fields("Year"))
+                Assert.Equal("FAIL", fields("Readiness"))
+
+                Dim proxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
+                Net.WebRequest.DefaultWebProxy = New Net.WebProxy("http://127.0.0.1:9")
+                Try
+                    RunTest("2001")
+                Finally
+                    Net.WebRequest.DefaultWebProxy = proxy
+                End Try
+                Assert.Equal("Error Uploading Test Results", form.ProgressIndicator1.Text)
+                Assert.Equal("2001", OpenedReport()("Year"))
+            End Sub)
+    End Sub
+
+    ' An exception in the worker ends the test with its message on screen.
+    <Fact>
+    Public Sub AWorkerExceptionIsShown()
+        form.ProgressIndicator1.Text = "Getting PIDS"
+        GetType(frmQuicktest).GetMethod("bw_RunWorkerCompleted", Flags).Invoke(form, {Nothing, New ComponentModel.RunWorkerCompletedEventArgs(Nothing, New TimeoutException("The port timed out."), False)})
+        Assert.Equal("The port timed out.", form.ProgressIndicator1.Text)
+    End Sub
 End Class

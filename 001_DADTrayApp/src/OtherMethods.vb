@@ -239,7 +239,8 @@ Module OtherMethods
                 If icmpSearchClient.Echo(ipadd) = True Then
                     If socketSearchClient.Connect(ipadd, port, 1) = True Then
                         Debug.Print("strIp4address found: " & ipadd)
-                        Return strSelected
+                        socketSearchClient.Disconnect()
+                        Return ipadd
                     End If
                 End If
             Next

@@ -105,7 +105,7 @@ Public Class frmClearCodes
                     If strVersions.CommResult <> CommunicationResult.Success Then
                         e.Result = strVersions.CommResult
                     Else
-                        strDADSerial = strVersions.Data
+                        strDADFirmwareVersion = strVersions.Data
                         If bw.CancellationPending Then
                             e.Cancel = True
                         Else
@@ -113,8 +113,6 @@ Public Class frmClearCodes
                             If strSerial.CommResult <> CommunicationResult.Success Then
                                 e.Result = strSerial.CommResult
                             Else
-                                ' This replaces the firmware string stored above, so after this
-                                ' step only the serial remains.
                                 strDADSerial = strSerial.Data
                                 If bw.CancellationPending Then
                                     e.Cancel = True
@@ -160,9 +158,10 @@ Public Class frmClearCodes
     End Sub
     Private Sub bw_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
         ProgressIndicator1.Stop()
-        ' An exception thrown in DoWork arrives here instead of a result. This branch leaves the
-        ' text unchanged and still closes the device below.
+        ' An exception thrown in DoWork arrives here instead of a result. This branch shows its
+        ' message and still closes the device below.
         If e.Error IsNot Nothing Then
+            ProgressIndicator1.Text = e.Error.Message
         ElseIf e.Cancelled Then
             ' With e.Cancel set, e.Result must not be read here; reading it would throw.
             Dim myVendorLog As String = myQUAVARIX.VendorLog

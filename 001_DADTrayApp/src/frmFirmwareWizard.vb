@@ -85,6 +85,8 @@ Public Class frmFirmwareWizard
             objUploadFirmware = theService.UpdateFirmware("WP000428", "1.05.8", "1.05.8")
 
             If IsNothing(objUploadFirmware) Then
+                MsgBox("No firmware was found for this DAD.")
+                Me.Close()
                 Exit Sub
             End If
 
@@ -131,7 +133,7 @@ Public Class frmFirmwareWizard
                 bytChecksum = bytChecksum + CByte(Convert.ToInt32(Mid(strNewLine, 6, 2), 16))
                 bytChecksum = bytChecksum + CByte(Convert.ToInt32(Mid(strNewLine, 8, 2), 16))
 
-                For j As Integer = 0 To (bytDataPayloadSize / 2) - 1
+                For j As Integer = 0 To (bytDataPayloadSize \ 2) - 1
                     Dim L As Byte = Convert.ToInt32(Mid(strNewLine, 10 + (j * 4), 2), 16)
                     Dim H As Byte = Convert.ToInt32(Mid(strNewLine, 10 + (j * 4) + 2, 2), 16)
                     Dim iVal As Integer = CInt(L) Or (CInt(H) * 256)
@@ -139,6 +141,7 @@ Public Class frmFirmwareWizard
                     bytChecksum = bytChecksum + L
                     bytChecksum = bytChecksum + H
                 Next
+                If bytDataPayloadSize Mod 2 = 1 Then bytChecksum = bytChecksum + Convert.ToInt32(Mid(strNewLine, 8 + (bytDataPayloadSize * 2), 2), 16)
 
                 bytChecksum = (Not bytChecksum And &HFF) + 1
                 bytChecksum = bytChecksum And &HFF
@@ -226,8 +229,9 @@ Public Class frmFirmwareWizard
         strOutgoing = "BDDL" & vbCrLf
         intMaxTries = 1
         If Not cmdSendAndWaitForReply(MSComm1, strOutgoing, intMaxTries) Then 'here we send the command and the number of tries
-
-
+            MSComm1.Close()
+            Me.BeginInvoke(New FlashComplete(AddressOf cmdFlashComplete), "Flash hardware has failed." & vbCrLf & "The DAD did not enter download mode.")
+            Exit Sub
         End If
         Dim dblPercent As Double = 0
 
@@ -240,7 +244,7 @@ Public Class frmFirmwareWizard
                 Exit Sub
             End If
 
-            dblPercent = (i / (intLineCount - 1)) * 100
+            dblPercent = ((i + 1) / intLineCount) * 100
             Me.ProgressBar1.Invoke(New UpdateProgress(AddressOf cmdUpdateProgress), dblPercent)
 
         Next
@@ -267,7 +271,11 @@ Public Class frmFirmwareWizard
             strResponse = ""
             MSComm1.DiscardInBuffer()  'clear buffers
             MSComm1.DiscardOutBuffer()
-            MSComm1.Write(strOutgoing) 'send the command
+            Try
+                MSComm1.Write(strOutgoing) 'send the command
+            Catch ex As TimeoutException
+                Return False
+            End Try
 
             tickStart = Environment.TickCount
             tickMax = 15000
@@ -278,7 +286,11 @@ Public Class frmFirmwareWizard
                 If intPercent > 100.0 Then intPercent = 100.0
 
                 If MSComm1.BytesToRead > 0 Then
-                    strNewResponse = MSComm1.ReadLine
+                    Try
+                        strNewResponse = MSComm1.ReadLine
+                    Catch ex As TimeoutException
+                        Return False
+                    End Try
                     strResponse = strResponse + strNewResponse
                 End If
                 If InStr(strResponse, ">") > 0 Or InStr(strResponse, "*") > 0 Then Exit Function

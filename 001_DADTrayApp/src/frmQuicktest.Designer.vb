@@ -105,7 +105,7 @@ Partial Class frmQuicktest
 		'
 		'frmQuicktest
 		'
-		Me.AcceptButton = Me.CancelFormButton
+		Me.CancelButton = Me.CancelFormButton
 		Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
 		Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
 		Me.BackColor = System.Drawing.Color.White

@@ -233,16 +233,18 @@ Public Class frmQuicktest
 
 		worker.ReportProgress(0, "Test Running...")
 
-		Using frmVisualBox
-			If frmVisualBox.ShowDialog() = Windows.Forms.DialogResult.No Then
-				strKOEO = "F"
-			End If
+		Me.Invoke(Sub()
+			Using frmVisualBox
+				If frmVisualBox.ShowDialog() = Windows.Forms.DialogResult.No Then
+					strKOEO = "F"
+				End If
 
-			frmVisualBox.lblMessage.Text = "Start the engine. Did the MIL turn off after the engine was started?"
-			If frmVisualBox.ShowDialog() = Windows.Forms.DialogResult.No Then
-				strKOER = "F"
-			End If
-		End Using
+				frmVisualBox.lblMessage.Text = "Start the engine. Did the MIL turn off after the engine was started?"
+				If frmVisualBox.ShowDialog() = Windows.Forms.DialogResult.No Then
+					strKOER = "F"
+				End If
+			End Using
+		End Sub)
 
 		myCommResult = OtherMethods.myQUAVARIX.Open()
 
@@ -376,6 +378,9 @@ Public Class frmQuicktest
 			Exit Sub
 		End If
 
+		TestData()
+		Me.Invoke(New CollectVehicleDataDelegate(AddressOf Me.CollectVehicleData))
+
 		Select Case Me.TestResults()
 			Case enumTestResult.VehiclePassed
 				e.Result = enumTestResult.VehiclePassed
@@ -396,9 +401,6 @@ Public Class frmQuicktest
 			strOverallResult = "F"
 		End If
 
-		TestData()
-		Me.Invoke(New CollectVehicleDataDelegate(AddressOf Me.CollectVehicleData))
-
 		If worker.CancellationPending Then
 			e.Cancel = True
 			Exit Sub
@@ -406,6 +408,7 @@ Public Class frmQuicktest
 			worker.ReportProgress(0, "Uploading Results")
 			If Not Me.UploadTestResults Then
 				'Upload Failed
+				e.Result = enumTestResult.UploadError
 			End If
 
 			If Not Me.TestResultsToPDF Then
@@ -579,6 +582,7 @@ Public Class frmQuicktest
 		ProgressIndicator1.Stop()
 
 		If e.Error IsNot Nothing Then
+			ProgressIndicator1.Text = e.Error.Message
 		ElseIf e.Cancelled Then
 			' The user cancelled the operation
 			Dim strVendorLog As String = OtherMethods.myQUAVARIX.VendorLog
@@ -646,6 +650,7 @@ Public Class frmQuicktest
 			For Each kvp As KeyValuePair(Of String, String) In response.dictDTC
 				listDTC.Add(kvp.Key & " - " & kvp.Value)
 				strDTCUpload &= kvp.Key & " "
+				strFaultCodeResult = "F"
 			Next
 
 			For Each kvp As KeyValuePair(Of String, String) In response.dictPendingDTC

@@ -133,7 +133,7 @@ Public Class frmSelfTest
 
                     Exit Sub
                 Else
-                    strDADSerial = FirmwareResult.Data
+                    strDADFirmwareVersion = FirmwareResult.Data
 
                     If bw.CancellationPending = True Then
 
@@ -198,7 +198,7 @@ Public Class frmSelfTest
     Private Sub bw_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ProgressIndicator1.Stop()
         If (e.Error IsNot Nothing) Then
-
+            ProgressIndicator1.Text = e.Error.Message
 
         ElseIf e.Cancelled Then
             Dim CommError2 As String
