@@ -165,6 +165,16 @@ Public Class DeviceJobsTests
         Assert.Equal(CommunicationResult.VehicleTimeout, dad.GetModePID(1, &HA).CommResult)
     End Sub
 
+    ' A service the ECUs refuse (7F 06 11) is no success; the refusals name the request.
+    <Fact>
+    Public Sub GetModePIDOfARefusedServiceIsNoSuccess()
+        Connect()
+        dad.MaxWaitTime = 300
+        Dim refused As IModePIDResponse = dad.GetModePID(6, 0)
+        Assert.NotEqual(CommunicationResult.Success, refused.CommResult)
+        Assert.All(refused.Data, Sub(d) Assert.Equal(New Byte() {&H7F, &H6, &H11}, d.Data))
+    End Sub
+
     <Fact>
     Public Sub GetMultiplePIDs()
         Connect()
@@ -181,6 +191,19 @@ Public Class DeviceJobsTests
         Assert.True(dad.GetPIDS())
         Assert.True(Ecu(Engine).dictSupportedPIDS.ContainsKey(&H42))
         Assert.False(Ecu(Transmission).dictSupportedPIDS.ContainsKey(&HC))
+    End Sub
+
+    ' The transmission answers range 20 too, after the engine: the engine's own range 20 still
+    ' decides that its range 40 is read.
+    <Fact>
+    Public Sub GetPIDSFollowsEachECUsOwnRanges()
+        OnVehicle(File.ReadAllText(strVehicleFile).Replace("pid 0D     00" & vbLf & "pending", "pid 0D     00" & vbLf & "pid 21     00 05" & vbLf & "pending"),
+            Sub()
+                Connect()
+                Assert.True(dad.GetPIDS())
+                Assert.True(Ecu(Transmission).dictSupportedPIDS.ContainsKey(&H21))
+                Assert.True(Ecu(Engine).dictSupportedPIDS.ContainsKey(&H42))
+            End Sub)
     End Sub
 
     <Fact>

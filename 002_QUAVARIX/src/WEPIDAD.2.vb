@@ -179,8 +179,8 @@ Partial Public Class WEPIDAD
                     bmyReturnCode = myELMComm.WEPVersionID
                     If Not bmyReturnCode Then
                         WriteToDebug("Version ID Command Failed!")
-                        ' No new result exists on this path, so the failure is reported with the
-                        ' value stored by the previous operation.
+                        ' The failed send raised DeviceError or a timeout, whose handlers
+                        ' (HandleErrors, UpdateDeviceMode, ReportTimeout) set myCommResult.
                         WriteToDebug("GetFirmwareVersion: CommunicationResult = " & myCommResult.ToString())
 
                         QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "GetFirmwareVersion", .DADResponse = New DADResponseOfstring With {.CommResultSet = myCommResult, .DataSet = "Version ID Command Failed!"}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})

@@ -129,6 +129,7 @@ Partial Public Class WEPIDAD
                                     bSuccess = False
                                 Else
                                     WriteToDebug("SelfTest: Error: myEMUComm.SendATCommand failed")
+                                    RemoveHandler myEMUComm.DeviceResponse, AddressOf EMUATCommandResponse
                                 End If
                             Next
                         Finally
@@ -158,6 +159,7 @@ Partial Public Class WEPIDAD
                                     bSuccess = False
                                 Else
                                     WriteToDebug("SelfTest: Error: myEMUComm.SetProtocolandSave(" & intProtocol.ToString & ") failed")
+                                    RemoveHandler myEMUComm.DeviceResponse, AddressOf SetEmulatorProtocolandSaveResponse
                                 End If
                             Next
                         Finally
@@ -408,8 +410,8 @@ As IModePIDResponse Implements IDAD.GetModePID
                 bPreviousModePidSuccess = False
                 RequestDADDiagnosticData(mode, pid)
                 ' CommResultSet is copied here, before the PID-mismatch and negative-response
-                ' checks below change myCommResult. Those checks only steer the retry loop, so the
-                ' returned response can carry Success even when the loop went on to retry.
+                ' checks below change myCommResult, and again after the loop, so the returned
+                ' response carries the last attempt's outcome.
                 myModePIDResponnse.CommResultSet = myCommResult
                 If myCommResult = CommunicationResult.Success Then
                     If Not myModePIDResponnse.DataSet Is Nothing Then
@@ -447,6 +449,7 @@ As IModePIDResponse Implements IDAD.GetModePID
                 End If
             Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or
             myStopwatch.ElapsedMilliseconds > lngFinishTime
+            myModePIDResponnse.CommResultSet = myCommResult
             ' Replies still negative after the loop get this request's mode and pid written into
             ' them, so every negative entry returned names the request.
             If Not myModePIDResponnse.DataSet Is Nothing Then

@@ -141,6 +141,7 @@ Partial Public Class WEPIDAD
                     End If
                 End If
             Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
+            myModePIDResponnse.CommResultSet = myCommResult
             If Not myModePIDResponnse.DataSet Is Nothing Then
                 ' Entries holding a negative response are given the requested mode and PID, so
                 ' callers and the log see which request was refused.
@@ -167,63 +168,61 @@ Partial Public Class WEPIDAD
         End SyncLock
     End Function
 
-    ''' <summary>
-    ''' This overload runs without lockObject, while it changes the same shared response and result
-    ''' fields as the locked methods.
-    ''' </summary>
     Public Function GetMultiplePIDs(mode As Byte, pids As System.Collections.Generic.IList(Of Byte)) As SGS.Testcom.IModePIDResponse Implements SGS.Testcom.IDAD.GetMultiplePIDs
-        WriteToDebug("Get Multiple PIDS:")
-        ' Only mode 1 is accepted for multiple PIDs. Any other mode returns InvalidDADCommand
-        ' without contacting the vehicle.
-        If mode = &H1 Then
-            myModePIDResponnse = New ModePIDResponse
-            myECUS = Nothing
-            If Not bVehicleConnected Then
-                'Setup preffered protocols and connect to vehicle
-                For Each strProtocol As String In myOBDProtocolAttemptOrder
-                    myCommResult = VehicleConnect(BARProtocolNameToNumber(strProtocol), False)
-                    If myCommResult = CommunicationResult.Success Then Exit For
-                Next
-
-                If myCommResult <> CommunicationResult.Success Then
-                    WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myCommResult.ToString())
-                    QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
-                                                                                      .Method = "GetMultiplePIDs",
-                                                                                      .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myCommResult},
-                                                                                      .LastError = GetLastError,
-                                                                                      .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-                    Return New ModePIDResponse With {.CommResultSet = myCommResult}
-                End If
-            End If
-            Dim lngTimeOutTime As Long = myStopwatch.ElapsedMilliseconds + intMaxWaitTime
-            Do
+        SyncLock lockObject
+            WriteToDebug("Get Multiple PIDS:")
+            ' Only mode 1 is accepted for multiple PIDs. Any other mode returns InvalidDADCommand
+            ' without contacting the vehicle.
+            If mode = &H1 Then
                 myModePIDResponnse = New ModePIDResponse
-                ' No ECU filter is applied for this overload. myECUS is reset to Nothing on every
-                ' attempt.
                 myECUS = Nothing
-                bPreviousModePidSuccess = False
-                bTempCRCChecksumError = False
-                RequestDADDiagnosticDataMultiPID(mode, pids.Cast(Of Byte).ToArray)
-                myModePIDResponnse.CommResultSet = myCommResult
-            Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
-            WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
-            QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
-                                                                              .Method = "GetMultiplePIDs",
-                                                                              .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponnse.CommResult,
-                                                                                                                                                .DataSet = CopyModePidResponseToLogData(mode, pids)},
-                                                                              .LastError = GetLastError,
-                                                                              .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-            Return myModePIDResponnse
-        Else
-            WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
-            WriteToDebug("Get Multiple PIDS: CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)
-            QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
-                                                                              .Method = "GetMultiplePIDs",
-                                                                              .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes},
-                                                                              .LastError = GetLastError,
-                                                                              .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-            Return New ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes}
-        End If
+                If Not bVehicleConnected Then
+                    'Setup preffered protocols and connect to vehicle
+                    For Each strProtocol As String In myOBDProtocolAttemptOrder
+                        myCommResult = VehicleConnect(BARProtocolNameToNumber(strProtocol), False)
+                        If myCommResult = CommunicationResult.Success Then Exit For
+                    Next
+
+                    If myCommResult <> CommunicationResult.Success Then
+                        WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myCommResult.ToString())
+                        QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
+                                                                                          .Method = "GetMultiplePIDs",
+                                                                                          .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myCommResult},
+                                                                                          .LastError = GetLastError,
+                                                                                          .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                        Return New ModePIDResponse With {.CommResultSet = myCommResult}
+                    End If
+                End If
+                Dim lngTimeOutTime As Long = myStopwatch.ElapsedMilliseconds + intMaxWaitTime
+                Do
+                    myModePIDResponnse = New ModePIDResponse
+                    ' No ECU filter is applied for this overload. myECUS is reset to Nothing on every
+                    ' attempt.
+                    myECUS = Nothing
+                    bPreviousModePidSuccess = False
+                    bTempCRCChecksumError = False
+                    RequestDADDiagnosticDataMultiPID(mode, pids.Cast(Of Byte).ToArray)
+                    myModePIDResponnse.CommResultSet = myCommResult
+                Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
+                WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
+                QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
+                                                                                  .Method = "GetMultiplePIDs",
+                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponnse.CommResult,
+                                                                                                                                                    .DataSet = CopyModePidResponseToLogData(mode, pids)},
+                                                                                  .LastError = GetLastError,
+                                                                                  .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                Return myModePIDResponnse
+            Else
+                WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
+                WriteToDebug("Get Multiple PIDS: CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)
+                QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
+                                                                                  .Method = "GetMultiplePIDs",
+                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes},
+                                                                                  .LastError = GetLastError,
+                                                                                  .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                Return New ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes}
+            End If
+        End SyncLock
     End Function
 
     Public Function GetMultiplePIDs(mode As Byte, pids As System.Collections.Generic.IList(Of Byte), ecus As System.Collections.Generic.IList(Of Byte())) As SGS.Testcom.IModePIDResponse Implements SGS.Testcom.IDAD.GetMultiplePIDs

@@ -313,6 +313,7 @@ Partial Public Class WEPIDAD
         RemoveHandler myELMComm.DeviceResponse, AddressOf ResetAllResponse
         WriteToDebug("Response: " & strResponse)
         myDADBooleanReponse.DataSet = True
+        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
     End Sub
 
     Private Sub VersionIDResponse(ByVal strResponse As String)
@@ -503,8 +504,8 @@ Partial Public Class WEPIDAD
 
             Case "3"
                 WriteToDebug("Response: ISO 9141-2 (5 baud init, 10.4 Kbaud)")
+                strProtocolName = "I914"
                 If bHeadersOn Then
-                    strProtocolName = "I914"
                     If bHeadersOn Then
                         myDecoderFactory = New clsDecodeISO9141()
                         CType(myDecoderFactory, clsDecodeISO9141).DetectionMethod = clsDecodeISO9141.enumDetectionMethod.CompleteMessagesOnly

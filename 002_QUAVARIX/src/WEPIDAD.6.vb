@@ -181,6 +181,7 @@ Partial Public Class WEPIDAD
                 Array.ConstrainedCopy(DataBytes, 3, DataByteTemp, 0, DataBytes.GetLength(0) - 3)
                 myECUData.DataSet = DataByteTemp
             ElseIf DataBytes(0) = NegativeResponseCode Then
+                myECUData.ModeSet = NegativeResponseCode
                 ReDim DataByteTemp(2)
                 DataByteTemp(0) = NegativeResponseCode
                 DataByteTemp(1) = DataBytes(1)
@@ -340,19 +341,19 @@ Partial Public Class WEPIDAD
             ' PIDs 20, 40, 60 and onward up to E0 are support bitmaps, each listing the next block
             ' of 32. A block is requested only when the previous bitmap lists it. Exit For stops
             ' the walk for all remaining ECUs, not just this one.
-            If myJ1979Response.dictSupportedPIDS.ContainsKey(32) Then
+            If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(32) Then
                 If GetModePID(1, 32).CommResult <> CommunicationResult.Success Then Exit For
-                If myJ1979Response.dictSupportedPIDS.ContainsKey(64) Then
+                If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(64) Then
                     If GetModePID(1, 64).CommResult <> CommunicationResult.Success Then Exit For
-                    If myJ1979Response.dictSupportedPIDS.ContainsKey(96) Then
+                    If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(96) Then
                         If GetModePID(1, 96).CommResult <> CommunicationResult.Success Then Exit For
-                        If myJ1979Response.dictSupportedPIDS.ContainsKey(128) Then
+                        If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(128) Then
                             If GetModePID(1, 128).CommResult <> CommunicationResult.Success Then Exit For
-                            If myJ1979Response.dictSupportedPIDS.ContainsKey(160) Then
+                            If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(160) Then
                                 If GetModePID(1, 160).CommResult <> CommunicationResult.Success Then Exit For
-                                If myJ1979Response.dictSupportedPIDS.ContainsKey(192) Then
+                                If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(192) Then
                                     If GetModePID(1, 192).CommResult <> CommunicationResult.Success Then Exit For
-                                    If myJ1979Response.dictSupportedPIDS.ContainsKey(224) Then
+                                    If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(224) Then
                                         If GetModePID(1, 224).CommResult <> CommunicationResult.Success Then Exit For
                                     End If
                                 End If
@@ -405,19 +406,19 @@ Partial Public Class WEPIDAD
         If GetModePID(1, &H0).CommResult <> CommunicationResult.Success Then Return False
         For Each kvpJ1979Entry As KeyValuePair(Of Byte(), clsJ1979) In dictJ1979Responses
             myJ1979Response = kvpJ1979Entry.Value
-            If myJ1979Response.dictSupportedPIDS.ContainsKey(32) Then
+            If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(32) Then
                 If GetModePID(1, 32).CommResult <> CommunicationResult.Success Then Exit For
-                If myJ1979Response.dictSupportedPIDS.ContainsKey(64) Then
+                If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(64) Then
                     If GetModePID(1, 64).CommResult <> CommunicationResult.Success Then Exit For
-                    If myJ1979Response.dictSupportedPIDS.ContainsKey(96) Then
+                    If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(96) Then
                         If GetModePID(1, 96).CommResult <> CommunicationResult.Success Then Exit For
-                        If myJ1979Response.dictSupportedPIDS.ContainsKey(128) Then
+                        If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(128) Then
                             If GetModePID(1, 128).CommResult <> CommunicationResult.Success Then Exit For
-                            If myJ1979Response.dictSupportedPIDS.ContainsKey(160) Then
+                            If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(160) Then
                                 If GetModePID(1, 160).CommResult <> CommunicationResult.Success Then Exit For
-                                If myJ1979Response.dictSupportedPIDS.ContainsKey(192) Then
+                                If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(192) Then
                                     If GetModePID(1, 192).CommResult <> CommunicationResult.Success Then Exit For
-                                    If myJ1979Response.dictSupportedPIDS.ContainsKey(224) Then
+                                    If kvpJ1979Entry.Value.dictSupportedPIDS.ContainsKey(224) Then
                                         If GetModePID(1, 224).CommResult <> CommunicationResult.Success Then Exit For
                                     End If
                                 End If

@@ -203,6 +203,8 @@ Partial Public Class WEPIDAD
         Catch ex As Exception
             WriteToDebug("VehicleConnect: Unhandled Exception!!")
             Return CommunicationResult.DADError
+        Finally
+            myELMComm.MaxWaitTime = intMaxWaitTime
         End Try
     End Function
 
@@ -391,6 +393,7 @@ Partial Public Class WEPIDAD
                     AddHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
                     myStatus = myELMComm.FlashFirmware()
                     If myStatus = False Then
+                        Return False
                     End If
                 Finally
                     RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
@@ -404,9 +407,13 @@ Partial Public Class WEPIDAD
                     If Not String.IsNullOrWhiteSpace(strFirmwareToSend(i)) Then 'there was a CRLF at the end line
                         Try
                             AddHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
+                            Dim intTries As Integer = 0
                             Do
+                                LastError = Nothing
                                 myELMComm.FlashFirmwareData(strFirmwareToSend(i))
-                            Loop While GetLastError = clsELMComm.enumErrorCodes.RETRY_FLASH 'this command can be repeated on no response...
+                                intTries += 1
+                            Loop While GetLastError = clsELMComm.enumErrorCodes.RETRY_FLASH And intTries < 5 'this command can be repeated on no response, up to five tries...
+                            If GetLastError = clsELMComm.enumErrorCodes.RETRY_FLASH Then Return False
                         Finally
                             RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
                         End Try
@@ -417,6 +424,8 @@ Partial Public Class WEPIDAD
 
                     End If
                 Next
+            Else
+                Return False
             End If
             Return True
         Catch ex As Exception
@@ -557,7 +566,7 @@ Partial Public Class WEPIDAD
                 Catch ex As Exception
                     HandleErrors(clsELMComm.enumErrorCodes.BAD_HEADER, "DADDiagnosticDataResponse: " & ex.Message)
                 End Try
-                intECU(0) += 1 'increment the ECU by 1
+                intECU = {CByte(intECU(0) + 1)} 'the next ECU, as a new key
             Next
         Else
 
@@ -590,9 +599,8 @@ Partial Public Class WEPIDAD
         'Takes an input in seconds.
         'Will sleep based upon input
         'uses application.doevents
-        Dim dblOriginalTimer As Double
-        dblOriginalTimer = DateAndTime.Timer() 'get Original Timer in seconds
-        Do Until DateAndTime.Timer() >= dblOriginalTimer + dblTimeInSeconds
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do Until watch.Elapsed.TotalSeconds >= dblTimeInSeconds
             Application.DoEvents()
         Loop
     End Sub

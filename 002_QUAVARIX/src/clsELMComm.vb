@@ -294,6 +294,9 @@ Class clsELMComm
         Select Case m_TypeofInterface
             Case enumInterface.Serial
                 Try
+                    If mySerial IsNot Nothing AndAlso mySerial.IsOpen Then
+                        mySerial.Close()
+                    End If
                     mySerial = New SerialPort
                     If bAsynchronous Then
                         ' CloseComPort removes this handler only if Asynchronous is still True at
@@ -474,8 +477,8 @@ Class clsELMComm
     End Sub
 
     ''' <summary>
-    ''' When no timer was ever created, only the stopwatch is reset. Once disposed, the timer is not
-    ''' restarted here; StartTimer creates a new one.
+    ''' When no timer was ever created, only the stopwatch is reset. A stopped timer is disposed and
+    ''' forgotten; StartTimer creates a new one.
     ''' </summary>
     Private Sub QuitTimer()
         myStopwatch.Reset()
@@ -483,16 +486,19 @@ Class clsELMComm
             RemoveHandler TimeOutTimer.Elapsed, AddressOf TimeOutEvent
             TimeOutTimer.Stop()
             TimeOutTimer.Dispose()
+            TimeOutTimer = Nothing
         End If
     End Sub
 
     ''' <summary>
     ''' Restarts the full interval from now, so the limit is on silence between chunks, not on the
-    ''' whole reply. Example: with 20000 ms, chunks arriving every 5 s never time out. It requires a
-    ''' timer already created by StartTimer. Reset leaves the stopwatch stopped at zero.
+    ''' whole reply. Example: with 20000 ms, chunks arriving every 5 s never time out. With no timer
+    ''' running (none started, or already stopped) none is restarted. Reset leaves the stopwatch
+    ''' stopped at zero.
     ''' </summary>
     Private Sub ResetTimer()
         myStopwatch.Reset()
+        If TimeOutTimer Is Nothing Then Exit Sub
         TimeOutTimer.Stop()
         TimeOutTimer.Start()
     End Sub
@@ -505,7 +511,9 @@ Class clsELMComm
     ''' does this.
     ''' </summary>
     Private Sub TimeOutEvent(ByVal source As Object, ByVal e As ElapsedEventArgs)
-        Me.CurrentMode = enumModes.timeout
+        SyncLock myStopwatch
+            Me.CurrentMode = enumModes.timeout
+        End SyncLock
         RaiseEvent DeviceTimeOut(intMaxWaitTime.ToString)
     End Sub
 
@@ -667,8 +675,11 @@ Class clsELMComm
                 'Get the data
                 If (myConnectionStatus <> enumConnectionStatus.disconnected) Then
                     ' Assigning the mode raises DeviceMode on every pass of this loop, not only
-                    ' when the mode changes.
-                    Me.CurrentMode = enumModes.receivingdata
+                    ' when the mode changes. A timeout set by the timer is kept, so the check
+                    ' above ends the loop on the next pass.
+                    SyncLock myStopwatch
+                        If Me.CurrentMode <> enumModes.timeout Then Me.CurrentMode = enumModes.receivingdata
+                    End SyncLock
                 End If
 
                 'According to the docs if using ReceivedBytesThreshold watch for data itself, uses less cpu
@@ -1184,7 +1195,6 @@ Class clsELMComm
                             Else
                                 mySerial.Write(strData & ControlChars.Cr)
                             End If
-                            mySerial.Write(strData & ControlChars.Cr)
                     End Select
 
                 Catch
@@ -1252,6 +1262,7 @@ Class clsELMComm
                     End Select
 
                 Catch ex As Exception
+                    QuitTimer()
                     Me.CurrentMode = enumModes.idle
                     RaiseEvent DeviceError(enumErrorCodes.SEND_ERROR, "Error sending data.")
                     SendData = False
@@ -1297,11 +1308,13 @@ Class clsELMComm
                 Case UCase(strResponse).Contains("BUS BUSY")
                     RaiseEvent DeviceError(enumErrorCodes.BUS_BUSY, "Bus Busy.")
                     bFatalError = True
+                Case UCase(strResponse).Contains("<DATA ERROR")
+                    RaiseEvent DeviceError(enumErrorCodes.DATA_ERROR, "Data Error.")
+                Case strResponse.Contains("Fast ECU Response Data Error")
+                    RaiseEvent DeviceError(enumErrorCodes.ECU_RESP_ERROR, "Fast ECU Response Data Error") 'This is not fatal  
                 Case UCase(strResponse).Contains("DATA ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.DATA_ERROR_FATAL, "Data Error.")
                     bFatalError = True
-                Case UCase(strResponse).Contains("<DATA ERROR")
-                    RaiseEvent DeviceError(enumErrorCodes.DATA_ERROR, "Data Error.")
                 Case UCase(strResponse).Contains("FB ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.FB_ERROR, "Feedback Error.")
                     bFatalError = True
@@ -1309,6 +1322,8 @@ Class clsELMComm
                 Case UCase(strResponse).Contains("LV RESET")
                     RaiseEvent DeviceError(enumErrorCodes.LV_RESET, "Low Voltage Error.")
                     bFatalError = True
+                Case strResponse.Contains("PID no Data, ISO KWP P2 Timeout")
+                    RaiseEvent DeviceError(enumErrorCodes.ISO_KWP_P2_TIMEOUT, "PID no Data, ISO KWP P2 Timeout") 'This is not fatal  
                 Case UCase(strResponse).Contains("NO DATA")
                     RaiseEvent DeviceError(enumErrorCodes.NO_DATA, "No Data.")
                     ' NO DATA is always reported; it makes the reply fatal only while IgnoreNoData
@@ -1333,92 +1348,61 @@ Class clsELMComm
                 ' case falls through to the later checks.
                 Case strResponse.Contains("Start_From_Hi")
                     RaiseEvent DeviceError(enumErrorCodes.START_FROM_HI, "Start From Hi") 'This is not fatal and occurs frequently when Diagbox is trying to connect 
-                    ' Non-fatal cases assign False rather than leaving the flag alone, so a later
-                    ' line in the same reply clears a fatal flag set by an earlier line. Example:
-                    ' "BUS BUSY" followed by "W1_ERROR" leaves FatalError False.
-                    bFatalError = False
+                    ' Non-fatal cases leave the flag alone, so a fatal line earlier in the same
+                    ' reply stays fatal. Example: "BUS BUSY" followed by "W1_ERROR" leaves
+                    ' FatalError True.
                     'Add for displaying the received pulse frames error in text box  
                 Case strResponse.Contains("PWM VPW EOF Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_VPW_EOF_ERROR, "PWM VPW EOF Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("PWM_SOF_Hi_Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_SOF_HI_ERROR, "PWM SOF Hi Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("VPW_SOF_Hi_Error")
                     RaiseEvent DeviceError(enumErrorCodes.VPW_SOF_HI_ERROR, "VPW SOF Hi Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("PWM_SOF_Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_SOF_ERROR, "PWM SOF Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("PWM Data Pulse Width Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_DATA_ERROR, "PWM Data Pulse Width Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("EOD_Hi_Level")
                     RaiseEvent DeviceError(enumErrorCodes.EOD_HI_LEVEL, "EOD Hi Level") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("VPW_Low_Data_error")
                     RaiseEvent DeviceError(enumErrorCodes.VPW_LOW_DATA_ERROR, "VPW Low Data error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("VPW_Hi_Data_error")
                     RaiseEvent DeviceError(enumErrorCodes.VPW_HI_DATA_ERROR, "VPW Hi Data error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("PWM Hi Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_HI_ERROR, "PWM Hi Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("PWM One Low Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_ONE_LOW_ERROR, "PWM One Low Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("PWM Zero Low Error")
                     RaiseEvent DeviceError(enumErrorCodes.PWM_ZERO_LOW_ERROR, "PWM Zero Low Error") 'This is not fatal  
-                    bFatalError = False
                 Case UCase(strResponse).Contains("W1_ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.W1_ERROR, "W1 Error") 'This is not fatal  
-                    bFatalError = False
                 Case UCase(strResponse).Contains("W2_ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.W2_ERROR, "W2 Error") 'This is not fatal  
-                    bFatalError = False
                 Case UCase(strResponse).Contains("W3_ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.W3_ERROR, "W3 Error") 'This is not fatal  
-                    bFatalError = False
                 Case UCase(strResponse).Contains("W4_ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.W4_ERROR, "W4 Error") 'This is not fatal  
-                    bFatalError = False
                 Case UCase(strResponse).Contains("P2_ERROR")
                     RaiseEvent DeviceError(enumErrorCodes.P2_ERROR, "P2 Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("Sync_Data_Error")
                     RaiseEvent DeviceError(enumErrorCodes.SYNC_DATA_ERROR, "Sync Data Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("KeyWord1_Error")
                     RaiseEvent DeviceError(enumErrorCodes.KEYWORD1_ERROR, "KeyWord1 Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("KeyWord2_Error")
                     RaiseEvent DeviceError(enumErrorCodes.KEYWORD2_ERROR, "KeyWord2 Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("Address_Error")
                     RaiseEvent DeviceError(enumErrorCodes.ADDRESS_ERROR, "Address Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("Start_Bit_Error")
                     RaiseEvent DeviceError(enumErrorCodes.START_BIT_ERROR, "Start Bit Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("Stop_Bit_Error")
                     RaiseEvent DeviceError(enumErrorCodes.STOP_BIT_ERROR, "Stop Bit Error") 'This is not fatal  
-                    bFatalError = False
                 Case strResponse.Contains("Fast ECU Response Time Out")
                     RaiseEvent DeviceError(enumErrorCodes.ECU_RESP_TIME_OUT, "Fast ECU Response Time Out") 'This is not fatal  
-                    bFatalError = False
-                Case strResponse.Contains("Fast ECU Response Data Error")
-                    RaiseEvent DeviceError(enumErrorCodes.ECU_RESP_ERROR, "Fast ECU Response Data Error") 'This is not fatal  
-                    bFatalError = False
-                Case strResponse.Contains("PID no Data, ISO KWP P2 Timeout")
-                    RaiseEvent DeviceError(enumErrorCodes.ISO_KWP_P2_TIMEOUT, "PID no Data, ISO KWP P2 Timeout") 'This is not fatal  
-                    bFatalError = False
                 Case UCase(strResponse).Contains("CLOSE PROTOCOL")
                     RaiseEvent DeviceError(enumErrorCodes.CLOSE_PROTOCOL, "Close Protocol")
                     ' Appended as well, so the close text reaches DeviceResponse in addition to
                     ' DeviceError.
                     strResponseBuffer += "  " & strResponse
-                    bFatalError = False
                 ' Catch-all for any remaining line that contains ERR in any case. It is reported
                 ' under UNABLE_TO_CONNECT and marked fatal.
                 Case UCase(strResponse).Contains(UCase("ERR")) 'changed from old PC Firmware "CAN ERROR" to "ERROR<n>"
@@ -1764,8 +1748,7 @@ Class clsELMComm
             'Protect typing to ELM device
             If Me.CurrentMode = enumModes.idle Then
                 RaiseEvent DeviceDebug("Cmd: Set Baud Rate to " & strTryBaudRate)
-                ' The mode stays idle, so SendData starts no timeout for this command.
-                Me.CurrentMode = enumModes.idle 'no response
+                Me.CurrentMode = enumModes.waitingforresponse
                 SetBaudRate = SendData("ATBRD " & CalcBaudRateDivisor(strTryBaudRate), False)
             Else
                 SetBaudRate = False
