@@ -35,6 +35,28 @@ Public Class DecoderTests
         Assert.Equal(Bytes("49 02 01 31 44 34 47 50 32 35 52 35 35 42 31 32 33 34 35 36"), m.DataByte)
     End Sub
 
+    ' A later reply from the same ECU is a new message; the joined one keeps its 20 bytes.
+    <Fact>
+    Public Sub ISO15765NextReplyLeavesJoinedMessage()
+        Dim messages = Decoded(New clsDecodeISO15765(),
+            "7E9 10 14 49 02 01 31 44 34",
+            "7E9 21 47 50 32 35 52 35 35",
+            "7E9 22 42 31 32 33 34 35 36",
+            "7E9 06 41 00 BE 3E B8 11")
+        Assert.Equal(2, messages.Count)
+        Assert.Equal(Bytes("49 02 01 31 44 34 47 50 32 35 52 35 35 42 31 32 33 34 35 36"), messages(0).DataByte)
+        Assert.Equal(Bytes("41 00 BE 3E B8 11"), messages(1).DataByte)
+    End Sub
+
+    ' A consecutive frame with no first frame before it fails and leaves the earlier message as it was.
+    <Fact>
+    Public Sub ISO15765ConsecutiveFrameWithoutFirstFrameFails()
+        Dim decoder As New clsDecodeISO15765()
+        Dim m = Assert.Single(Decoded(decoder, "7E8 06 41 00 BE 3E B8 11"))
+        Assert.False(decoder.Decode("7E8 21 01 02 03 04 05 06 07"))
+        Assert.Equal(Bytes("41 00 BE 3E B8 11"), m.DataByte)
+    End Sub
+
     <Fact>
     Public Sub ISO15765ConsecutiveFrameOutOfSequenceFails()
         Dim decoder As New clsDecodeISO15765()
@@ -48,6 +70,17 @@ Public Class DecoderTests
     <Fact>
     Public Sub ISO14230Reply()
         Dim m = Assert.Single(Decoded(New clsDecodeISO14230(), "86 F1 11 41 00 BE 3E B8 11 8E"))
+        Assert.Equal(Bytes("11"), m.SourceAddress)
+        Assert.Equal(Bytes("41 00 BE 3E B8 11"), m.DataByte)
+        Assert.True(m.ChecksumValid)
+        ' A stray byte (3E, no address mode) before the format byte is not summed.
+        Assert.True(Assert.Single(Decoded(New clsDecodeISO14230(), "3E 86 F1 11 41 00 BE 3E B8 11 8E")).ChecksumValid)
+    End Sub
+
+    ' Format byte 80: the length (06) comes in its own byte after target F1 and source 11.
+    <Fact>
+    Public Sub ISO14230LengthByte()
+        Dim m = Assert.Single(Decoded(New clsDecodeISO14230(), "80 F1 11 06 41 00 BE 3E B8 11 8E"))
         Assert.Equal(Bytes("11"), m.SourceAddress)
         Assert.Equal(Bytes("41 00 BE 3E B8 11"), m.DataByte)
         Assert.True(m.ChecksumValid)
@@ -68,6 +101,20 @@ Public Class DecoderTests
         Assert.True(m.ChecksumValid)
     End Sub
 
+    ' Two replies on one line, and a reply after a stray byte (3E).
+    <Fact>
+    Public Sub ISO9141TwoMessagesAndLeadingByte()
+        Dim messages = Decoded(New clsDecodeISO9141(),
+            "48 6B 10 41 00 BE 3E B8 11 C9 48 6B 18 41 00 80 00 00 01 8D",
+            "3E 48 6B 10 41 00 BE 3E B8 11 C9")
+        Assert.Equal(3, messages.Count)
+        Assert.Equal(Bytes("41 00 BE 3E B8 11"), messages(0).DataByte)
+        Assert.Equal(Bytes("18"), messages(1).SourceAddress)
+        Assert.Equal(Bytes("41 00 80 00 00 01"), messages(1).DataByte)
+        Assert.Equal(Bytes("41 00 BE 3E B8 11"), messages(2).DataByte)
+        Assert.True(messages.All(Function(m) m.ChecksumValid))
+    End Sub
+
     <Fact>
     Public Sub ISO9141BadChecksumIsFlagged()
         Dim m = Assert.Single(Decoded(New clsDecodeISO9141(), "48 6B 10 41 00 BE 3E B8 11 C8"))
@@ -82,6 +129,14 @@ Public Class DecoderTests
         Assert.Equal(Bytes("10"), m.SourceAddress)
         Assert.Equal(Bytes("41 00 BE 3E B8 11"), m.DataByte)
         Assert.True(m.ChecksumValid)
+        ' Priority is header bits 7-5: 48 = 010 01000 gives 2.
+        Assert.Equal(2UI, CType(m, clsSAEJ1850Message).Priority)
+    End Sub
+
+    <Fact>
+    Public Sub SAEJ1850HeaderFormsDiffer()
+        Assert.NotEqual(clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderOneByteForm,
+                        clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderThreeByteForm)
     End Sub
 
     ' A plain byte sum (C9) is not the J1850 CRC.

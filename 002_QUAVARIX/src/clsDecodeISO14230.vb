@@ -190,10 +190,11 @@ Friend Class clsDecodeISO14230
                                         im.AddressMode = CType(TestForFormatByte(byteBuffer), clsISO14230Message.enumAddressMode)
 
                                         ' A byte whose top two bits are 00 cannot start a message.
-                                        ' It is skipped, and the search for a format byte goes on
-                                        ' with the next token.
+                                        ' It is skipped and taken out of the running sum, and the
+                                        ' search for a format byte goes on with the next token.
                                         If im.AddressMode = clsISO14230Message.enumAddressMode.NoAddressInformation Then
                                             'Throw away bad data until we discover a message format byte that is not 0
+                                            ResetChecksum()
                                         Else
                                             im.Format = byteBuffer
                                                 bFormatByteFlag = True
@@ -201,8 +202,8 @@ Friend Class clsDecodeISO14230
                                                 ' its text can be rebuilt once the checksum arrives.
                                                 lngHeaderFormatByte = lngCounter
                                                 ' When the low six bits are zero, the length comes
-                                                ' in a separate length byte after the format byte,
-                                                ' and the target address follows that byte.
+                                                ' in a separate length byte after the source address,
+                                                ' and the service ID follows that byte.
                                                 If TestForLenthInFormatByte(byteBuffer) = True Then
                                                     im.DataByteLength = GetLenthFromFormatByte(byteBuffer)
                                                     ' Sized to exactly DataByteLength elements. Element
@@ -213,9 +214,9 @@ Friend Class clsDecodeISO14230
                                         End If
                                     Else
                                     'We have already found the format byte
-                                    'Current position of byteBuffer is where we should look for a length Byte
+                                    'After the source address, byteBuffer is where we should look for a length Byte
                                     ' only if bDataByteFlag has not been set to true indicating a message length < 64 bytes
-                                        If bDataByteFlag = False Then
+                                        If bDataByteFlag = False And bSourceAddressFlag = True Then
                                             If bLengthByteFlag = False Then
                                             'Next byte will be the length byte - so test for the length byte
                                                 If TestForLenthInLengthByte(byteBuffer) = True Then
@@ -223,10 +224,12 @@ Friend Class clsDecodeISO14230
                                                     ' The value of the length byte, 1 to 255, becomes
                                                     ' the data length, which can exceed the 63 allowed
                                                     ' in the format byte.
-                                                    ReDim byteData(0 To im.DataByteLength)
+                                                    ReDim byteData(0 To im.DataByteLength - 1)
                                                     bLengthByteFlag = True
                                                 Else
                                                     bFormatByteFlag = False
+                                                    bTargetAddressFlag = False
+                                                    bSourceAddressFlag = False
                                                     ResetChecksum()
                                                     ' The byte that failed the length test is visited
                                                     ' again: the counter steps back one, and Continue
@@ -238,7 +241,7 @@ Friend Class clsDecodeISO14230
                                                 End If
                                                 ' A length byte that was accepted is consumed here.
                                                 ' It must not fall through, or it would also be
-                                                ' taken as the target address.
+                                                ' taken as the service ID.
                                                 Continue For
                                             End If
                                         End If
@@ -247,7 +250,7 @@ Friend Class clsDecodeISO14230
                                         '-is part of the target address
                                         'Check for the target address
                                         If bTargetAddressFlag = False Then
-                                                ' The first byte after the header bytes is taken as
+                                                ' The first byte after the format byte is taken as
                                                 ' the target address without any range check. Any
                                                 ' value 0 to 255 gets a description.
                                                 im.TargetAddress = byteBuffer

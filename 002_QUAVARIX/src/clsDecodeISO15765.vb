@@ -14,7 +14,7 @@ Friend Class clsDecodeISO15765
     Private AddressingFormat As clsISO15765Message.enumAddressingFormat
     ''' <summary>
     ''' Survives between calls. After a call it holds the last frame, which the next call files
-    ''' into the dictionary if it was a first or consecutive frame.
+    ''' into the dictionary if it was a first or consecutive frame of an unfinished message.
     ''' </summary>
     Private myMessage As clsISO15765Message
     ''' <summary>
@@ -24,7 +24,8 @@ Friend Class clsDecodeISO15765
     Private dictISO15765Messages As New Dictionary(Of Byte(), clsISO15765Message)(New BAEqualityComparer)
     ''' <summary>
     ''' For a multi-frame message this is the same array as myMessage.DataByte, so bytes written
-    ''' by later consecutive frames appear in the stored message.
+    ''' by later consecutive frames appear in the stored message. Cleared for every new frame, so
+    ''' a consecutive frame with no first frame stored finds no buffer and the call returns False.
     ''' </summary>
     Private byteDataBytes() As Byte
     Public Event MessageDecoded As IOBDDecoderFactory.MessageDecodedEventHandler Implements IOBDDecoderFactory.MessageDecoded
@@ -96,13 +97,14 @@ Friend Class clsDecodeISO15765
                         ' consecutive frame from the previous line is filed under its source
                         ' address, so the next frame from that source can continue it.
                         If myMessage.PCIType = clsISO15765Message.enumProtocolControlInformation.FirstFrame _
-                            Or myMessage.PCIType = clsISO15765Message.enumProtocolControlInformation.ConsecutiveFrame Then
+                            Or (myMessage.PCIType = clsISO15765Message.enumProtocolControlInformation.ConsecutiveFrame And myMessage.ushortSMByteCount < myMessage.FirstFrameDataLength) Then
                             'We are getting rid of the temp ECU messages in process
                             dictISO15765Messages.Item(myMessage.SourceAddress) = myMessage
                         End If
                     End If
                     'We do the following to reset/reinit the class public varibles
                     myMessage = New clsISO15765Message(AddressingFormat) 'I.ReInstantiate the ISO15765Message Class so the Public Variables are initialized
+                    byteDataBytes = Nothing
                     ' The &H prefix makes CUInt read the token as hex. A non-hex token or one
                     ' above 32 bits throws, and the call returns False.
                     myMessage.CANIdentifier = CUInt(String.Concat("&H", strSplitMessages(i))) 'I.Create a new instance of the ISO15765Message for each message decoded
@@ -267,11 +269,12 @@ Friend Class clsDecodeISO15765
                     ' If a partial message from this source is stored, the stored object
                     ' replaces the one just built, so its CANIdentifier and address fields are
                     ' the ones kept. byteDataBytes is then pointed back at its buffer. The
-                    ' entry is never removed here, so every later frame from the same source
-                    ' keeps reusing that same object.
+                    ' entry is removed here, and the next line files the object again only
+                    ' while its message is unfinished, so a raised message is never reused.
                     If Not myMessage.SourceAddress Is Nothing Then
                         If dictISO15765Messages.ContainsKey(myMessage.SourceAddress) Then
                             myMessage = dictISO15765Messages.Item(myMessage.SourceAddress)
+                            dictISO15765Messages.Remove(myMessage.SourceAddress)
                             If Not myMessage.DataByte Is Nothing Then
                                 byteDataBytes = myMessage.DataByte
                             End If

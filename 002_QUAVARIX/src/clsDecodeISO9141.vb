@@ -107,13 +107,18 @@ Friend Class clsDecodeISO9141
 
                         If bHeaderFound = False Then
                             ' A fresh message object is made for every byte until a header is
-                            ' seen, so bytes before the header are dropped from the message.
+                            ' seen, so bytes before the header are dropped from the message and
+                            ' from the running sum.
                             objISO15765Message = New clsISO9141Message
 
                             ' This should be 0x48
                             If bytValue = &H48 Or bytValue = &H68 Then
                                 objISO15765Message.HeaderType = bytValue
                                 bHeaderFound = True
+                                ' CompleteMessage is built from the header through the checksum.
+                                lngStartCounter = lngCounter
+                            Else
+                                Call ResetChecksum()
                             End If
                         Else
                             ' Target Address
@@ -131,13 +136,7 @@ Friend Class clsDecodeISO9141
                                     bytSourceAddress(0) = bytValue
                                     objISO15765Message.SourceAddress = bytSourceAddress
                                     objISO15765Message.SourceAddressDescription = DecodeAddress(bytValue)
-                                    ' lngStartCounter is taken at the source address, so
-                                    ' CompleteMessage is built from the source address through the
-                                    ' checksum and leaves out the header and target bytes.
                                     bSourceAddressFound = True
-                                    ' We need a pointer here to point to the start of the start of input array to keep
-                                    ' track of the message data so we can we can decode the complete message
-                                    lngStartCounter = lngCounter
                                 Else
                                     ' Get the DataBytes
                                     If bCheckSumByteFound = False Then
@@ -155,12 +154,13 @@ Friend Class clsDecodeISO9141
                                         ' turns into a False return.
                                         bytData(lngHexCounter) = bytValue
 
-                                        ' The last data byte is found by its position in the whole
-                                        ' line, not by a length byte. For "48 6B 10 41 00 04" the
-                                        ' upper bound is 5, so data index 1 (00) gives 1 + 3 = 4 =
-                                        ' 5 - 1 and ends the data. This lines up only when the
-                                        ' message starts at token 0 and every token is a hex byte.
-                                        If lngHexCounter + HEADER_BYTES = astrRawMessage.GetUpperBound(0) - 1 Then
+                                        ' There is no length byte. The data ends at the token before
+                                        ' the line's last, or where the next token is this message's
+                                        ' checksum and the one after it repeats its header. For
+                                        ' "48 6B 10 41 00 04 48 6B 18 ..." 00 ends the data, since 04
+                                        ' is the sum so far and 48 follows it.
+                                        If lngCounter = astrRawMessage.GetUpperBound(0) - 1 OrElse
+                                            (lngCounter + 2 <= astrRawMessage.GetUpperBound(0) AndAlso UCase(astrRawMessage(lngCounter + 1)) = bytChecksum.ToString("X2") AndAlso astrRawMessage(lngCounter + 2) = astrRawMessage(lngStartCounter)) Then
                                             ' Shrinks the array to the bytes actually read, so
                                             ' DataByte.Length equals the data byte count.
                                             ReDim Preserve bytData(lngHexCounter)
@@ -217,6 +217,7 @@ Friend Class clsDecodeISO9141
                                             bytChecksum = 0
                                             bFirstDataBytefound = False
                                             lngHexCounter = 0
+                                            ReDim bytData(6)
                                             Call ResetChecksum()
                                         End If
                                     End If

@@ -95,9 +95,9 @@ Friend Class clsDecodeSAEJ1850
             Dim byteDataBytes() As Byte
             ReDim byteDataBytes(0)
 
-            ' Tokens that are not exactly two hex digits are skipped but still count as positions
-            ' in the end test, so stray words or doubled spaces move where the data is thought to
-            ' end.
+            ' Tokens that are not exactly two hex digits are skipped, but after a message's start
+            ' they still count as positions in the end test, so stray words or doubled spaces there
+            ' move where the data is thought to end.
             For intLoop = strDataArray.GetLowerBound(0) To strDataArray.GetUpperBound(0)
                 If Len(strDataArray(intLoop)) = 2 Then
                     If IsNumeric("&H" & strDataArray(intLoop)) Then
@@ -114,6 +114,7 @@ Friend Class clsDecodeSAEJ1850
                             ' previous message are not carried over.
                             objDecodedJ1850Message = New clsSAEJ1850Message
                             bStartFound = True
+                            intMessageStartLoop = intLoop
                             If bJ1850MessageHeaderFormatFound = False Then
                                 objDecodedJ1850Message.J1850HeaderFormat = Me.TestForHeaderFormat(bb)
                                 bJ1850MessageHeaderFormatFound = True
@@ -125,8 +126,8 @@ Friend Class clsDecodeSAEJ1850
 
                                     If bPriorityFound = False Then
                                         ' Example: header &H68 And &HE0 gives &H60, and shifting
-                                        ' right by 4 gives 6.
-                                        objDecodedJ1850Message.Priority = (CByte(bb And constPriorityMask)) >> 4
+                                        ' right by 5 gives 3.
+                                        objDecodedJ1850Message.Priority = (CByte(bb And constPriorityMask)) >> 5
                                         bPriorityFound = True
                                     End If
                                     If bInFrameResponseKBitFound = False Then objDecodedJ1850Message.InFrameResponse = Me.TestInFrameResponse(bb)
@@ -161,7 +162,6 @@ Friend Class clsDecodeSAEJ1850
                                                 objDecodedJ1850Message.SourceAddress = New Byte() {bb}
                                                 objDecodedJ1850Message.ConolidatedHeaderThreeByteMessageIdentifer = bb
                                                 bSourceAddressFound = True
-                                                intMessageStartLoop = intLoop
                                                 Continue For
                                             ElseIf bEndFound = False Then
 
@@ -181,14 +181,15 @@ Friend Class clsDecodeSAEJ1850
                                                 byteData(intMessageByteCount) = bb
 
                                                 ' The end is found by token position, not by the
-                                                ' count of accepted bytes. With header, target and
-                                                ' source at tokens 0 to 2, data byte k sits at token
-                                                ' 3 + k, and the last data byte is the one at the
-                                                ' second-to-last token, leaving the final token as
-                                                ' checksum. For "68 6A F1 01 00 17" (upper bound 5),
-                                                ' data byte 00 has k = 1 and 1 + 3 = 5 - 1, so 17
+                                                ' count of accepted bytes: the last data byte is the
+                                                ' one at the second-to-last token, leaving the final
+                                                ' token as checksum, or the one whose next token is
+                                                ' the CRC so far and is followed by this message's
+                                                ' header again. For "68 6A F1 01 00 17" (upper bound
+                                                ' 5), data byte 00 is at token 4 = 5 - 1, so 17
                                                 ' becomes the checksum.
-                                                If intMessageByteCount + uintHeaderBytes = strDataArray.GetUpperBound(0) - 1 Then
+                                                If intLoop = strDataArray.GetUpperBound(0) - 1 OrElse
+                                                    (intLoop + 2 <= strDataArray.GetUpperBound(0) AndAlso UCase(strDataArray(intLoop + 1)) = Crc_sae(byteDataBytes, byteDataBytes.Length - 1).ToString("X2") AndAlso strDataArray(intLoop + 2) = strDataArray(intMessageStartLoop)) Then
                                                     ReDim Preserve byteData(intMessageByteCount)
                                                     objDecodedJ1850Message.DataByte = byteData
                                                     bEndFound = True
@@ -207,9 +208,8 @@ Friend Class clsDecodeSAEJ1850
 
                                                     Dim intLoopData As Integer
 
-                                                    ' The text copy starts at the source address token,
-                                                    ' so the header and target bytes are not part of
-                                                    ' CompleteMessage; each byte is followed by a space.
+                                                    ' The text copy starts at the header token; each
+                                                    ' byte is followed by a space, trimmed after.
                                                     For intLoopData = intMessageStartLoop To intLoop
                                                         If Len(strDataArray(intLoopData)) = 2 Then
                                                             If IsNumeric("&H" & strDataArray(intLoopData)) Then
@@ -219,7 +219,7 @@ Friend Class clsDecodeSAEJ1850
                                                         End If
 
                                                     Next
-                                                    Trim(objDecodedJ1850Message.CompleteMessage)
+                                                    objDecodedJ1850Message.CompleteMessage = Trim(objDecodedJ1850Message.CompleteMessage)
 
 
                                                     RaiseEvent MessageDecoded(objDecodedJ1850Message)
@@ -237,7 +237,7 @@ Friend Class clsDecodeSAEJ1850
                                                         End If
 
                                                     Next
-                                                    Trim(objDecodedJ1850Message.CompleteMessage)
+                                                    objDecodedJ1850Message.CompleteMessage = Trim(objDecodedJ1850Message.CompleteMessage)
                                                     RaiseEvent MessageDecoded(objDecodedJ1850Message)
                                                 End If
                                                 ' Clears per-message state so a further message on
@@ -250,6 +250,7 @@ Friend Class clsDecodeSAEJ1850
                                                 byteBuffer = Nothing
                                                 intMessageByteCount = 0
                                                 ReDim byteDataBytes(0)
+                                                ReDim byteData(6)
                                             End If
                                     End Select
 
@@ -261,6 +262,7 @@ Friend Class clsDecodeSAEJ1850
                             ' handled above, so the next byte is read as a new header.
                             bStartFound = False
                             bJ1850MessageHeaderFormatFound = False
+                            bPriorityFound = False
                             bInFrameResponseKBitFound = False
                             bAddressingModeYBitFound = False
                             bMessageTypeSelectFound = False

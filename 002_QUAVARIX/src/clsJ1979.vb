@@ -312,17 +312,17 @@ Public Class clsJ1979
                             Try
                                 ' Count converts to Boolean here, so any matching row is true. If
                                 ' the PID has no row or a non-numeric DataByteCount, the rest of
-                                ' the buffer is treated as a single PID.
+                                ' the buffer from this entry's PID on is treated as a single PID.
                                 If pid_lookup_row.Count() Then
                                     If Not Integer.TryParse(pid_lookup_row(0)("DataByteCount"), byte_count_length) Then
                                         i = Me.res_service_specific_data_byte.GetUpperBound(0)
-                                        byte_count_length = Me.res_service_specific_data_byte.GetLength(0) - 2
+                                        byte_count_length = Me.res_service_specific_data_byte.GetLength(0) - 1 - byte_count_index
                                     Else
                                         i = (byte_count_index + byte_count_length)
                                     End If
                                 Else
                                     i = Me.res_service_specific_data_byte.GetUpperBound(0)
-                                    byte_count_length = Me.res_service_specific_data_byte.GetLength(0) - 2
+                                    byte_count_length = Me.res_service_specific_data_byte.GetLength(0) - 1 - byte_count_index
                                 End If
                             Catch ex As Exception
                             End Try
@@ -587,7 +587,7 @@ Public Class clsJ1979
         For Each byte_val As Byte In PID
             Me.req_service_specific_data_byte(i) = byte_val
             PIDToRequest &= byte_val.ToString("X2")
-            i = 1
+            i += 1
         Next
 
 
@@ -728,7 +728,8 @@ Public Class clsJ1979
     ''' 1, and bits are read most significant first across four data bytes, one PID per bit.
     ''' Example: slice 41 00 BE … gives base 01; BE = 10111110 marks 01, 03, 04, 05, 06 and 07. Each
     ''' supported PID replaces its dictionary entry, and Description stays Nothing when DADData has
-    ''' no row.
+    ''' no row. In modes 01 and 02 the count wraps from FF to 00, so the range E0 ends without
+    ''' an overflow.
     ''' </summary>
     Protected Function SupportedPIDS() As Boolean
         Dim PID_Base As Byte
@@ -757,7 +758,7 @@ Public Class clsJ1979
                                 End If
                                 RaiseEvent SupportedPIDSResponse(Me.ECU, PID_Base, dictSupportedPIDS(PID_Base))
                             End If
-                            PID_Base += 1
+                            PID_Base = (PID_Base + 1) And &HFF
                         Next
                     Next
                 Case enumSIDPR.Request_Powertrain_Freeze_Frame_Data_Response_Response
@@ -778,7 +779,7 @@ Public Class clsJ1979
                                 End If
                                 RaiseEvent SupportedPIDSResponse(Me.ECU, PID_Base, dictSupportedFFPIDS(PID_Base))
                             End If
-                            PID_Base += 1
+                            PID_Base = (PID_Base + 1) And &HFF
                         Next
                     Next
                 Case enumSIDPR.Request_Oxygen_Sensor_Monitoring_Test_Results_Response
@@ -1567,15 +1568,15 @@ Public Class clsJ1979
         End Try
     End Function
     ''' <summary>
-    ''' This reads the full response buffer at indexes 2 and 3, which matches the slice only when
-    ''' PID 02 is the first entry. The code is raised through EmissionsRelatedDTCResponse and is not
+    ''' This reads the current PID's slice at indexes 2 and 3, so PID 02 may be at any place in a
+    ''' multi-PID response. The code is raised through EmissionsRelatedDTCResponse and is not
     ''' stored in any dictionary.
     ''' </summary>
     Protected Function DTCThatCausedFreezeFrame() As Boolean
         Dim dictString As String
         Try
             dictString = ""
-            Select Case (Me.res_service_specific_data_byte(enumDataByte.DataByte3) And &HC0) >> 4
+            Select Case (Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte3) And &HC0) >> 4
                 Case 0
                     dictString = "P"
                 Case 4
@@ -1585,10 +1586,10 @@ Public Class clsJ1979
                 Case 12
                     dictString = "U"
             End Select
-            dictString = dictString & Hex((Me.res_service_specific_data_byte(enumDataByte.DataByte3) And &H30) >> 4)
-            dictString = dictString & Hex(Me.res_service_specific_data_byte(enumDataByte.DataByte3) And &HF)
-            dictString = dictString & Hex((Me.res_service_specific_data_byte(enumDataByte.DataByte4) And &HF0) >> 4)
-            dictString = dictString & Hex(Me.res_service_specific_data_byte(enumDataByte.DataByte4) And &HF)
+            dictString = dictString & Hex((Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte3) And &H30) >> 4)
+            dictString = dictString & Hex(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte3) And &HF)
+            dictString = dictString & Hex((Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And &HF0) >> 4)
+            dictString = dictString & Hex(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And &HF)
             If dictString <> "P0000" Then
                 RaiseEvent EmissionsRelatedDTCResponse(Me.ECU, dictString)
             End If

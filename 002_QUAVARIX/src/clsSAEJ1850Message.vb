@@ -11,7 +11,7 @@ Class clsSAEJ1850Message
     Enum enumJ1850HeaderFormat
         SingleByteHeader
         ConolidatedHeaderOneByteForm
-        ConolidatedHeaderThreeByteForm = &H1 'MSG ID = 106
+        ConolidatedHeaderThreeByteForm 'MSG ID = 106
     End Enum
     'Message Principals
     Enum enumAddressingMode
