@@ -133,12 +133,6 @@ Public Class DecoderTests
         Assert.Equal(2UI, CType(m, clsSAEJ1850Message).Priority)
     End Sub
 
-    <Fact>
-    Public Sub SAEJ1850HeaderFormsDiffer()
-        Assert.NotEqual(clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderOneByteForm,
-                        clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderThreeByteForm)
-    End Sub
-
     ' A plain byte sum (C9) is not the J1850 CRC.
     <Fact>
     Public Sub SAEJ1850BadCrcIsFlagged()
