@@ -24,26 +24,16 @@ Public Class DecoderTests
     End Sub
 
     ' First frame of 0x14 = 20 bytes, then consecutive frames 21 and 22: one message with all 20.
-    <Fact>
-    Public Sub ISO15765MultiFrameIsJoined()
-        Dim decoder As New clsDecodeISO15765()
-        Dim m = Assert.Single(Decoded(decoder,
-            "7E9 10 14 49 02 01 31 44 34",
-            "7E9 21 47 50 32 35 52 35 35",
-            "7E9 22 42 31 32 33 34 35 36"))
-        Assert.Equal(Bytes("07 E9"), m.SourceAddress)
-        Assert.Equal(Bytes("49 02 01 31 44 34 47 50 32 35 52 35 35 42 31 32 33 34 35 36"), m.DataByte)
-    End Sub
-
     ' A later reply from the same ECU is a new message; the joined one keeps its 20 bytes.
     <Fact>
-    Public Sub ISO15765NextReplyLeavesJoinedMessage()
+    Public Sub ISO15765MultiFrameIsJoined()
         Dim messages = Decoded(New clsDecodeISO15765(),
             "7E9 10 14 49 02 01 31 44 34",
             "7E9 21 47 50 32 35 52 35 35",
             "7E9 22 42 31 32 33 34 35 36",
             "7E9 06 41 00 BE 3E B8 11")
         Assert.Equal(2, messages.Count)
+        Assert.Equal(Bytes("07 E9"), messages(0).SourceAddress)
         Assert.Equal(Bytes("49 02 01 31 44 34 47 50 32 35 52 35 35 42 31 32 33 34 35 36"), messages(0).DataByte)
         Assert.Equal(Bytes("41 00 BE 3E B8 11"), messages(1).DataByte)
     End Sub
@@ -75,12 +65,8 @@ Public Class DecoderTests
         Assert.True(m.ChecksumValid)
         ' A stray byte (3E, no address mode) before the format byte is not summed.
         Assert.True(Assert.Single(Decoded(New clsDecodeISO14230(), "3E 86 F1 11 41 00 BE 3E B8 11 8E")).ChecksumValid)
-    End Sub
-
-    ' Format byte 80: the length (06) comes in its own byte after target F1 and source 11.
-    <Fact>
-    Public Sub ISO14230LengthByte()
-        Dim m = Assert.Single(Decoded(New clsDecodeISO14230(), "80 F1 11 06 41 00 BE 3E B8 11 8E"))
+        ' Format byte 80: the length (06) comes in its own byte after target F1 and source 11.
+        m = Assert.Single(Decoded(New clsDecodeISO14230(), "80 F1 11 06 41 00 BE 3E B8 11 8E"))
         Assert.Equal(Bytes("11"), m.SourceAddress)
         Assert.Equal(Bytes("41 00 BE 3E B8 11"), m.DataByte)
         Assert.True(m.ChecksumValid)

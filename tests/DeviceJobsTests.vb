@@ -184,25 +184,18 @@ Public Class DeviceJobsTests
         Assert.Contains(response.Data, Function(d) d.Address.SequenceEqual(Transmission) AndAlso d.PID = &HD)
     End Sub
 
-    ' The engine's PIDs 21 to 42 are found by following the support ranges 20 and 40.
+    ' The engine's PIDs 21 to 42 are found by following the support ranges 20 and 40. The
+    ' transmission answers range 20 too, after the engine: the engine's own range 20 still decides
+    ' that its range 40 is read.
     <Fact>
     Public Sub GetPIDS()
-        Connect()
-        Assert.True(dad.GetPIDS())
-        Assert.True(Ecu(Engine).dictSupportedPIDS.ContainsKey(&H42))
-        Assert.False(Ecu(Transmission).dictSupportedPIDS.ContainsKey(&HC))
-    End Sub
-
-    ' The transmission answers range 20 too, after the engine: the engine's own range 20 still
-    ' decides that its range 40 is read.
-    <Fact>
-    Public Sub GetPIDSFollowsEachECUsOwnRanges()
         OnVehicle(File.ReadAllText(strVehicleFile).Replace("pid 0D     00" & vbLf & "pending", "pid 0D     00" & vbLf & "pid 21     00 05" & vbLf & "pending"),
             Sub()
                 Connect()
                 Assert.True(dad.GetPIDS())
-                Assert.True(Ecu(Transmission).dictSupportedPIDS.ContainsKey(&H21))
                 Assert.True(Ecu(Engine).dictSupportedPIDS.ContainsKey(&H42))
+                Assert.True(Ecu(Transmission).dictSupportedPIDS.ContainsKey(&H21))
+                Assert.False(Ecu(Transmission).dictSupportedPIDS.ContainsKey(&HC))
             End Sub)
     End Sub
 
