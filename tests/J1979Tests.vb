@@ -86,14 +86,14 @@ Public Class J1979Tests
     Public Sub CVNKeepsLeadingZeros()
         Dim cvns As New List(Of String)
         Dim j = NewJ1979(False, "49 05 01")
-        AddHandler j.InfoTypeReponse, Sub(ecu As Byte(), it As Byte, d As String, v As String) If it = 6 Then cvns.Add(v)
+        AddHandler j.InfoTypeResponse, Sub(ecu As Byte(), it As Byte, d As String, v As String) If it = 6 Then cvns.Add(v)
         Assert.True(j.DecodeJ1979Data())
         j.res_service_specific_data_byte = {&H49, &H6, &H1, &HF, &H1E, &H2D, &H3C}
         j.DataByteCount = 7
         Assert.True(j.DecodeJ1979Data())
         Dim c = NewJ1979(True, "49 06 01 01 02 03 04")
         c.dictSupportedInfoTypes(6) = New clsJ1979.clsInfoType
-        AddHandler c.InfoTypeReponse, Sub(ecu As Byte(), it As Byte, d As String, v As String) cvns.Add(v)
+        AddHandler c.InfoTypeResponse, Sub(ecu As Byte(), it As Byte, d As String, v As String) cvns.Add(v)
         Assert.True(c.DecodeJ1979Data())
         Assert.Equal({"0F1E2D3C ", "01020304"}, cvns)
     End Sub

@@ -29,7 +29,7 @@ Public Class frmQuicktest
 	Private strCatalystMonitoringReady As String
 	Private strHeatedCatalystMonitoringReady As String
 	Private strEvaporativeSystemMonitoringReady As String
-	Private strSecondayAirSystemMonitoringReady As String
+	Private strSecondaryAirSystemMonitoringReady As String
 	Private strOxygenSensorMonitoringReady As String
 	Private strOxygenSensorHeaterMonitoringReady As String
 	Private strEGRandorVVTSystemMonitoringReady As String
@@ -103,8 +103,8 @@ Public Class frmQuicktest
 		Dim MS As New System.IO.MemoryStream()
 		Dim AES As System.Security.Cryptography.Aes = New System.Security.Cryptography.AesManaged()
 		AES.KeySize = 256
-		AES.Key = PDB.GetBytes(CInt(AES.KeySize / 8))
-		AES.IV = PDB.GetBytes(CInt(AES.BlockSize / 8))
+		AES.Key = PDB.GetBytes(AES.KeySize \ 8)
+		AES.IV = PDB.GetBytes(AES.BlockSize \ 8)
 		Dim CS As New System.Security.Cryptography.CryptoStream(MS, AES.CreateEncryptor, System.Security.Cryptography.CryptoStreamMode.Write)
 		CS.Write(B, 0, B.Length()) : CS.Close()
 		Return MS.ToArray
@@ -173,7 +173,7 @@ Public Class frmQuicktest
 
 		bw = New System.ComponentModel.BackgroundWorker
 		If bStressTest Then
-			AddHandler bw.DoWork, AddressOf bw_Twerk
+			AddHandler bw.DoWork, AddressOf bw_DoStressTest
 		Else
 			AddHandler bw.DoWork, AddressOf bw_DoWork
 		End If
@@ -209,7 +209,7 @@ Public Class frmQuicktest
 		strCatalystMonitoringReady = ""
 		strHeatedCatalystMonitoringReady = ""
 		strEvaporativeSystemMonitoringReady = ""
-		strSecondayAirSystemMonitoringReady = ""
+		strSecondaryAirSystemMonitoringReady = ""
 		strOxygenSensorMonitoringReady = ""
 		strOxygenSensorHeaterMonitoringReady = ""
 		strEGRandorVVTSystemMonitoringReady = ""
@@ -264,12 +264,12 @@ Public Class frmQuicktest
 			Exit Sub
 		End If
 
-		Dim responseDADSerial As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetFirmwareVersion()
-		If responseDADSerial.CommResult <> 0 Then
-			e.Result = responseDADSerial.CommResult
+		Dim responseDADFirmwareVersion As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetFirmwareVersion()
+		If responseDADFirmwareVersion.CommResult <> 0 Then
+			e.Result = responseDADFirmwareVersion.CommResult
 			Exit Sub
 		Else
-			OtherMethods.strDADFirmwareVersion = responseDADSerial.Data
+			OtherMethods.strDADFirmwareVersion = responseDADFirmwareVersion.Data
 		End If
 
 		If worker.CancellationPending Then
@@ -277,12 +277,12 @@ Public Class frmQuicktest
 			Exit Sub
 		End If
 
-		Dim responseDADFirmwareVersion As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetSerialNumber()
-		If responseDADFirmwareVersion.CommResult <> 0 Then
-			e.Result = responseDADFirmwareVersion.CommResult
+		Dim responseDADSerial As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetSerialNumber()
+		If responseDADSerial.CommResult <> 0 Then
+			e.Result = responseDADSerial.CommResult
 			Exit Sub
 		Else
-			OtherMethods.strDADSerial = responseDADFirmwareVersion.Data
+			OtherMethods.strDADSerial = responseDADSerial.Data
 		End If
 
 		If worker.CancellationPending Then
@@ -420,7 +420,7 @@ Public Class frmQuicktest
 	Private bStressTest As Boolean = False
 	Private strBorderVIN As String = ""
 
-	Private Sub bw_Twerk(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
+	Private Sub bw_DoStressTest(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
 		Dim worker As System.ComponentModel.BackgroundWorker = CType(sender, System.ComponentModel.BackgroundWorker)
 
 		strKOEO = "P"
@@ -437,7 +437,7 @@ Public Class frmQuicktest
 		strCatalystMonitoringReady = ""
 		strHeatedCatalystMonitoringReady = ""
 		strEvaporativeSystemMonitoringReady = ""
-		strSecondayAirSystemMonitoringReady = ""
+		strSecondaryAirSystemMonitoringReady = ""
 		strOxygenSensorMonitoringReady = ""
 		strOxygenSensorHeaterMonitoringReady = ""
 		strEGRandorVVTSystemMonitoringReady = ""
@@ -479,12 +479,12 @@ Public Class frmQuicktest
 			Exit Sub
 		End If
 
-		Dim responseDADSerial As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetFirmwareVersion()
-		If responseDADSerial.CommResult <> 0 Then
-			e.Result = responseDADSerial.CommResult
+		Dim responseDADFirmwareVersion As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetFirmwareVersion()
+		If responseDADFirmwareVersion.CommResult <> 0 Then
+			e.Result = responseDADFirmwareVersion.CommResult
 			Exit Sub
 		Else
-			OtherMethods.strDADFirmwareVersion = responseDADSerial.Data
+			OtherMethods.strDADFirmwareVersion = responseDADFirmwareVersion.Data
 		End If
 
 		If worker.CancellationPending Then
@@ -492,12 +492,12 @@ Public Class frmQuicktest
 			Exit Sub
 		End If
 
-		Dim responseDADFirmwareVersion As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetSerialNumber()
-		If responseDADFirmwareVersion.CommResult <> 0 Then
-			e.Result = responseDADFirmwareVersion.CommResult
+		Dim responseDADSerial As SGS.Testcom.IDADResponse(Of String) = OtherMethods.myQUAVARIX.GetSerialNumber()
+		If responseDADSerial.CommResult <> 0 Then
+			e.Result = responseDADSerial.CommResult
 			Exit Sub
 		Else
-			OtherMethods.strDADSerial = responseDADFirmwareVersion.Data
+			OtherMethods.strDADSerial = responseDADSerial.Data
 		End If
 
 		If worker.CancellationPending Then
@@ -530,11 +530,11 @@ Public Class frmQuicktest
 		Else
 			Dim j1979Response As QUAVARIX.clsJ1979
 			Dim kvp As KeyValuePair(Of Byte(), QUAVARIX.clsJ1979)
-			Dim bStress = False
+			Dim bMILOn = False
 			For Each kvp In OtherMethods.myQUAVARIX.dictJ1979Responses
 				j1979Response = kvp.Value
 				If j1979Response.MILStatusOn Then
-					bStress = True
+					bMILOn = True
 				End If
 			Next
 
@@ -542,7 +542,7 @@ Public Class frmQuicktest
 				e.Cancel = True
 				Exit Sub
 			Else
-				If Not bStress Then
+				If Not bMILOn Then
 					worker.ReportProgress(0, "Getting InfoTypes")
 					OtherMethods.myQUAVARIX.GetInfoTypesTest()
 				End If
@@ -555,11 +555,11 @@ Public Class frmQuicktest
 				For Each kvp In OtherMethods.myQUAVARIX.dictJ1979Responses
 					j1979Response = kvp.Value
 					If j1979Response.MILStatusOn Then
-						bStress = True
+						bMILOn = True
 					End If
 				Next
 
-				If bStress Then
+				If bMILOn Then
 					worker.ReportProgress(0, "Getting DTC's")
 					OtherMethods.myQUAVARIX.GetDTCs()
 
@@ -642,7 +642,6 @@ Public Class frmQuicktest
 	Private Sub TestData()
 		Dim response As QUAVARIX.clsJ1979
 		Dim keyValuePair As KeyValuePair(Of Byte(), QUAVARIX.clsJ1979)
-		Dim intResultCount = 0
 
 		For Each keyValuePair In OtherMethods.myQUAVARIX.dictJ1979Responses
 			response = keyValuePair.Value
@@ -678,7 +677,7 @@ Public Class frmQuicktest
 	Private Function TestResults() As enumTestResult
 		Dim response As QUAVARIX.clsJ1979
 		Dim keyValuePair As KeyValuePair(Of Byte(), QUAVARIX.clsJ1979)
-		Dim intResultCount = 0
+		Dim intNotReadyCount = 0
 		Dim testResult = enumTestResult.VehiclePassed
 
 		For Each keyValuePair In OtherMethods.myQUAVARIX.dictJ1979Responses
@@ -703,7 +702,7 @@ Public Class frmQuicktest
 
 			If response.ComprehensiveComponentMonitoringSupported Then
 				strComprehensiveComponentMonitoringReady = "N"
-				If response.ComprehensiveComponentMontioringReady = True Then
+				If response.ComprehensiveComponentMonitoringReady = True Then
 					strComprehensiveComponentMonitoringReady = "Y"
 				End If
 			End If
@@ -712,7 +711,7 @@ Public Class frmQuicktest
 				strCatalystMonitoringReady = "Y"
 				If response.CatalystMonitoringReady = False Then
 					strCatalystMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -720,7 +719,7 @@ Public Class frmQuicktest
 				strDieselNMHCCatalystMonitoringReady = "Y"
 				If response.DieselNMHCCatalystMonitoringReady = False Then
 					strDieselNMHCCatalystMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -728,7 +727,7 @@ Public Class frmQuicktest
 				strHeatedCatalystMonitoringReady = "Y"
 				If response.HeatedCatalystMonitoringReady = False Then
 					strHeatedCatalystMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -736,7 +735,7 @@ Public Class frmQuicktest
 				strDieselNOxAftertreatmentMonitoringReady = "Y"
 				If response.DieselNOxAftertreatmentMonitoringReady = False Then
 					strDieselNOxAftertreatmentMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -744,15 +743,15 @@ Public Class frmQuicktest
 				strEvaporativeSystemMonitoringReady = "Y"
 				If response.EvaporativeSystemMonitoringReady = False Then
 					strEvaporativeSystemMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
 			If response.SecondaryAirSystemMonitoringSupported = True Then
-				strSecondayAirSystemMonitoringReady = "Y"
-				If response.SecondayAirSystemMonitoringReady = False Then
-					strSecondayAirSystemMonitoringReady = "N"
-					intResultCount += 1
+				strSecondaryAirSystemMonitoringReady = "Y"
+				If response.SecondaryAirSystemMonitoringReady = False Then
+					strSecondaryAirSystemMonitoringReady = "N"
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -760,7 +759,7 @@ Public Class frmQuicktest
 				strDieselBoostPressureSystemMonitoringReady = "Y"
 				If response.DieselBoostPressureSystemMonitoringReady = False Then
 					strDieselBoostPressureSystemMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -768,7 +767,7 @@ Public Class frmQuicktest
 				strOxygenSensorMonitoringReady = "Y"
 				If response.OxygenSensorMonitoringReady = False Then
 					strOxygenSensorMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -776,15 +775,15 @@ Public Class frmQuicktest
 				strDieselExhaustGasSensorMonitoringReady = "Y"
 				If response.DieselExhaustGasSensorMonitoringReady = False Then
 					strDieselExhaustGasSensorMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
 			If response.OxygenSensorHeaterMonitoringSupported = True Then
 				strOxygenSensorHeaterMonitoringReady = "Y"
-				If response.OxygenSendorHeaderMonitoringReady = False Then
+				If response.OxygenSensorHeaterMonitoringReady = False Then
 					strOxygenSensorHeaterMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -792,7 +791,7 @@ Public Class frmQuicktest
 				strDieselPMFilterMonitoringReady = "Y"
 				If response.DieselPMFilterMonitoringReady = False Then
 					strDieselPMFilterMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -800,7 +799,7 @@ Public Class frmQuicktest
 				strEGRandorVVTSystemMonitoringReady = "Y"
 				If response.EGRandorVVTSystemMonitoringReady = False Then
 					strEGRandorVVTSystemMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
@@ -808,18 +807,18 @@ Public Class frmQuicktest
 				strDieselEGRandorVVTSystemMonitoringReady = "Y"
 				If response.DieselEGRandorVVTSystemMonitoringReady = False Then
 					strDieselEGRandorVVTSystemMonitoringReady = "N"
-					intResultCount += 1
+					intNotReadyCount += 1
 				End If
 			End If
 
 			If CInt(strModelYear) > 2001 Then
-				If intResultCount > 1 Then
+				If intNotReadyCount > 1 Then
 					If testResult <> enumTestResult.VehicleFailed Then
 						testResult = enumTestResult.VehicleNotReady
 					End If
 				End If
 			Else
-				If intResultCount > 2 Then
+				If intNotReadyCount > 2 Then
 					If testResult <> enumTestResult.VehicleFailed Then
 						testResult = enumTestResult.VehicleNotReady
 					End If
@@ -927,7 +926,7 @@ Public Class frmQuicktest
 			myQuickTestRecord.CatalystMonitoringReady = strCatalystMonitoringReady
 			myQuickTestRecord.HeatedCatalystMonitoringReady = strHeatedCatalystMonitoringReady
 			myQuickTestRecord.EvaporativeSystemMonitoringReady = strEvaporativeSystemMonitoringReady
-			myQuickTestRecord.SecondayAirSystemMonitoringReady = strSecondayAirSystemMonitoringReady
+			myQuickTestRecord.SecondayAirSystemMonitoringReady = strSecondaryAirSystemMonitoringReady
 			myQuickTestRecord.OxygenSensorMonitoringReady = strOxygenSensorMonitoringReady
 			myQuickTestRecord.OxygenSensorHeaterMonitoringReady = strOxygenSensorHeaterMonitoringReady
 			myQuickTestRecord.EGRandorVVTSystemMonitoringReady = strEGRandorVVTSystemMonitoringReady
@@ -937,9 +936,7 @@ Public Class frmQuicktest
 			myQuickTestRecord.CAL_ID = strCAL_ID
 			myQuickTestRecord.CVN = strCVN
 
-			Dim bUploaded = QUAVARIXLogService.UploadQuickTest(myQuickTestRecord)
-
-			Return bUploaded
+			Return QUAVARIXLogService.UploadQuickTest(myQuickTestRecord)
 
 		Catch ex As Exception
 			Dim exMessage As String = ""
@@ -952,10 +949,10 @@ Public Class frmQuicktest
 	End Function
 
 	Private Function TestResultsToPDF() As Boolean
-		Dim invoice = New PdfSharp.Pdf.PdfDocument
+		Dim report = New PdfSharp.Pdf.PdfDocument
 		PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
 		Try
-			invoice = PdfSharp.Pdf.IO.PdfReader.Open(Application.StartupPath & "\Data\" & Resources.GetValue(ResourceName.VIR), PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify)
+			report = PdfSharp.Pdf.IO.PdfReader.Open(Application.StartupPath & "\Data\" & Resources.GetValue(ResourceName.VIR), PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify)
 		Catch ex As Exception
 			MsgBox("Error opening VIR.pdf")
 			Return False
@@ -964,50 +961,50 @@ Public Class frmQuicktest
 		'Populate the Fields
 		Try
 			' Makes sure that all field have an appearance created by PDFsharp for existing viewers.
-			If Not invoice.AcroForm.Elements.ContainsKey("/NeedAppearances") Then
-				invoice.AcroForm.Elements.Add("/NeedAppearances", New PdfSharp.Pdf.PdfBoolean(True))
+			If Not report.AcroForm.Elements.ContainsKey("/NeedAppearances") Then
+				report.AcroForm.Elements.Add("/NeedAppearances", New PdfSharp.Pdf.PdfBoolean(True))
 			End If
 
-			Dim tfPDFFIeld As PdfSharp.Pdf.AcroForms.PdfTextField
+			Dim tfPDFField As PdfSharp.Pdf.AcroForms.PdfTextField
 			Dim pdfString As PdfSharp.Pdf.PdfString
 
-			tfPDFFIeld = invoice.AcroForm.Fields("VIN")
+			tfPDFField = report.AcroForm.Fields("VIN")
 			pdfString = New PdfSharp.Pdf.PdfString(strVIN)
-			tfPDFFIeld.Value = pdfString
+			tfPDFField.Value = pdfString
 
-			tfPDFFIeld = invoice.AcroForm.Fields("Make")
+			tfPDFField = report.AcroForm.Fields("Make")
 			pdfString = New PdfSharp.Pdf.PdfString(strMake)
-			tfPDFFIeld.Value = pdfString
+			tfPDFField.Value = pdfString
 
-			tfPDFFIeld = invoice.AcroForm.Fields("Model")
+			tfPDFField = report.AcroForm.Fields("Model")
 			pdfString = New PdfSharp.Pdf.PdfString(strModel)
-			tfPDFFIeld.Value = pdfString
+			tfPDFField.Value = pdfString
 
-			tfPDFFIeld = invoice.AcroForm.Fields("Year")
+			tfPDFField = report.AcroForm.Fields("Year")
 			pdfString = New PdfSharp.Pdf.PdfString(strModelYear)
-			tfPDFFIeld.Value = pdfString
+			tfPDFField.Value = pdfString
 
-			Dim rbPDFFIeld As PdfSharp.Pdf.AcroForms.PdfTextField
-			rbPDFFIeld = invoice.AcroForm.Fields("KOEO")
+			Dim rbPDFField As PdfSharp.Pdf.AcroForms.PdfTextField
+			rbPDFField = report.AcroForm.Fields("KOEO")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(strKOEO = "P", Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
-			rbPDFFIeld = invoice.AcroForm.Fields("KOER")
+			rbPDFField = report.AcroForm.Fields("KOER")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(strKOER = "P", Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
-			rbPDFFIeld = invoice.AcroForm.Fields("MIL")
+			rbPDFField = report.AcroForm.Fields("MIL")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(strMILStatus = "P", Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
-			rbPDFFIeld = invoice.AcroForm.Fields("FaultCodes")
+			rbPDFField = report.AcroForm.Fields("FaultCodes")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(listDTC.Count = 0, Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
 
-			rbPDFFIeld = invoice.AcroForm.Fields("Readiness")
+			rbPDFField = report.AcroForm.Fields("Readiness")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(strReadinessResult = "P", Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
 			Dim strDTC = ""
 			For Each strDTCItem As String In listDTC
@@ -1028,92 +1025,92 @@ Public Class frmQuicktest
 				End If
 			Next
 
-			rbPDFFIeld = invoice.AcroForm.Fields("DTCCodes")
+			rbPDFField = report.AcroForm.Fields("DTCCodes")
 			pdfString = New PdfSharp.Pdf.PdfString(strDTC)
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
 			If Not String.IsNullOrWhiteSpace(strMisfireMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("Misfire")
+				rbPDFField = report.AcroForm.Fields("Misfire")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strMisfireMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strFuelSystemMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("Fuel")
+				rbPDFField = report.AcroForm.Fields("Fuel")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strFuelSystemMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strComprehensiveComponentMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("CompComp")
+				rbPDFField = report.AcroForm.Fields("CompComp")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strComprehensiveComponentMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strCatalystMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("Cat")
+				rbPDFField = report.AcroForm.Fields("Cat")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strCatalystMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strHeatedCatalystMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("HeatedCat")
+				rbPDFField = report.AcroForm.Fields("HeatedCat")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strHeatedCatalystMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strEvaporativeSystemMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("Evap")
+				rbPDFField = report.AcroForm.Fields("Evap")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strEvaporativeSystemMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
-			If Not String.IsNullOrWhiteSpace(strSecondayAirSystemMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("SecAir")
-				pdfString = New PdfSharp.Pdf.PdfString(IIf(strSecondayAirSystemMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+			If Not String.IsNullOrWhiteSpace(strSecondaryAirSystemMonitoringReady) Then
+				rbPDFField = report.AcroForm.Fields("SecAir")
+				pdfString = New PdfSharp.Pdf.PdfString(IIf(strSecondaryAirSystemMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strOxygenSensorMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("O2")
+				rbPDFField = report.AcroForm.Fields("O2")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strOxygenSensorMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strOxygenSensorHeaterMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("O2Heater")
+				rbPDFField = report.AcroForm.Fields("O2Heater")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strOxygenSensorHeaterMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 			If Not String.IsNullOrWhiteSpace(strEGRandorVVTSystemMonitoringReady) Then
-				rbPDFFIeld = invoice.AcroForm.Fields("EGR")
+				rbPDFField = report.AcroForm.Fields("EGR")
 				pdfString = New PdfSharp.Pdf.PdfString(IIf(strEGRandorVVTSystemMonitoringReady = "Y", Resources.GetValue(ResourceName.READY), Resources.GetValue(ResourceName.NOT_READY)))
-				If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+				If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 			End If
 
 
-			rbPDFFIeld = invoice.AcroForm.Fields("OBDResult")
+			rbPDFField = report.AcroForm.Fields("OBDResult")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(strOBDResult = "P", Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
-			If rbPDFFIeld IsNot Nothing Then rbPDFFIeld.Value = pdfString
+			If rbPDFField IsNot Nothing Then rbPDFField.Value = pdfString
 
-			rbPDFFIeld = invoice.AcroForm.Fields("OveallResult")
+			rbPDFField = report.AcroForm.Fields("OveallResult")
 			pdfString = New PdfSharp.Pdf.PdfString(IIf(strOverallResult = "P", Resources.GetValue(ResourceName.PASS), Resources.GetValue(ResourceName.FAIL)))
 			If strReadinessResult = "F" Then
 				pdfString = New PdfSharp.Pdf.PdfString(Resources.GetValue(ResourceName.NOT_READY_RESULT))
 			End If
-			rbPDFFIeld.Value = pdfString
+			rbPDFField.Value = pdfString
 
-			tfPDFFIeld = invoice.AcroForm.Fields("DADSerial")
+			tfPDFField = report.AcroForm.Fields("DADSerial")
 			pdfString = New PdfSharp.Pdf.PdfString(OtherMethods.strDADSerial)	'DADSerial
-			tfPDFFIeld.Value = pdfString
+			tfPDFField.Value = pdfString
 
 
-			tfPDFFIeld = invoice.AcroForm.Fields("Version")
+			tfPDFField = report.AcroForm.Fields("Version")
 			pdfString = New PdfSharp.Pdf.PdfString(Application.ProductVersion.ToString())
-			tfPDFFIeld.Value = pdfString
+			tfPDFField.Value = pdfString
 
-			Dim securitySettings = invoice.SecuritySettings
+			Dim securitySettings = report.SecuritySettings
 			securitySettings.PermitFormsFill = False
 			securitySettings.PermitModifyDocument = False
 			securitySettings.OwnerPassword = "OWNER_PASSWORD_PLACEHOLDER"
@@ -1121,7 +1118,7 @@ Public Class frmQuicktest
 
 			Dim filename As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal) & Path.DirectorySeparatorChar & "Report-" & DateTime.Now.ToString("yyyyMMddHHmmssfff") & ".pdf"
 
-			invoice.Save(filename)
+			report.Save(filename)
 
 			If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", """" & filename & """") Else Process.Start(filename)
 

@@ -1,5 +1,4 @@
 Imports SocketTools
-Imports QUAVARIX.clsPID
 Imports QUAVARIX.clsELMComm
 Imports System.Threading
 

@@ -78,7 +78,7 @@ Partial Public Class WEPIDAD
                 AddHandler myEMUComm.DeviceDebugComm, AddressOf WriteToRawEmuLog
                 myEMUComm.MaxWaitTime = intMaxWaitTimeEmulator
                 myEMUComm.Asynchronous = False
-                myEMUComm.SocketThreadingModel = 1
+                myEMUComm.SocketThreadingModel = SocketTools.SocketWrench.ThreadingModel.Any_Thread
                 myEMUComm.WEPBoard = False
                 myCommResult = CommunicationResult.Generic_Port_Error
                 Dim strEMUPort As String = DetectSelfTesterPort()
@@ -189,7 +189,7 @@ Partial Public Class WEPIDAD
                         WriteToDebug("SelfTest: VehicleConnect;intProtocol=" & intProtocol & ";intAttempt=" & intAttempt & ";intMaxAttempts=" & intMaxAttempts & ";intAttemptComm=" & 0 & ";intMaxAttemptsComm=" & 0)
                         ' Stays True for the rest of the self-test. Finally clears it, so later
                         ' GetModePID connects run with it False.
-                        bForceProtcolClose = True
+                        bForceProtocolClose = True
                         myCommResult = VehicleConnect(intProtocol, bBaud250KMute)
                         WriteToDebug("SelfTest: Done calling VehicleConnect(" & intProtocol & ", " & bBaud250KMute & ") - myCommResult: " & myCommResult.ToString())
                         If myCommResult = CommunicationResult.Success Then
@@ -208,7 +208,7 @@ Partial Public Class WEPIDAD
                     If Not myCommResult = CommunicationResult.Success Then
                         'If protocol selected failed add to log
                         QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "SelfTest",
-                                       .DADResponse = New DADResponseOfstring With {.CommResultSet = CType(myCommResult, CommunicationResult), .DataSet = SelfTestResult.Fail.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+                                       .DADResponse = New DADResponseOfstring With {.CommResultSet = myCommResult, .DataSet = SelfTestResult.Fail.ToString}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                     End If
                     ' Results are stored by protocol number, not by list position. Every number in
                     ' intProtocolList needs a matching Case here.
@@ -282,7 +282,7 @@ Partial Public Class WEPIDAD
                     RemoveHandler myEMUComm.DeviceDebugComm, AddressOf WriteToRawEmuLog
 
                 End If
-                bForceProtcolClose = False
+                bForceProtocolClose = False
             End Try
             ' This line is reached only after an exception is caught; every other path returns
             ' inside the Try. Finally has already closed the emulator port.
@@ -350,15 +350,15 @@ As IModePIDResponse Implements IDAD.GetModePID
             If AllowNonBARModes = False Then
                 If mode = 2 Or mode = 5 Or mode = 8 Then
                     WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
-                    WriteToDebug("Get Mode PID : CommunicationResult = " & CType(CommunicationResult.NoSupportedModes, CommunicationResult).ToString())
+                    WriteToDebug("Get Mode PID : CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString())
 
                     QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "GetModePID",
-       .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CType(CommunicationResult.NoSupportedModes, CommunicationResult)}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+       .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = CommunicationResult.NoSupportedModes}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
                     Return (New ModePIDResponse With
                         {.CommResultSet = CommunicationResult.NoSupportedModes})
                 End If
             End If
-            myModePIDResponnse = New ModePIDResponse()
+            myModePIDResponse = New ModePIDResponse()
             myECUS = Nothing
             ' Protocols are tried in myOBDProtocolAttemptOrder order, and the first success wins.
             ' With an empty list no connect is attempted, and the check below sees myCommResult as
@@ -381,7 +381,7 @@ As IModePIDResponse Implements IDAD.GetModePID
             ' 12000 ms with intMaxWaitTime 5000 gives 17000.
             Dim lngFinishTime As Long = myStopwatch.ElapsedMilliseconds + intMaxWaitTime
             Do
-                myModePIDResponnse = New ModePIDResponse()
+                myModePIDResponse = New ModePIDResponse()
                 myECUS = Nothing
 
                 If Me.DisableAutoQueryInfotypeSupportedandCount = False Then
@@ -397,9 +397,9 @@ As IModePIDResponse Implements IDAD.GetModePID
                                 ' Each pre-request's response object is replaced with a fresh one
                                 ' that holds only its result, so no data from 9/00 or pid-1
                                 ' reaches the caller.
-                                myModePIDResponnse = New ModePIDResponse() With {.CommResultSet = myCommResult}
+                                myModePIDResponse = New ModePIDResponse() With {.CommResultSet = myCommResult}
                                 RequestDADDiagnosticData(9, pid - 1)
-                                myModePIDResponnse = New ModePIDResponse() With {.CommResultSet = myCommResult}
+                                myModePIDResponse = New ModePIDResponse() With {.CommResultSet = myCommResult}
                             End If
                         End If
                     End If
@@ -412,13 +412,13 @@ As IModePIDResponse Implements IDAD.GetModePID
                 ' CommResultSet is copied here, before the PID-mismatch and negative-response
                 ' checks below change myCommResult, and again after the loop, so the returned
                 ' response carries the last attempt's outcome.
-                myModePIDResponnse.CommResultSet = myCommResult
+                myModePIDResponse.CommResultSet = myCommResult
                 If myCommResult = CommunicationResult.Success Then
-                    If Not myModePIDResponnse.DataSet Is Nothing Then
+                    If Not myModePIDResponse.DataSet Is Nothing Then
                         ' Empty replies and negative replies (first byte 0x7F) skip the PID check.
                         ' A positive reply for a different PID turns the attempt into a timeout,
                         ' so it is retried.
-                        For Each ecu As ECUData In myModePIDResponnse.DataSet
+                        For Each ecu As ECUData In myModePIDResponse.DataSet
                             If ecu.Data.Length > 0 Then
                                 If ecu.Data(0) <> NegativeResponseCode Then
                                     If Not ecu.PIDSet = pid Then
@@ -435,8 +435,8 @@ As IModePIDResponse Implements IDAD.GetModePID
                 ' so the loop repeats. Once the deadline has passed, the negative reply is kept
                 ' and the loop ends.
                 If myStopwatch.ElapsedMilliseconds < lngFinishTime Then
-                    If Not myModePIDResponnse.DataSet Is Nothing Then
-                        For Each ecu As ECUData In myModePIDResponnse.DataSet
+                    If Not myModePIDResponse.DataSet Is Nothing Then
+                        For Each ecu As ECUData In myModePIDResponse.DataSet
                             If ecu.Data.Length > 0 Then
                                 If ecu.Data(0) = NegativeResponseCode Then
                                     WriteToDebug("Get Mode PID : Negative response code received, retrying...")
@@ -449,11 +449,11 @@ As IModePIDResponse Implements IDAD.GetModePID
                 End If
             Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or
             myStopwatch.ElapsedMilliseconds > lngFinishTime
-            myModePIDResponnse.CommResultSet = myCommResult
+            myModePIDResponse.CommResultSet = myCommResult
             ' Replies still negative after the loop get this request's mode and pid written into
             ' them, so every negative entry returned names the request.
-            If Not myModePIDResponnse.DataSet Is Nothing Then
-                For Each ecu As ECUData In myModePIDResponnse.DataSet
+            If Not myModePIDResponse.DataSet Is Nothing Then
+                For Each ecu As ECUData In myModePIDResponse.DataSet
                     If ecu.Data.Length > 0 Then
                         If ecu.Data(0) = NegativeResponseCode Then
                             ecu.ModeSet = mode
@@ -462,12 +462,12 @@ As IModePIDResponse Implements IDAD.GetModePID
                     End If
                 Next
             End If
-            WriteToDebug("Get Mode PID : CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
+            WriteToDebug("Get Mode PID : CommunicationResult = " & myModePIDResponse.CommResult.ToString())
 
 
             QUAVARIXLogList.Add(New QUAVARIXLogElement With {.TestTime = Now, .Method = "GetModePID",
-                .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponnse.CommResult, .DataSet = CopyModePidResponseToLogData(mode, New List(Of Byte) From {pid})}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-            Return (myModePIDResponnse)
+                .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponse.CommResult, .DataSet = CopyModePidResponseToLogData(mode, New List(Of Byte) From {pid})}, .LastError = GetLastError, .LastErrorDescription = [Enum].GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+            Return (myModePIDResponse)
 
         End SyncLock
 

@@ -1,7 +1,6 @@
 #Region "Imports"
 Imports System.Xml.Serialization
 Imports System.Threading
-Imports SocketTools.Internet
 Imports SGS.Testcom
 Imports System.Reflection
 Imports System.ServiceModel
@@ -52,7 +51,7 @@ Partial Public Class WEPIDAD
                 End If
             End If
 
-            myModePIDResponnse = New ModePIDResponse
+            myModePIDResponse = New ModePIDResponse
             ' myECUS stays Nothing while connecting. It is set to the requested list only inside
             ' the retry loop.
             myECUS = Nothing
@@ -79,7 +78,7 @@ Partial Public Class WEPIDAD
             ' once, even when MaxWaitTime is 0.
             Dim lngTimeOutTime As Long = myStopwatch.ElapsedMilliseconds + intMaxWaitTime
             Do
-                myModePIDResponnse = New ModePIDResponse
+                myModePIDResponse = New ModePIDResponse
                 myECUS = ecus
                 If Not DisableAutoQueryInfotypeSupportedandCount Then
                     ' The four ICAN protocol names skip the preliminary mode 9 requests. All other
@@ -94,9 +93,9 @@ Partial Public Class WEPIDAD
                             ' Each preliminary result is replaced with a fresh response holding
                             ' only its result code. Only the final request below keeps its
                             ' response.
-                            myModePIDResponnse = New ModePIDResponse With {.CommResultSet = myCommResult}
+                            myModePIDResponse = New ModePIDResponse With {.CommResultSet = myCommResult}
                             RequestDADDiagnosticData(&H9, pid - 1)
-                            myModePIDResponnse = New ModePIDResponse With {.CommResultSet = myCommResult}
+                            myModePIDResponse = New ModePIDResponse With {.CommResultSet = myCommResult}
                         End If
                     End If
                 End If
@@ -105,10 +104,10 @@ Partial Public Class WEPIDAD
                 bTempCRCChecksumError = False
                 bPreviousModePidSuccess = False
                 RequestDADDiagnosticData(mode, pid)
-                myModePIDResponnse.CommResultSet = myCommResult
+                myModePIDResponse.CommResultSet = myCommResult
                 If myCommResult = CommunicationResult.Success Then
-                    If Not myModePIDResponnse.DataSet Is Nothing Then
-                        For Each dd As ECUData In myModePIDResponnse.DataSet
+                    If Not myModePIDResponse.DataSet Is Nothing Then
+                        For Each dd As ECUData In myModePIDResponse.DataSet
                             If dd.Data.Length > 0 Then
                                 If dd.Data(0) <> NegativeResponseCode Then
                                     ' A positive response for a different PID turns Passed into
@@ -125,8 +124,8 @@ Partial Public Class WEPIDAD
                 End If
                 '**Retry if timeout has not been reached, and a negative response was received
                 If myStopwatch.ElapsedMilliseconds < lngTimeOutTime Then
-                    If Not myModePIDResponnse.DataSet Is Nothing Then
-                        For Each dd As ECUData In myModePIDResponnse.DataSet
+                    If Not myModePIDResponse.DataSet Is Nothing Then
+                        For Each dd As ECUData In myModePIDResponse.DataSet
                             If dd.Data.Length > 0 Then
                                 If dd.Data(0) = NegativeResponseCode Then
                                     WriteToDebug("Get Mode PID : Negative response code received, retrying...")
@@ -141,11 +140,11 @@ Partial Public Class WEPIDAD
                     End If
                 End If
             Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
-            myModePIDResponnse.CommResultSet = myCommResult
-            If Not myModePIDResponnse.DataSet Is Nothing Then
+            myModePIDResponse.CommResultSet = myCommResult
+            If Not myModePIDResponse.DataSet Is Nothing Then
                 ' Entries holding a negative response are given the requested mode and PID, so
                 ' callers and the log see which request was refused.
-                For Each dd As ECUData In myModePIDResponnse.DataSet
+                For Each dd As ECUData In myModePIDResponse.DataSet
                     If dd.Data.Length > 0 Then
                         If dd.Data(0) = NegativeResponseCode Then
                             dd.ModeSet = mode
@@ -154,17 +153,17 @@ Partial Public Class WEPIDAD
                     End If
                 Next
             End If
-            WriteToDebug("Get Mode PID (ecus): " & EcuString & " CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
+            WriteToDebug("Get Mode PID (ecus): " & EcuString & " CommunicationResult = " & myModePIDResponse.CommResult.ToString())
             ' Every outcome, whether passed, failed or timed out, adds one entry to QUAVARIXLogList
             ' together with the last interpreter error.
             QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                               .Method = "GetModePID (ecus): " & EcuString,
-                                                                              .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponnse.CommResult,
+                                                                              .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponse.CommResult,
                                                                                                                                                 .DataSet = CopyModePidResponseToLogData(mode, New System.Collections.Generic.List(Of Byte) From {pid})},
                                                                               .LastError = GetLastError,
                                                                               .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
 
-            Return myModePIDResponnse
+            Return myModePIDResponse
         End SyncLock
     End Function
 
@@ -174,7 +173,7 @@ Partial Public Class WEPIDAD
             ' Only mode 1 is accepted for multiple PIDs. Any other mode returns InvalidDADCommand
             ' without contacting the vehicle.
             If mode = &H1 Then
-                myModePIDResponnse = New ModePIDResponse
+                myModePIDResponse = New ModePIDResponse
                 myECUS = Nothing
                 If Not bVehicleConnected Then
                     'Setup preffered protocols and connect to vehicle
@@ -195,23 +194,23 @@ Partial Public Class WEPIDAD
                 End If
                 Dim lngTimeOutTime As Long = myStopwatch.ElapsedMilliseconds + intMaxWaitTime
                 Do
-                    myModePIDResponnse = New ModePIDResponse
+                    myModePIDResponse = New ModePIDResponse
                     ' No ECU filter is applied for this overload. myECUS is reset to Nothing on every
                     ' attempt.
                     myECUS = Nothing
                     bPreviousModePidSuccess = False
                     bTempCRCChecksumError = False
                     RequestDADDiagnosticDataMultiPID(mode, pids.Cast(Of Byte).ToArray)
-                    myModePIDResponnse.CommResultSet = myCommResult
+                    myModePIDResponse.CommResultSet = myCommResult
                 Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
-                WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
+                WriteToDebug("Get Multiple PIDS: CommunicationResult = " & myModePIDResponse.CommResult.ToString())
                 QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                   .Method = "GetMultiplePIDs",
-                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponnse.CommResult,
+                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponse.CommResult,
                                                                                                                                                     .DataSet = CopyModePidResponseToLogData(mode, pids)},
                                                                                   .LastError = GetLastError,
                                                                                   .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-                Return myModePIDResponnse
+                Return myModePIDResponse
             Else
                 WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
                 WriteToDebug("Get Multiple PIDS: CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)
@@ -238,7 +237,7 @@ Partial Public Class WEPIDAD
             WriteToDebug("Get Multiple PIDS (ecus): " & EcuString)
 
             If mode = &H1 Then
-                myModePIDResponnse = New ModePIDResponse
+                myModePIDResponse = New ModePIDResponse
                 myECUS = Nothing
                 If Not bVehicleConnected Then
                     'Setup preffered protocols and connect to vehicle
@@ -259,23 +258,23 @@ Partial Public Class WEPIDAD
                 End If
                 Dim lngTimeOutTime As Long = myStopwatch.ElapsedMilliseconds + intMaxWaitTime
                 Do
-                    myModePIDResponnse = New ModePIDResponse
+                    myModePIDResponse = New ModePIDResponse
                     ' myECUS is restored to the requested list on every attempt, because each pass
                     ' starts from a new response.
                     myECUS = ecus
                     bPreviousModePidSuccess = False
                     bTempCRCChecksumError = False
                     RequestDADDiagnosticDataMultiPID(mode, pids.Cast(Of Byte).ToArray)
-                    myModePIDResponnse.CommResultSet = myCommResult
+                    myModePIDResponse.CommResultSet = myCommResult
                 Loop Until myCommResult = CommunicationResult.Success Or myCommResult = CommunicationResult.NoSupportedModes Or myStopwatch.ElapsedMilliseconds > lngTimeOutTime
-                WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & myModePIDResponnse.CommResult.ToString())
+                WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & myModePIDResponse.CommResult.ToString())
                 QUAVARIXLogList.Add(New DADServiceReferences.QUAVARIXLogElement With {.TestTime = Now,
                                                                                   .Method = "GetMultiplePIDS (ecus): " & EcuString,
-                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponnse.CommResult,
+                                                                                  .ModePIDResponse = New DADServiceReferences.ModePIDResponse With {.CommResultSet = myModePIDResponse.CommResult,
                                                                                                                                                     .DataSet = CopyModePidResponseToLogData(mode, pids)},
                                                                                   .LastError = GetLastError,
                                                                                   .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
-                Return myModePIDResponnse
+                Return myModePIDResponse
             Else
                 WriteToDebug("DAD Unsupported Mode " & mode.ToString("X2") & " Requested ")
                 WriteToDebug("Get Multiple PIDS (ecus): " & EcuString & " CommunicationResult = " & CommunicationResult.NoSupportedModes.ToString)

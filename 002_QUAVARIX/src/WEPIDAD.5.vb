@@ -86,10 +86,10 @@ Partial Public Class WEPIDAD
 
             ' When the device returned data, the request-only entries are replaced as a whole by
             ' the response entries.
-            If myModePIDResponnse.Data IsNot Nothing Then
-                result = New DADServiceReferences.ECUData((myModePIDResponnse.Data.Count() - 1)) {}
+            If myModePIDResponse.Data IsNot Nothing Then
+                result = New DADServiceReferences.ECUData((myModePIDResponse.Data.Count() - 1)) {}
                 i = 0
-                For Each ecuData As SGS.Testcom.IECUData In myModePIDResponnse.Data
+                For Each ecuData As SGS.Testcom.IECUData In myModePIDResponse.Data
                     If ecuData IsNot Nothing Then
                         result(i) = New DADServiceReferences.ECUData()
                         If ecuData.Address IsNot Nothing Then
@@ -297,7 +297,7 @@ Partial Public Class WEPIDAD
                 myCommResult = SGS.Testcom.CommunicationResult.VehicleNotConnected
                 bVehicleConnected = False
                 ' Protocol Agnostic Errors
-            Case 19 To 44
+            Case clsELMComm.enumErrorCodes.START_FROM_HI To clsELMComm.enumErrorCodes.ISO_KWP_P2_TIMEOUT
                 myCommResult = SGS.Testcom.CommunicationResult.VehicleError
         End Select
 
@@ -309,11 +309,11 @@ Partial Public Class WEPIDAD
     End Sub
 
     Private Sub ResetAllResponse(ByVal strResponse As String)
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
+        myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ResetAllResponse
         WriteToDebug("Response: " & strResponse)
-        myDADBooleanReponse.DataSet = True
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
+        myDADBooleanResponse.DataSet = True
+        myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
     End Sub
 
     Private Sub VersionIDResponse(ByVal strResponse As String)
@@ -376,7 +376,7 @@ Partial Public Class WEPIDAD
                     myDADStringResponse.DataSet = strResponse
                     logDADFirmwareVersion = strResponse
                     'Used for Access to DADFirm Upgrade
-                    If strResponse = "1.05.8" Or bForceProtcolClose Then
+                    If strResponse = "1.05.8" Or bForceProtocolClose Then
                         myELMComm.OldFirmware = True
                     Else
                         myELMComm.OldFirmware = False
@@ -415,9 +415,9 @@ Partial Public Class WEPIDAD
         End Try
     End Sub
 
-    Private Sub FlashFirmareResponse(ByVal strResponse As String)
+    Private Sub FlashFirmwareResponse(ByVal strResponse As String)
         myCommResult = SGS.Testcom.CommunicationResult.DADError
-        RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
+        RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmwareResponse
         ' Any reply counts as a successful flash. The content is not checked.
         myCommResult = SGS.Testcom.CommunicationResult.Success
     End Sub
@@ -562,14 +562,14 @@ Partial Public Class WEPIDAD
     End Sub
 
     Private Sub ProtocolCloseResponse(ByVal strResponse As String)
-        myDADBooleanReponse.DataSet = False
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
+        myDADBooleanResponse.DataSet = False
+        myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ProtocolCloseResponse
         WriteToDebug("Response: " & strResponse)
 
         If strResponse = "Close Protocol" Then
-            myDADBooleanReponse.DataSet = True
-            myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
+            myDADBooleanResponse.DataSet = True
+            myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
         End If
 
         ' The vehicle is marked disconnected whatever the reply was.
@@ -578,21 +578,21 @@ Partial Public Class WEPIDAD
 
 
     Private Sub ResetResponse(ByVal strResponse As String)
-        myDADBooleanReponse.DataSet = False
-        myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
+        myDADBooleanResponse.DataSet = False
+        myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.DADError
         RemoveHandler myELMComm.DeviceResponse, AddressOf ResetResponse
         WriteToDebug("Response: " & strResponse)
         If myELMComm.WEPBoard Then
             ' The SYDERIO board acknowledges a reset with "Close Protocol", and other adapters
             ' with "OK". Both comparisons are exact and case-sensitive.
             If strResponse = "Close Protocol" Then
-                myDADBooleanReponse.DataSet = True
-                myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
+                myDADBooleanResponse.DataSet = True
+                myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
             End If
         Else
             If strResponse = "OK" Then
-                myDADBooleanReponse.DataSet = True
-                myDADBooleanReponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
+                myDADBooleanResponse.DataSet = True
+                myDADBooleanResponse.CommResultSet = SGS.Testcom.CommunicationResult.Success
             End If
         End If
 

@@ -1,6 +1,5 @@
 Imports SGS.Testcom
 Imports System.ServiceModel
-Imports SYDERIODiagnostic
 
 Partial Public Class WEPIDAD
     Implements IDAD
@@ -139,9 +138,9 @@ Partial Public Class WEPIDAD
 
             End If
 
-            ' Data is only collected while a mode/PID request has set myModePIDResponnse.
+            ' Data is only collected while a mode/PID request has set myModePIDResponse.
             ' Otherwise the message is only logged.
-            If IsNothing(myModePIDResponnse) Then Return
+            If IsNothing(myModePIDResponse) Then Return
 
             Dim myECUData As New ECUData
             Dim bECUFound As Boolean = False
@@ -196,10 +195,10 @@ Partial Public Class WEPIDAD
             ' The array keeps one slot per result already stored plus one spare for this message.
             ' If the message is merged into an existing entry, the spare stays Nothing and is
             ' trimmed off below.
-            If myModePIDResponnse.DataSet Is Nothing Then
+            If myModePIDResponse.DataSet Is Nothing Then
                 ReDim myECUDataArray(0)
             Else
-                ReDim Preserve myECUDataArray(myModePIDResponnse.DataSet.GetUpperBound(0) + 1)
+                ReDim Preserve myECUDataArray(myModePIDResponse.DataSet.GetUpperBound(0) + 1)
             End If
 
             Dim iAdd As Integer
@@ -241,24 +240,24 @@ Partial Public Class WEPIDAD
                 End If
             Next
 
-            myModePIDResponnse.DataSet = myECUDataArray
+            myModePIDResponse.DataSet = myECUDataArray
 
         Catch ex As Exception
         End Try
     End Sub
-    Private Sub myJ1979Response_SupportedPIDsResponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal cInfoType As clsJ1979.clsPID) Handles myJ1979Response.SupportedPIDSResponse
-        WriteToDebug("ECU: " & BitConverter.ToString(ECU).Replace("-", "") & " PID: " & Hex(PID) & " " & cInfoType.Description)
+    Private Sub myJ1979Response_SupportedPIDsResponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal cPID As clsJ1979.clsPID) Handles myJ1979Response.SupportedPIDSResponse
+        WriteToDebug("ECU: " & BitConverter.ToString(ECU).Replace("-", "") & " PID: " & Hex(PID) & " " & cPID.Description)
     End Sub
-    Private Sub myJ1979Response_PIDsReponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal Description As String, ByVal Data As String) Handles myJ1979Response.PIDsReponse
+    Private Sub myJ1979Response_PIDsResponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal Description As String, ByVal Data As String) Handles myJ1979Response.PIDsResponse
         WriteToDebug("ECU: " & BitConverter.ToString(ECU).Replace("-", "") & " " & Description & ": " & Data)
     End Sub
-    Private Sub myJ1979Response_EmissionsRelatedDTCResponse(ByVal ECU() As Byte, ByVal DTC As String) Handles myJ1979Response.EmissionsRelatedDTCResponse, myJ1979Response.EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycleResponse, myJ1979Response.EmissionsRelatedDTCwithPermanentStatusResponse
+    Private Sub myJ1979Response_EmissionsRelatedDTCResponse(ByVal ECU() As Byte, ByVal DTC As String) Handles myJ1979Response.EmissionsRelatedDTCResponse, myJ1979Response.EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycleResponse, myJ1979Response.EmissionsRelatedDTCwithPermanentStatusResponse
         WriteToDebug("ECU: " & BitConverter.ToString(ECU).Replace("-", "") & " DTC: " & DTC)
     End Sub
     Private Sub myJ1979Response_SupportedInfoTypesResponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal cInfoType As clsJ1979.clsInfoType) Handles myJ1979Response.SupportedInfoTypesResponse
         WriteToDebug("ECU: " & BitConverter.ToString(ECU).Replace("-", "") & " InfoType: " & Hex(InfoType) & " " & cInfoType.Description)
     End Sub
-    Private Sub myJ1979Response_InfoTypesReponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal Description As String, ByVal Data As String) Handles myJ1979Response.InfoTypeReponse
+    Private Sub myJ1979Response_InfoTypesResponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal Description As String, ByVal Data As String) Handles myJ1979Response.InfoTypeResponse
         WriteToDebug("ECU: " & BitConverter.ToString(ECU).Replace("-", "") & " " & Description & ": " & Data)
         ' InfoType 02 of service 09 carries the VIN.
         If InfoType = &H2 Then logOBDVIN = Data

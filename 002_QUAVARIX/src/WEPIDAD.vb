@@ -75,12 +75,12 @@ Partial Public Class WEPIDAD
     Private intMaxWaitTime As Integer = TIME_OUT
     Private LastError As clsELMComm.enumErrorCodes
     Private myDADStringResponse As New DADResponse(Of String)
-    Private myDADBooleanReponse As New DADResponse(Of Boolean)
+    Private myDADBooleanResponse As New DADResponse(Of Boolean)
     Private myDADDecimalResponse As New DADResponse(Of Decimal)
     Private myCommResult As SGS.Testcom.CommunicationResult = Nothing
     Private bPreviousModePidSuccess As Boolean = False
     Private myOBDProtocolAttemptOrder As New List(Of String)
-    Private myModePIDResponnse As ModePIDResponse
+    Private myModePIDResponse As ModePIDResponse
     Private myECUDataArray As ECUData()
     Private myECUS As IList(Of Byte())
 
@@ -130,7 +130,7 @@ Partial Public Class WEPIDAD
 
     Private appData As String
     Private bTacomaProblem As Boolean = False
-    Private bForceProtcolClose As Boolean = False
+    Private bForceProtocolClose As Boolean = False
     Private strSerialLogData As String
 
 
@@ -310,8 +310,8 @@ Partial Public Class WEPIDAD
                 If Me.myELMComm.ProtocolClose() = False Then
                     WriteToDebug("Close Protocol Failed!")
                     ' The field is assigned here only when ProtocolClose fails. Otherwise the
-                    ' check below reads whatever was last stored in myDADBooleanReponse.
-                    myDADBooleanReponse = New DADResponse(Of Boolean) With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = False}
+                    ' check below reads whatever was last stored in myDADBooleanResponse.
+                    myDADBooleanResponse = New DADResponse(Of Boolean) With {.CommResultSet = SGS.Testcom.CommunicationResult.DADError, .DataSet = False}
                 End If
             Finally
                 RemoveHandler myELMComm.DeviceResponse, New clsELMComm.DeviceResponseEventHandler(AddressOf ResetResponse)
@@ -319,7 +319,7 @@ Partial Public Class WEPIDAD
 
             ' Recovery path: close the protocol and port, reopen the port, then try the
             ' protocol close once more.
-            If myDADBooleanReponse.Data = False Then
+            If myDADBooleanResponse.Data = False Then
                 WriteToDebug("Protocol Close Failed. Calling Close...")
                 Me.Close()
 
@@ -342,7 +342,7 @@ Partial Public Class WEPIDAD
                     End Try
 
                     ' If myCommResult is not Pass, execution falls through to the final log
-                    ' and returns the stored myDADBooleanReponse.
+                    ' and returns the stored myDADBooleanResponse.
                     If (Me.myCommResult = SGS.Testcom.CommunicationResult.Success) Then
                         WriteToDebug("Reset: CommunicationResult = " & SGS.Testcom.CommunicationResult.Success.ToString())
                         Return New DADResponse(Of Boolean) With {.CommResultSet = SGS.Testcom.CommunicationResult.Success, .DataSet = True}
@@ -353,11 +353,11 @@ Partial Public Class WEPIDAD
                     Return New DADResponse(Of Boolean) With {.CommResultSet = Me.myCommResult, .DataSet = False}
                 End If
             End If
-            WriteToDebug("Reset: CommunicationResult = " & myDADBooleanReponse.CommResult.ToString())
+            WriteToDebug("Reset: CommunicationResult = " & myDADBooleanResponse.CommResult.ToString())
 
-            Me.QUAVARIXLogList.Add(New QUAVARIXLogElement() With {.TestTime = Now, .Method = "Reset", .DADResponse = New DADResponseOfstring() With {.CommResultSet = myDADBooleanReponse.CommResult, .DataSet = CStr(myDADBooleanReponse.Data)}, .LastError = GetLastError, .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
+            Me.QUAVARIXLogList.Add(New QUAVARIXLogElement() With {.TestTime = Now, .Method = "Reset", .DADResponse = New DADResponseOfstring() With {.CommResultSet = myDADBooleanResponse.CommResult, .DataSet = CStr(myDADBooleanResponse.Data)}, .LastError = GetLastError, .LastErrorDescription = System.Enum.GetName(GetType(clsELMComm.enumErrorCodes), .LastError)})
 
-            Return myDADBooleanReponse
+            Return myDADBooleanResponse
         End SyncLock
     End Function
 

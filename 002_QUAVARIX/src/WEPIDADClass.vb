@@ -390,13 +390,13 @@ Partial Public Class WEPIDAD
                     Return False
                 End If
                 Try
-                    AddHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
+                    AddHandler myELMComm.DeviceResponse, AddressOf FlashFirmwareResponse
                     myStatus = myELMComm.FlashFirmware()
                     If myStatus = False Then
                         Return False
                     End If
                 Finally
-                    RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
+                    RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmwareResponse
                 End Try
                 If myDADStringResponse.CommResultSet Then
                     Return False
@@ -406,7 +406,7 @@ Partial Public Class WEPIDAD
                 For i = 0 To strFirmwareToSend.Length - 1
                     If Not String.IsNullOrWhiteSpace(strFirmwareToSend(i)) Then 'there was a CRLF at the end line
                         Try
-                            AddHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
+                            AddHandler myELMComm.DeviceResponse, AddressOf FlashFirmwareResponse
                             Dim intTries As Integer = 0
                             Do
                                 LastError = Nothing
@@ -415,7 +415,7 @@ Partial Public Class WEPIDAD
                             Loop While GetLastError = clsELMComm.enumErrorCodes.RETRY_FLASH And intTries < 5 'this command can be repeated on no response, up to five tries...
                             If GetLastError = clsELMComm.enumErrorCodes.RETRY_FLASH Then Return False
                         Finally
-                            RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmareResponse
+                            RemoveHandler myELMComm.DeviceResponse, AddressOf FlashFirmwareResponse
                         End Try
 
                         If myDADStringResponse.CommResultSet Then

@@ -52,13 +52,13 @@ Partial Public Class WEPIDAD
                     WriteToDebug("")
                     WriteToDebug("Misfire Monitoring Ready: " & myJ1979Response.MisfireMonitoringReady)
                     WriteToDebug("Fuel System Monitoring Ready: " & myJ1979Response.FuelSystemMonitoringReady)
-                    WriteToDebug("Comprehensive Component Monitoring Ready: " & myJ1979Response.ComprehensiveComponentMontioringReady)
+                    WriteToDebug("Comprehensive Component Monitoring Ready: " & myJ1979Response.ComprehensiveComponentMonitoringReady)
                     WriteToDebug("Catalyst Monitoring Ready: " & myJ1979Response.CatalystMonitoringReady)
                     WriteToDebug("Heated Catalyst Monitoring Ready: " & myJ1979Response.HeatedCatalystMonitoringReady)
                     WriteToDebug("Evaporative System Monitoring Ready: " & myJ1979Response.EvaporativeSystemMonitoringReady)
-                    WriteToDebug("Secondary Air System Monitoring Ready: " & myJ1979Response.SecondayAirSystemMonitoringReady)
+                    WriteToDebug("Secondary Air System Monitoring Ready: " & myJ1979Response.SecondaryAirSystemMonitoringReady)
                     WriteToDebug("Oxygen Sensor Monitoring Ready: " & myJ1979Response.OxygenSensorMonitoringReady)
-                    WriteToDebug("Oxygen Sensor Heater Monitoring Ready: " & myJ1979Response.OxygenSendorHeaderMonitoringReady)
+                    WriteToDebug("Oxygen Sensor Heater Monitoring Ready: " & myJ1979Response.OxygenSensorHeaterMonitoringReady)
                     WriteToDebug("EGR and/or VVT Monitoring Ready: " & myJ1979Response.EGRandorVVTSystemMonitoringReady)
 
                 Else
@@ -73,7 +73,7 @@ Partial Public Class WEPIDAD
                     WriteToDebug("")
                     WriteToDebug("Misfire Monitoring Ready: " & myJ1979Response.MisfireMonitoringReady)
                     WriteToDebug("Fuel System Monitoring Ready: " & myJ1979Response.FuelSystemMonitoringReady)
-                    WriteToDebug("Comprehensive Component Monitoring Ready: " & myJ1979Response.ComprehensiveComponentMontioringReady)
+                    WriteToDebug("Comprehensive Component Monitoring Ready: " & myJ1979Response.ComprehensiveComponentMonitoringReady)
                     WriteToDebug("NMHC Catalyst Monitoring Ready: " & myJ1979Response.DieselNMHCCatalystMonitoringReady)
                     WriteToDebug("NOx Aftertreatment Monitoring Ready: " & myJ1979Response.DieselNOxAftertreatmentMonitoringReady)
                     WriteToDebug("Boost Pressure System Monitoring Ready: " & myJ1979Response.DieselBoostPressureSystemMonitoringReady)
@@ -376,7 +376,7 @@ Partial Public Class WEPIDAD
                   And kvPair2.Key <> &HE0 _
                   And Not lstInfoTypes.Contains(kvPair2.Key) Then
 
-                    ' Set before each request so the InfoTypeMessageCountReponse handler returns
+                    ' Set before each request so the InfoTypeMessageCountResponse handler returns
                     ' at once while info types are walked. The early Return False above never sets
                     ' it, and an exception from a request skips the reset at the end.
                     DisableAutoQueryInfotypeSupportedandCount = True
@@ -494,7 +494,7 @@ Partial Public Class WEPIDAD
     ''' <summary>
     ''' Attached by Handles to whatever object myJ1979Response refers to when the event is raised.
     ''' </summary>
-    Private Sub myJ1979Response_InfoTypeMessageCountReponse(ECU As Byte(), InfoType As Byte, Count As UShort, Desciption As String) Handles myJ1979Response.InfoTypeMessageCountReponse
+    Private Sub myJ1979Response_InfoTypeMessageCountResponse(ECU As Byte(), InfoType As Byte, Count As UShort, Description As String) Handles myJ1979Response.InfoTypeMessageCountResponse
         If DisableAutoQueryInfotypeSupportedandCount Then Exit Sub
 
 

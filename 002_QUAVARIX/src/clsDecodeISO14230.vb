@@ -204,8 +204,8 @@ Friend Class clsDecodeISO14230
                                                 ' When the low six bits are zero, the length comes
                                                 ' in a separate length byte after the source address,
                                                 ' and the service ID follows that byte.
-                                                If TestForLenthInFormatByte(byteBuffer) = True Then
-                                                    im.DataByteLength = GetLenthFromFormatByte(byteBuffer)
+                                                If TestForLengthInFormatByte(byteBuffer) = True Then
+                                                    im.DataByteLength = GetLengthFromFormatByte(byteBuffer)
                                                     ' Sized to exactly DataByteLength elements. Element
                                                     ' 0 is the service ID.
                                                     ReDim byteData(0 To im.DataByteLength - 1)
@@ -219,7 +219,7 @@ Friend Class clsDecodeISO14230
                                         If bDataByteFlag = False And bSourceAddressFlag = True Then
                                             If bLengthByteFlag = False Then
                                             'Next byte will be the length byte - so test for the length byte
-                                                If TestForLenthInLengthByte(byteBuffer) = True Then
+                                                If TestForLengthInLengthByte(byteBuffer) = True Then
                                                     im.DataByteLength = byteBuffer
                                                     ' The value of the length byte, 1 to 255, becomes
                                                     ' the data length, which can exceed the 63 allowed
@@ -263,7 +263,7 @@ Friend Class clsDecodeISO14230
                                                     ' so messages already raised do not share a source
                                                     ' address array.
                                                     Dim byteTemp(0 To 0) As Byte
-                                                    byteTemp(0) = CByte(byteBuffer)
+                                                    byteTemp(0) = byteBuffer
                                                     im.SourceAddress = byteTemp
                                                     im.SourceAddressDescription = DecodeAddress(byteBuffer)
                                                     bSourceAddressFlag = True
@@ -397,7 +397,7 @@ Friend Class clsDecodeISO14230
             End Select
             Return enumAddressMode.NoAddressInformation
         End Function
-        Private Function TestForLenthInFormatByte(ByVal byteToTest As Byte) As Boolean
+        Private Function TestForLengthInFormatByte(ByVal byteToTest As Byte) As Boolean
             ' For example, 0x86 gives 6, so the length is in the format byte. 0x80 gives 0, so a
             ' length byte must follow.
             If (byteToTest And &H3F) > 0 Then '0011 1111 Bitwise AND  to find value < 64
@@ -406,11 +406,11 @@ Friend Class clsDecodeISO14230
                 Return False
             End If
         End Function
-        Private Function GetLenthFromFormatByte(ByVal byteToTest As Byte) As Byte
+        Private Function GetLengthFromFormatByte(ByVal byteToTest As Byte) As Byte
         ' Values range from 0 to 63. For example, 0xC3 gives 3.
         Return CByte(byteToTest And &H3F) '0011 1111 Bitwise AND  to find value < 64
         End Function
-        Private Function TestForLenthInLengthByte(ByVal byteToTest As Byte) As Boolean
+        Private Function TestForLengthInLengthByte(ByVal byteToTest As Byte) As Boolean
             '--- 00000001 Minimum length
             If byteToTest > 0 Then
                 Return True
@@ -418,7 +418,7 @@ Friend Class clsDecodeISO14230
                 Return False
             End If
         End Function
-        Private Function TestForPhsicalAddress(ByVal byteToTest As Byte) As Boolean
+        Private Function TestForPhysicalAddress(ByVal byteToTest As Byte) As Boolean
             'Values taken from ISO 14230-4 hex hex with proper Capatalization (Avoid $78 Service ID)
             Select Case byteToTest
                 Case &H10 '$10 Engine Controll Module

@@ -80,7 +80,7 @@ Friend Class clsDecodeISO15765
             Dim bSingleFrameLength As Boolean
             Dim bFlowStatus As Boolean
             Dim bFlowControlBlockSize As Boolean
-            Dim bFlowControlSeperationTime As Boolean
+            Dim bFlowControlSeparationTime As Boolean
             Dim bDataBytes As Boolean
             Dim bServiceIdentifier As Boolean
 
@@ -357,7 +357,7 @@ Friend Class clsDecodeISO15765
                             If Not bDataLength Then
                                 Select Case myMessage.PCIType
                                     Case clsISO15765Message.enumProtocolControlInformation.FirstFrame
-                                        myMessage.FirstFrameDataLength = CType(myMessage.FirstFrameDataLength Or CurrentByte, UInt16)
+                                        myMessage.FirstFrameDataLength = myMessage.FirstFrameDataLength Or CurrentByte
                                         myMessage.DataByteLength = myMessage.FirstFrameDataLength
                                         ' The whole payload buffer is allocated from the first
                                         ' frame, and consecutive frames write into this same
@@ -383,9 +383,9 @@ Friend Class clsDecodeISO15765
                             ' Reached in practice by flow control after its block size. For an
                             ' undefined PCI nibble the PCI byte itself lands here, and the
                             ' rest of the frame is then skipped.
-                            If Not bFlowControlSeperationTime Then
-                                myMessage.SeperationTime = CurrentByte
-                                bFlowControlSeperationTime = True
+                            If Not bFlowControlSeparationTime Then
+                                myMessage.SeparationTime = CurrentByte
+                                bFlowControlSeparationTime = True
                                 byteDetermineProtocolControlInformationIndex = i + 1
                                 bPCIType = True
                                 Continue For
@@ -470,7 +470,7 @@ Friend Class clsDecodeISO15765
                     bSingleFrameLength = False
                     bFlowStatus = False
                     bFlowControlBlockSize = False
-                    bFlowControlSeperationTime = False
+                    bFlowControlSeparationTime = False
                     bDataBytes = False
                     bServiceIdentifier = False
                     p = 0

@@ -70,7 +70,7 @@ Friend Class clsDecodeISO9141
         Dim bytData() As Byte
         Dim bytChecksum As Byte
 
-        Dim objISO15765Message As clsISO9141Message
+        Dim objISO9141Message As clsISO9141Message
 
         Try
             lngHexCounter = 0
@@ -109,11 +109,11 @@ Friend Class clsDecodeISO9141
                             ' A fresh message object is made for every byte until a header is
                             ' seen, so bytes before the header are dropped from the message and
                             ' from the running sum.
-                            objISO15765Message = New clsISO9141Message
+                            objISO9141Message = New clsISO9141Message
 
                             ' This should be 0x48
                             If bytValue = &H48 Or bytValue = &H68 Then
-                                objISO15765Message.HeaderType = bytValue
+                                objISO9141Message.HeaderType = bytValue
                                 bHeaderFound = True
                                 ' CompleteMessage is built from the header through the checksum.
                                 lngStartCounter = lngCounter
@@ -123,9 +123,9 @@ Friend Class clsDecodeISO9141
                         Else
                             ' Target Address
                             If bTargetAddressFound = False Then
-                                objISO15765Message.TargetAddress = bytValue
-                                objISO15765Message.TargetAddressDescription = DecodeAddress(bytValue)
-                                objISO15765Message.AddressMode = TestForAddressMode(bytValue)
+                                objISO9141Message.TargetAddress = bytValue
+                                objISO9141Message.TargetAddressDescription = DecodeAddress(bytValue)
+                                objISO9141Message.AddressMode = TestForAddressMode(bytValue)
                                 bTargetAddressFound = True
                             Else
                                 ' Source Address
@@ -134,8 +134,8 @@ Friend Class clsDecodeISO9141
                                     ' single source byte.
                                     Dim bytSourceAddress(0) As Byte
                                     bytSourceAddress(0) = bytValue
-                                    objISO15765Message.SourceAddress = bytSourceAddress
-                                    objISO15765Message.SourceAddressDescription = DecodeAddress(bytValue)
+                                    objISO9141Message.SourceAddress = bytSourceAddress
+                                    objISO9141Message.SourceAddressDescription = DecodeAddress(bytValue)
                                     bSourceAddressFound = True
                                 Else
                                     ' Get the DataBytes
@@ -145,8 +145,8 @@ Friend Class clsDecodeISO9141
                                             bFirstDataBytefound = True
                                             ' The first data byte is the service identifier and is
                                             ' also kept as bytData(0).
-                                            objISO15765Message.ServiceIdentifier = bytValue
-                                            objISO15765Message.ServiceIdentifierDescription = DecodeServiceIdentifier(bytValue)
+                                            objISO9141Message.ServiceIdentifier = bytValue
+                                            objISO9141Message.ServiceIdentifierDescription = DecodeServiceIdentifier(bytValue)
                                         End If
 
                                         ' bytData has seven slots (0 to 6). An eighth data byte
@@ -164,19 +164,19 @@ Friend Class clsDecodeISO9141
                                             ' Shrinks the array to the bytes actually read, so
                                             ' DataByte.Length equals the data byte count.
                                             ReDim Preserve bytData(lngHexCounter)
-                                            objISO15765Message.DataByte = bytData
+                                            objISO9141Message.DataByte = bytData
                                             bCheckSumByteFound = True
                                         End If
                                         lngHexCounter = lngHexCounter + 1
                                     Else
                                         ' If we reach here then we are ready to decode the Checksum value
                                         If bDataByteCountOK = False Then
-                                            objISO15765Message.Checksum = bytValue
+                                            objISO9141Message.Checksum = bytValue
 
                                             ' Both outcomes raise MessageDecoded and only
                                             ' ChecksumValid differs, so handlers must check it.
                                             If bytValue = bytChecksum Then
-                                                objISO15765Message.ChecksumValid = True
+                                                objISO9141Message.ChecksumValid = True
                                                 ' Raise a MessageDecoded Event
                                                 For lngEndCounter = lngStartCounter To lngCounter
                                                     ' Tokens that are not two-character hex are left out
@@ -185,27 +185,27 @@ Friend Class clsDecodeISO9141
                                                     If Len(astrRawMessage(lngEndCounter)) = 2 Then
                                                         ' If this is an hexidecimal char
                                                         If IsNumeric("&H" & astrRawMessage(lngEndCounter)) Then
-                                                            objISO15765Message.CompleteMessage = objISO15765Message.CompleteMessage & astrRawMessage(lngEndCounter) & " "
+                                                            objISO9141Message.CompleteMessage = objISO9141Message.CompleteMessage & astrRawMessage(lngEndCounter) & " "
                                                         End If
                                                     End If
                                                 Next
                                                 ' Drops the trailing space left after the last byte.
-                                                objISO15765Message.CompleteMessage = Trim(objISO15765Message.CompleteMessage)
-                                                RaiseEvent MessageDecoded(objISO15765Message)
+                                                objISO9141Message.CompleteMessage = Trim(objISO9141Message.CompleteMessage)
+                                                RaiseEvent MessageDecoded(objISO9141Message)
                                             Else
-                                                objISO15765Message.ChecksumValid = False
+                                                objISO9141Message.ChecksumValid = False
                                                 For lngEndCounter = lngStartCounter To lngCounter
                                                     If Len(astrRawMessage(lngEndCounter)) = 2 Then
                                                         ' If this is an hexidecimal char
                                                         If IsNumeric("&H" & astrRawMessage(lngEndCounter)) Then
-                                                            objISO15765Message.CompleteMessage = objISO15765Message.CompleteMessage & astrRawMessage(lngEndCounter) & " "
+                                                            objISO9141Message.CompleteMessage = objISO9141Message.CompleteMessage & astrRawMessage(lngEndCounter) & " "
                                                         End If
                                                     End If
                                                 Next
 
-                                                objISO15765Message.CompleteMessage = Trim(objISO15765Message.CompleteMessage)
+                                                objISO9141Message.CompleteMessage = Trim(objISO9141Message.CompleteMessage)
                                                 ' Raise a MessageDecoded Event
-                                                RaiseEvent MessageDecoded(objISO15765Message)
+                                                RaiseEvent MessageDecoded(objISO9141Message)
                                             End If
                                             ' Clears all state so that a further message on the
                                             ' same line can start at its own header byte.
@@ -250,7 +250,7 @@ Friend Class clsDecodeISO9141
         End Select
     End Function
 
-    Private Function TestForLenthInFormatByte(ByVal byteToTest As Byte) As Boolean
+    Private Function TestForLengthInFormatByte(ByVal byteToTest As Byte) As Boolean
         ' The low six bits (mask 0x3F) carry the length. For 0x85 they give 5; for 0x80 they are
         ' zero and this returns False.
         If (byteToTest And &H3FS) > 0 Then
@@ -260,12 +260,12 @@ Friend Class clsDecodeISO9141
         End If
     End Function
 
-    Private Function GetLenthFromFormatByte(ByVal byteToTest As Byte) As Byte
+    Private Function GetLengthFromFormatByte(ByVal byteToTest As Byte) As Byte
         ' For 0xC7 this returns 0xC7 And 0x3F = 7.
         Return (byteToTest And &H3FS)
     End Function
 
-    Private Function TestForLenthInLengthByte(ByVal byteToTest As Byte) As Boolean
+    Private Function TestForLengthInLengthByte(ByVal byteToTest As Byte) As Boolean
         If byteToTest > 0 Then
             Return True
         Else
@@ -273,7 +273,7 @@ Friend Class clsDecodeISO9141
         End If
     End Function
 
-    Private Function TestForPhsicalAddress(ByVal byteToTest As Byte) As Boolean
+    Private Function TestForPhysicalAddress(ByVal byteToTest As Byte) As Boolean
         Select Case byteToTest
             Case &H10S
                 Return True

@@ -67,7 +67,7 @@ Friend Class clsDecodeSAEJ1850
             Dim bMessageTypeSelectFound As Boolean
             Dim bTargetAddressFound As Boolean
             Dim bSourceAddressFound As Boolean
-            Dim bServiceIdentifer As Boolean
+            Dim bServiceIdentifier As Boolean
             Dim bEndFound As Boolean
             Dim bChecksumFound As Boolean
             Dim bb As Byte
@@ -122,12 +122,12 @@ Friend Class clsDecodeSAEJ1850
 
 
                             Select Case objDecodedJ1850Message.J1850HeaderFormat
-                                Case clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderOneByteForm
+                                Case clsSAEJ1850Message.enumJ1850HeaderFormat.ConsolidatedHeaderOneByteForm
 
                                     If bPriorityFound = False Then
                                         ' Example: header &H68 And &HE0 gives &H60, and shifting
                                         ' right by 5 gives 3.
-                                        objDecodedJ1850Message.Priority = (CByte(bb And constPriorityMask)) >> 5
+                                        objDecodedJ1850Message.Priority = (bb And constPriorityMask) >> 5
                                         bPriorityFound = True
                                     End If
                                     If bInFrameResponseKBitFound = False Then objDecodedJ1850Message.InFrameResponse = Me.TestInFrameResponse(bb)
@@ -141,7 +141,7 @@ Friend Class clsDecodeSAEJ1850
                         Else
                             Select Case objDecodedJ1850Message.J1850HeaderFormat
 
-                                Case clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderOneByteForm
+                                Case clsSAEJ1850Message.enumJ1850HeaderFormat.ConsolidatedHeaderOneByteForm
                                     ' Header, target and source take three tokens ahead of the
                                     ' data.
                                     uintHeaderBytes = 3
@@ -160,7 +160,7 @@ Friend Class clsDecodeSAEJ1850
                                                 ' The source address byte is also stored as the
                                                 ' message identifier.
                                                 objDecodedJ1850Message.SourceAddress = New Byte() {bb}
-                                                objDecodedJ1850Message.ConolidatedHeaderThreeByteMessageIdentifer = bb
+                                                objDecodedJ1850Message.ConsolidatedHeaderThreeByteMessageIdentifier = bb
                                                 bSourceAddressFound = True
                                                 Continue For
                                             ElseIf bEndFound = False Then
@@ -168,8 +168,8 @@ Friend Class clsDecodeSAEJ1850
 
                                                 ' The first data byte doubles as the service
                                                 ' identifier and also stays in DataByte.
-                                                If bServiceIdentifer = False Then
-                                                    bServiceIdentifer = True
+                                                If bServiceIdentifier = False Then
+                                                    bServiceIdentifier = True
                                                     objDecodedJ1850Message.ServiceIdentifier = bb
                                                     objDecodedJ1850Message.ServiceIdentifierDescription = DecodeServiceIdentifier(bb)
                                                 End If
@@ -246,7 +246,7 @@ Friend Class clsDecodeSAEJ1850
                                                 bTargetAddressFound = False
                                                 bEndFound = False
                                                 bChecksumFound = False
-                                                bServiceIdentifer = False
+                                                bServiceIdentifier = False
                                                 byteBuffer = Nothing
                                                 intMessageByteCount = 0
                                                 ReDim byteDataBytes(0)
@@ -286,9 +286,9 @@ Friend Class clsDecodeSAEJ1850
         bolValue = Convert.ToBoolean(byteToTest And constHeaderMask)
 
         If bolValue = True Then
-            Return clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderOneByteForm
+            Return clsSAEJ1850Message.enumJ1850HeaderFormat.ConsolidatedHeaderOneByteForm
         Else
-            Return clsSAEJ1850Message.enumJ1850HeaderFormat.ConolidatedHeaderOneByteForm
+            Return clsSAEJ1850Message.enumJ1850HeaderFormat.ConsolidatedHeaderOneByteForm
         End If
     End Function
 

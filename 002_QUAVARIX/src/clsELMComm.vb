@@ -38,7 +38,7 @@ Class clsELMComm
     ''' <summary>
     ''' Copied to the socket only in OpenComPort.
     ''' </summary>
-    Dim m_SocketThreadModel As SocketWrench.ThreadingModel = 0
+    Dim m_SocketThreadModel As SocketWrench.ThreadingModel = SocketWrench.ThreadingModel.Single_Thread
 
 
     'WEP board vs Pre-WEP board
@@ -1206,16 +1206,16 @@ Class clsELMComm
 
                 'Gather Response
                 If Not bAsynchronous Then
-                    Dim bTriggerExit As Boolean
+                    Dim bRetVal As Boolean
 
                     RaiseEvent DeviceDebug("SendData: Calling SerialReceiveDataBlocking - Me.CurrentMode: [" & DecodeCurrentMode(Me.CurrentMode) & "]")
-                    bTriggerExit = SerialReceiveDataBlocking()
-                    RaiseEvent DeviceDebug("SendData: Done Calling SerialReceiveDataBlocking - bRetVal: [" & bTriggerExit & "] - Me.CurrentMode: [" & DecodeCurrentMode(Me.CurrentMode) & "]")
+                    bRetVal = SerialReceiveDataBlocking()
+                    RaiseEvent DeviceDebug("SendData: Done Calling SerialReceiveDataBlocking - bRetVal: [" & bRetVal & "] - Me.CurrentMode: [" & DecodeCurrentMode(Me.CurrentMode) & "]")
 
 
                     ' A failed or timed-out receive stops any running timer and returns to idle,
                     ' so the next command is accepted.
-                    If Not bTriggerExit Then
+                    If Not bRetVal Then
                         QuitTimer()
                         Me.CurrentMode = enumModes.idle
                         SendData = False

@@ -32,7 +32,7 @@ Friend Class clsISO14230Message : Implements IOBDMessage
     ''' <summary>
     ''' No length match with byteDataByte is enforced here.
     ''' </summary>
-    Private strDataByteDescrption() As String
+    Private strDataByteDescription() As String
     Private byteChecksum As Byte
     ''' <summary>
     ''' Only holds a result. No checksum is computed or compared against byteChecksum in this class.
@@ -180,10 +180,10 @@ Friend Class clsISO14230Message : Implements IOBDMessage
 
     Public Property DataByteDescription() As String()
         Get
-            Return strDataByteDescrption
+            Return strDataByteDescription
         End Get
         Set(ByVal value() As String)
-            strDataByteDescrption = value
+            strDataByteDescription = value
         End Set
     End Property
 

@@ -37,7 +37,7 @@ Friend Class clsISO15765Message : Implements IOBDMessage
     Private byteSequenceNumber As Byte
     Private byteFlowStatus As Byte
     Private byteBlockSize As Byte
-    Private byteSeperationTime As Byte
+    Private byteSeparationTime As Byte
 
     ' Application Layer
     Private byteServiceIdentifier As Byte
@@ -45,7 +45,7 @@ Friend Class clsISO15765Message : Implements IOBDMessage
 
     Private intDataByteLength As Integer
     Private byteDataByte() As Byte
-    Private strDataByteDescrption() As String
+    Private strDataByteDescription() As String
 
     Private byteChecksum As Byte
     Private bChecksumValid As Boolean
@@ -263,12 +263,12 @@ Friend Class clsISO15765Message : Implements IOBDMessage
         End Set
     End Property
 
-    Public Property SeperationTime() As Byte
+    Public Property SeparationTime() As Byte
         Get
-            Return byteSeperationTime
+            Return byteSeparationTime
         End Get
         Set(ByVal value As Byte)
-            byteSeperationTime = value
+            byteSeparationTime = value
         End Set
     End Property
 
@@ -317,10 +317,10 @@ Friend Class clsISO15765Message : Implements IOBDMessage
 
     Public Property DataByteDescription() As String()
         Get
-            Return strDataByteDescrption
+            Return strDataByteDescription
         End Get
         Set(ByVal value() As String)
-            strDataByteDescrption = value
+            strDataByteDescription = value
         End Set
     End Property
 

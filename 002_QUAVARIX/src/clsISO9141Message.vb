@@ -26,11 +26,11 @@ Friend Class clsISO9141Message : Implements IOBDMessage
     Private strServiceIdentifierDescription As String
     ''' <summary>
     ''' Kept apart from byteDataByte. Assigning one leaves the other unchanged, and no length match
-    ''' with strDataByteDescrption is enforced.
+    ''' with strDataByteDescription is enforced.
     ''' </summary>
     Private intDataByteLength As Integer
     Private byteDataByte() As Byte
-    Private strDataByteDescrption() As String
+    Private strDataByteDescription() As String
     Private byteChecksum As Byte
     ''' <summary>
     ''' Only holds a result. No checksum is computed or compared against byteChecksum in this class.
@@ -170,10 +170,10 @@ Friend Class clsISO9141Message : Implements IOBDMessage
 
     Public Property DataByteDescription() As String()
         Get
-            Return strDataByteDescrption
+            Return strDataByteDescription
         End Get
         Set(ByVal value() As String)
-            strDataByteDescrption = value
+            strDataByteDescription = value
         End Set
     End Property
 

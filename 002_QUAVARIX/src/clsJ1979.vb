@@ -47,7 +47,7 @@ Public Class clsJ1979
     ''' </summary>
     Protected Enum enumSIDPR As Integer
         Request_Current_Powertrain_Diagnostic_Data_Response = &H41
-        Request_Powertrain_Freeze_Frame_Data_Response_Response = &H42
+        Request_Powertrain_Freeze_Frame_Data_Response = &H42
         Request_Emission_Related_Diagnostic_Trouble_Codes_Response = &H43
         Clear_Reset_Emission_Related_Diagnostic_Information_Response = &H44
         Request_Oxygen_Sensor_Monitoring_Test_Results_Response = &H45
@@ -142,7 +142,7 @@ Public Class clsJ1979
     Public FuelSystemMonitoringSupported As Boolean
     Public FuelSystemMonitoringReady As Boolean
     Public ComprehensiveComponentMonitoringSupported As Boolean
-    Public ComprehensiveComponentMontioringReady As Boolean
+    Public ComprehensiveComponentMonitoringReady As Boolean
     Public CompressionIgnitionMonitoringSupported As Boolean
     Public CompressionIgnitionMonitoringReady As Boolean
     Public CatalystMonitoringSupported As Boolean
@@ -152,11 +152,11 @@ Public Class clsJ1979
     Public EvaporativeSystemMonitoringSupported As Boolean
     Public EvaporativeSystemMonitoringReady As Boolean
     Public SecondaryAirSystemMonitoringSupported As Boolean
-    Public SecondayAirSystemMonitoringReady As Boolean
+    Public SecondaryAirSystemMonitoringReady As Boolean
     Public OxygenSensorMonitoringSupported As Boolean
     Public OxygenSensorMonitoringReady As Boolean
     Public OxygenSensorHeaterMonitoringSupported As Boolean
-    Public OxygenSendorHeaderMonitoringReady As Boolean
+    Public OxygenSensorHeaterMonitoringReady As Boolean
     Public EGRandorVVTSystemMonitoringSupported As Boolean
     Public EGRandorVVTSystemMonitoringReady As Boolean
     Public DieselNMHCCatalystMonitoringSupported As Boolean
@@ -253,14 +253,14 @@ Public Class clsJ1979
     Public Event ProtocolError(ByVal ProtocolError As enumProtocolErrors, ByVal strToWrite As String)
     Public Event NegativeResponseReceived(ByVal ECU() As Byte, ByVal SIDRQ As enumSIDRQ, ByVal RC As Byte, ByVal Description As String)
     Public Event EmissionsRelatedDTCResponse(ByVal ECU() As Byte, ByVal DTC As String)
-    Public Event EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycleResponse(ByVal ECU() As Byte, ByVal DTC As String)
+    Public Event EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycleResponse(ByVal ECU() As Byte, ByVal DTC As String)
     Public Event EmissionsRelatedDTCwithPermanentStatusResponse(ByVal ECU() As Byte, ByVal DTC As String)
     Public Event GenericCurrentPowerTrainDiagnosticResponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal DataBytes() As Byte, ByVal bBarInfoTypeFail As Boolean)
     Public Event SupportedPIDSResponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal cPID As clsPID)
-    Public Event PIDsReponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal Description As String, ByVal Data As String)
+    Public Event PIDsResponse(ByVal ECU() As Byte, ByVal PID As Byte, ByVal Description As String, ByVal Data As String)
     Public Event SupportedInfoTypesResponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal cInfoType As clsInfoType)
-    Public Event InfoTypeMessageCountReponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal Count As UInt16, ByVal Desciption As String)
-    Public Event InfoTypeReponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal Description As String, ByVal Data As String)
+    Public Event InfoTypeMessageCountResponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal Count As UInt16, ByVal Description As String)
+    Public Event InfoTypeResponse(ByVal ECU() As Byte, ByVal InfoType As Byte, ByVal Description As String, ByVal Data As String)
 
     ''' <summary>
     ''' This decodes the response held in res_service_specific_data_byte. IsCAN, ECU and the buffer
@@ -400,7 +400,7 @@ Public Class clsJ1979
                         ' entry.
                         byte_count_index = (i + 1)
                     Loop While i < Me.res_service_specific_data_byte.GetUpperBound(0)
-                Case enumSIDPR.Request_Powertrain_Freeze_Frame_Data_Response_Response
+                Case enumSIDPR.Request_Powertrain_Freeze_Frame_Data_Response
                     single_pid_res_service_specific_data_byte = Me.res_service_specific_data_byte
                     If Me.res_service_specific_data_byte(enumDataByte.DataByte2) Mod &H20 = 0 Then Me.SupportedPIDS()
                     RaiseEvent GenericCurrentPowerTrainDiagnosticResponse(Me.ECU, Me.res_service_specific_data_byte(enumDataByte.DataByte2), Me.res_service_specific_data_byte, False)
@@ -433,13 +433,13 @@ Public Class clsJ1979
                     RaiseEvent GenericCurrentPowerTrainDiagnosticResponse(Me.ECU, Me.res_service_specific_data_byte(enumDataByte.DataByte2), Me.res_service_specific_data_byte, False)
                 Case enumSIDPR.Request_Emission_Related_Diagnostic_Trouble_Codes_Detected_During_Current_or_Last_Completed_Driving_Cycle_Response
                     If Me.IsCAN Then
-                        If Not Me.EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycleCAN() Then
+                        If Not Me.EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycleCAN() Then
                             If Me.bReturnGenericResponses = False Then
                                 RaiseEvent ProtocolError(enumProtocolErrors.InvalidData, "Error Decoding DTC's!")
                             End If
                         End If
                     Else
-                        If Not Me.EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycle() Then
+                        If Not Me.EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycle() Then
                             If Me.bReturnGenericResponses = False Then
                                 RaiseEvent ProtocolError(enumProtocolErrors.InvalidData, "Error Decoding DTC's!")
                             End If
@@ -761,7 +761,7 @@ Public Class clsJ1979
                             PID_Base = (PID_Base + 1) And &HFF
                         Next
                     Next
-                Case enumSIDPR.Request_Powertrain_Freeze_Frame_Data_Response_Response
+                Case enumSIDPR.Request_Powertrain_Freeze_Frame_Data_Response
                     PID_Base = Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte2) + 1
                     For i As enumFreezeFrameMnemonic = enumFreezeFrameMnemonic.DATA_A To enumFreezeFrameMnemonic.DATA_D
                         For j As Integer = 7 To 0 Step -1
@@ -936,7 +936,7 @@ Public Class clsJ1979
                 dictSupportedInfoTypes.Item(infotype) = dictLookUpInfotype
 
             End If
-            RaiseEvent InfoTypeReponse(Me.ECU, infotype, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+            RaiseEvent InfoTypeResponse(Me.ECU, infotype, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
 
             'set the infotype message count, should appear directly after the message count info type
             If dictSupportedInfoTypes.TryGetValue(infotype + 1, dictLookUpInfotype) = True Then
@@ -1072,7 +1072,7 @@ Public Class clsJ1979
             If MessageCount = dictLookUpInfotype.MessageCount Then
                 MessageCount = 0
                 dictLookUpInfotype.Value = VIN
-                RaiseEvent InfoTypeReponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+                RaiseEvent InfoTypeResponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
             End If
 
             Return True
@@ -1110,7 +1110,7 @@ Public Class clsJ1979
                 i += 1
             End While
             dictLookUpInfotype.Value = VIN
-            RaiseEvent InfoTypeReponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+            RaiseEvent InfoTypeResponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
             Return True
         Catch ex As Exception
             Return False
@@ -1180,7 +1180,7 @@ Public Class clsJ1979
             If MessageCount = dictLookUpInfotype.MessageCount Then
                 MessageCount = 0
                 dictLookUpInfotype.Value = CalID
-                RaiseEvent InfoTypeReponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+                RaiseEvent InfoTypeResponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
             End If
 
 
@@ -1218,7 +1218,7 @@ Public Class clsJ1979
             Next
 
             dictLookUpInfotype.Value = CalID
-            RaiseEvent InfoTypeReponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+            RaiseEvent InfoTypeResponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
             Return True
         Catch ex As Exception
 
@@ -1270,7 +1270,7 @@ Public Class clsJ1979
             If MessageCount = dictLookUpInfotype.MessageCount Then
                 MessageCount = 0
                 dictLookUpInfotype.Value = CVN
-                RaiseEvent InfoTypeReponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+                RaiseEvent InfoTypeResponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
             End If
             Return True
         Catch ex As Exception
@@ -1296,7 +1296,7 @@ Public Class clsJ1979
             Next
 
             dictLookUpInfotype.Value = CVN
-            RaiseEvent InfoTypeReponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
+            RaiseEvent InfoTypeResponse(Me.ECU, PID, dictLookUpInfotype.Description, dictLookUpInfotype.Value)
             Return True
         Catch ex As Exception
             Return False
@@ -1324,7 +1324,7 @@ Public Class clsJ1979
             Me.CompressionIgnitionMonitoringSupported = Me.CompressionIgnitionMonitoringSupported Or Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And 8)
             Me.MisfireMonitoringReady = Me.MisfireMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And 16))
             Me.FuelSystemMonitoringReady = Me.FuelSystemMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And 32))
-            Me.ComprehensiveComponentMontioringReady = Me.ComprehensiveComponentMontioringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And 64))
+            Me.ComprehensiveComponentMonitoringReady = Me.ComprehensiveComponentMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte4) And 64))
 
             ' The accumulated compression-ignition flag is tested, not this response's bit. Once
             ' any response reports it, later responses are read with the diesel bit layout.
@@ -1341,9 +1341,9 @@ Public Class clsJ1979
                 Me.CatalystMonitoringReady = Me.CatalystMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 1))
                 Me.HeatedCatalystMonitoringReady = Me.HeatedCatalystMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 2))
                 Me.EvaporativeSystemMonitoringReady = Me.EvaporativeSystemMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 4))
-                Me.SecondayAirSystemMonitoringReady = Me.SecondayAirSystemMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 8))
+                Me.SecondaryAirSystemMonitoringReady = Me.SecondaryAirSystemMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 8))
                 Me.OxygenSensorMonitoringReady = Me.OxygenSensorMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 32))
-                Me.OxygenSendorHeaderMonitoringReady = Me.OxygenSendorHeaderMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 64))
+                Me.OxygenSensorHeaterMonitoringReady = Me.OxygenSensorHeaterMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 64))
                 Me.EGRandorVVTSystemMonitoringReady = Me.EGRandorVVTSystemMonitoringReady Or (Not Convert.ToBoolean(Me.single_pid_res_service_specific_data_byte(enumDataByte.DataByte6) And 128))
             Else
                 ' Bits 2 and 4 (values 4 and 16) of bytes C and D are not read in the compression
@@ -1455,7 +1455,7 @@ Public Class clsJ1979
         End Try
     End Function
 
-    Protected Function EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycle() As Boolean
+    Protected Function EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycle() As Boolean
         Dim dictString As String
         Dim dictLookUpRow As DataRow()
         Try
@@ -1483,7 +1483,7 @@ Public Class clsJ1979
                             dictPendingDTC.Item(dictString) = dictLookUpRow(0)("DTC_Naming") & " " & dictLookUpRow(0)("Location")
                         End If
                     End If
-                    RaiseEvent EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycleResponse(Me.ECU, dictString)
+                    RaiseEvent EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycleResponse(Me.ECU, dictString)
                 End If
             Next
             Return True
@@ -1491,7 +1491,7 @@ Public Class clsJ1979
             Return False
         End Try
     End Function
-    Protected Function EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycleCAN() As Boolean
+    Protected Function EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycleCAN() As Boolean
         Dim dictString As String
         Dim dictLookUpRow As DataRow()
         Try
@@ -1519,7 +1519,7 @@ Public Class clsJ1979
                             dictPendingDTC.Item(dictString) = dictLookUpRow(0)("DTC_Naming") & " " & dictLookUpRow(0)("Location")
                         End If
                     End If
-                    RaiseEvent EmissionsRelatedDTCDDetectedDuringCurrentorLastCompletedDrivingCycleResponse(Me.ECU, dictString)
+                    RaiseEvent EmissionsRelatedDTCDetectedDuringCurrentorLastCompletedDrivingCycleResponse(Me.ECU, dictString)
                 End If
             Next
             Return True

@@ -10,8 +10,8 @@ Class clsSAEJ1850Message
     'This is currently supporting only SAE J1850 Specification messages
     Enum enumJ1850HeaderFormat
         SingleByteHeader
-        ConolidatedHeaderOneByteForm
-        ConolidatedHeaderThreeByteForm 'MSG ID = 106
+        ConsolidatedHeaderOneByteForm
+        ConsolidatedHeaderThreeByteForm 'MSG ID = 106
     End Enum
     'Message Principals
     Enum enumAddressingMode
@@ -30,7 +30,7 @@ Class clsSAEJ1850Message
 
     ''' <summary>
     ''' Explicit values, so these are the numbers read back through
-    ''' ConolidatedHeaderThreeByteMessageIdentifer: 106 for command and 107 for status.
+    ''' ConsolidatedHeaderThreeByteMessageIdentifier: 106 for command and 107 for status.
     ''' </summary>
     Enum enumSAE21784MessageId
         Command_Legislated_Diagnostics = 106
@@ -125,13 +125,13 @@ Class clsSAEJ1850Message
         End Get
     End Property
     'Property FunctionalTargetAddressType()
-    Private m_FunctionalTargetAdddressType As enumFunctionalTargetAddressType
+    Private m_FunctionalTargetAddressType As enumFunctionalTargetAddressType
     Public Property FunctionalTargetAddressType As enumFunctionalTargetAddressType
         Set(value As enumFunctionalTargetAddressType)
-            m_FunctionalTargetAdddressType = value
+            m_FunctionalTargetAddressType = value
         End Set
         Get
-            Return m_FunctionalTargetAdddressType
+            Return m_FunctionalTargetAddressType
         End Get
     End Property
     'Property SourceAddress() '1 byte address
@@ -148,19 +148,19 @@ Class clsSAEJ1850Message
             byteSourceAddress = value
         End Set
     End Property
-    'Property ConolidatedHeaderThreeByteMessageIdentifer()
-    Private m_ConolidatedHeaderThreeByteMessageIdentifer As enumSAE21784MessageId
+    'Property ConsolidatedHeaderThreeByteMessageIdentifier()
+    Private m_ConsolidatedHeaderThreeByteMessageIdentifier As enumSAE21784MessageId
 
     ''' <summary>
     ''' The byte is held in an enumSAE21784MessageId field, so 106 and 107 match the named
     ''' identifiers. Any other byte is kept as an unnamed value and reads back unchanged.
     ''' </summary>
-    Public Property ConolidatedHeaderThreeByteMessageIdentifer As Byte
+    Public Property ConsolidatedHeaderThreeByteMessageIdentifier As Byte
         Set(value As Byte)
-            m_ConolidatedHeaderThreeByteMessageIdentifer = value
+            m_ConsolidatedHeaderThreeByteMessageIdentifier = value
         End Set
         Get
-            Return m_ConolidatedHeaderThreeByteMessageIdentifer
+            Return m_ConsolidatedHeaderThreeByteMessageIdentifier
         End Get
     End Property
 
@@ -243,13 +243,13 @@ Class clsSAEJ1850Message
         End Get
     End Property
     'Property DataByteDescription()
-    Private strDataByteDescrption() As String
+    Private strDataByteDescription() As String
     Public Property DataByteDescription As String()
         Set(value As String())
-            strDataByteDescrption = value
+            strDataByteDescription = value
         End Set
         Get
-            Return strDataByteDescrption
+            Return strDataByteDescription
         End Get
     End Property
     'Property Checksum()
