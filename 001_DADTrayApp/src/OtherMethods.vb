@@ -18,12 +18,12 @@ Module OtherMethods
     Public myOnlineIcon As Icon
     Public myOfflineIcon As Icon
 
-    Private About As frmAbout
-    Private QT As frmQuicktest
-    Private ST As frmSelfTest
-    Private FC As frmConfiguration
-    Private CC As frmClearCodes
-    Private FW As frmFirmwareWizard
+    Private myAbout As frmAbout
+    Private myQuickTest As frmQuicktest
+    Private mySelfTest As frmSelfTest
+    Private myConfiguration As frmConfiguration
+    Private myClearCodes As frmClearCodes
+    Private myFirmwareWizard As frmFirmwareWizard
 
     Public strPort As String
     Public strSelfTesterPort As String
@@ -50,82 +50,82 @@ Module OtherMethods
 
         ' ShowDialog is modal, so the field is set only while the dialog is open. A repeated
         ' request returns instead of opening a second copy.
-        If Not About Is Nothing Then
-            If Not About.IsDisposed Then
+        If Not myAbout Is Nothing Then
+            If Not myAbout.IsDisposed Then
                 Return
             End If
         End If
 
-        About = New frmAbout
-        About.ShowDialog()
-        About = Nothing
+        myAbout = New frmAbout
+        myAbout.ShowDialog()
+        myAbout = Nothing
     End Sub
-    Public Sub ShowDialog()
-        If Not QT Is Nothing Then
-            If Not QT.IsDisposed Then
+    Public Sub ShowQuickTest()
+        If Not myQuickTest Is Nothing Then
+            If Not myQuickTest.IsDisposed Then
                 Return
             End If
         End If
 
-        QT = New frmQuicktest
-        QT.ShowDialog()
-        QT = Nothing
+        myQuickTest = New frmQuicktest
+        myQuickTest.ShowDialog()
+        myQuickTest = Nothing
     End Sub
     Public Sub ShowSelfTest()
 
-        If Not ST Is Nothing Then
-            If Not ST.IsDisposed Then
+        If Not mySelfTest Is Nothing Then
+            If Not mySelfTest.IsDisposed Then
                 Return
             End If
         End If
 
-        ST = New frmSelfTest
-        ST.ShowDialog()
-        ST = Nothing
+        mySelfTest = New frmSelfTest
+        mySelfTest.ShowDialog()
+        mySelfTest = Nothing
     End Sub
     Public Sub ShowFirmwareWizard()
 
-        If Not FW Is Nothing Then
-            If Not FW.IsDisposed Then
+        If Not myFirmwareWizard Is Nothing Then
+            If Not myFirmwareWizard.IsDisposed Then
                 Return
             End If
         End If
 
-        FW = New frmFirmwareWizard
+        myFirmwareWizard = New frmFirmwareWizard
         GetDADPortInfo()
-        FW.ShowDialog()
+        myFirmwareWizard.ShowDialog()
 
-        FW = Nothing
+        myFirmwareWizard = Nothing
 
     End Sub
     Public Sub ShowConfiguration()
 
-        If Not FC Is Nothing Then
-            If Not FC.IsDisposed Then
+        If Not myConfiguration Is Nothing Then
+            If Not myConfiguration.IsDisposed Then
                 Return
             End If
         End If
 
-        FC = New frmConfiguration
+        myConfiguration = New frmConfiguration
         GetDADPortInfo()
-        FC.ShowDialog()
+        myConfiguration.ShowDialog()
         ' Reread after the dialog closes so the module-level port and address values match the
         ' files as they are then.
         GetDADPortInfo()
 
-        FC = Nothing
+        myConfiguration = Nothing
 
     End Sub
     Public Sub ShowClearCodes()
-        If Not CC Is Nothing Then
-            If Not CC.IsDisposed Then
+        If Not myClearCodes Is Nothing Then
+            If Not myClearCodes.IsDisposed Then
                 Return
             End If
         End If
 
-        CC = New frmClearCodes
-        CC.ShowDialog()
-        CC = Nothing
+        myClearCodes = New frmClearCodes
+        myClearCodes.ShowDialog()
+        myClearCodes = Nothing
     End Sub
 
     Public Sub GetDADPortInfo()
@@ -134,10 +134,7 @@ Module OtherMethods
             ' The first Port element in the XML wins. A missing file or no Port element (First
             ' throws) falls back to the INI lookup.
             xmlconfig = XDocument.Load("C:\ProgramData\California LORVETRO\DADConfig.xml")
-            Dim QueryIntStatusCode = _
-                From dadport In xmlconfig.Descendants("Port") _
-                    Select dadport
-            strPort = QueryIntStatusCode.First.Value
+            strPort = xmlconfig.Descendants("Port").First.Value
         Catch ex As Exception
             strPort = modUtility.GetString("InterfaceModule", "Port", "", "Unknown")
         End Try
@@ -185,10 +182,9 @@ Module OtherMethods
 
     End Function
     Public Function FindDADIP() As String
-        Dim strSelected As String = Nothing
         Dim strTemp As String = Nothing
         Dim myLocalHostIps() As String = GetIPv4Address()
-        Dim occurance As Integer = 0
+        Dim occurrence As Integer = 0
 
         icmpSearchClient.Timeout = 250
 
@@ -204,22 +200,22 @@ Module OtherMethods
         If myLocalHostIps.Count > 0 Then
 
             For Each ipadd In myLocalHostIps
-                Dim compone = Left(ipadd, InStrRev(ipadd, ".") - 1)
-                Dim comptwo = Left(strHostAddress, InStrRev(strHostAddress, ".") - 1)
+                Dim localSubnet = Left(ipadd, InStrRev(ipadd, ".") - 1)
+                Dim dadSubnet = Left(strHostAddress, InStrRev(strHostAddress, ".") - 1)
 
-                If compone = comptwo Then
+                If localSubnet = dadSubnet Then
                     Exit For
                 End If
-                occurance = occurance + 1
+                occurrence = occurrence + 1
 
             Next
 
-            ' With no match, occurance equals Length and the order is left unchanged. Otherwise
+            ' With no match, occurrence equals Length and the order is left unchanged. Otherwise
             ' the matching address moves to index 0, so its subnet is scanned first.
-            If occurance < myLocalHostIps.Length Then
+            If occurrence < myLocalHostIps.Length Then
                 strTemp = myLocalHostIps(0)
-                myLocalHostIps(0) = myLocalHostIps(occurance)
-                myLocalHostIps(occurance) = strTemp
+                myLocalHostIps(0) = myLocalHostIps(occurrence)
+                myLocalHostIps(occurrence) = strTemp
             End If
         End If
 
@@ -265,7 +261,7 @@ Module OtherMethods
         Next
         GetIPv4Address = strAddresses
     End Function
-    Public Sub StartDADStausUpdates()
+    Public Sub StartDADStatusUpdates()
         GetDADPortInfo()
         AddHandler bw.DoWork, AddressOf bw_DoWork
 

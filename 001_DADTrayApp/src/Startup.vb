@@ -21,7 +21,7 @@ Module Startup
         myOfflineIcon = My.Resources.OfflineIcon
 
         Dim menu As New ContextMenuStrip
-        menu.Items.Add("Quick Test", Nothing, AddressOf ShowDialog)
+        menu.Items.Add("Quick Test", Nothing, AddressOf ShowQuickTest)
         menu.Items.Add("Self Test", Nothing, AddressOf ShowSelfTest)
         menu.Items.Add("Clear Codes", Nothing, AddressOf ShowClearCodes)
         menu.Items.Add("Firmware Update Wizard", Nothing, AddressOf ShowFirmwareWizard)
@@ -38,7 +38,7 @@ Module Startup
         ' the exit; the icon goes with the process instead.
         GC.SuppressFinalize(GlobalTray)
 
-        StartDADStausUpdates()
+        StartDADStatusUpdates()
     End Sub
 
     ''' <summary>

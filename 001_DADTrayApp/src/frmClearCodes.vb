@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports SGS.Testcom
 Imports QUAVARIX
 Public Class frmClearCodes
-#Region "Varibles"
+#Region "Variables"
     Dim myCommResult As CommunicationResult = CommunicationResult.Success
     Private Enum enumTestResult
         VehiclePassed
@@ -32,7 +32,7 @@ Public Class frmClearCodes
     ''' <summary>
     ''' CancelAsync only sets CancellationPending. DoWork sees it at its next check.
     ''' </summary>
-    Private Sub frmQuicktest_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmClearCodes_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If (bw IsNot Nothing) Then
             bw.CancelAsync()
         End If
@@ -97,23 +97,23 @@ Public Class frmClearCodes
             If bw.CancellationPending Then
                 e.Cancel = True
             Else
-                Dim IRstat = myQUAVARIX.Reset()
-                If IRstat.CommResult <> CommunicationResult.Success Then
-                    e.Result = IRstat.CommResult
+                Dim ResetResult = myQUAVARIX.Reset()
+                If ResetResult.CommResult <> CommunicationResult.Success Then
+                    e.Result = ResetResult.CommResult
                 Else
-                    Dim strVersions As IDADResponse(Of String) = myQUAVARIX.GetFirmwareVersion
-                    If strVersions.CommResult <> CommunicationResult.Success Then
-                        e.Result = strVersions.CommResult
+                    Dim FirmwareResult As IDADResponse(Of String) = myQUAVARIX.GetFirmwareVersion
+                    If FirmwareResult.CommResult <> CommunicationResult.Success Then
+                        e.Result = FirmwareResult.CommResult
                     Else
-                        strDADFirmwareVersion = strVersions.Data
+                        strDADFirmwareVersion = FirmwareResult.Data
                         If bw.CancellationPending Then
                             e.Cancel = True
                         Else
-                            Dim strSerial As IDADResponse(Of String) = myQUAVARIX.GetSerialNumber
-                            If strSerial.CommResult <> CommunicationResult.Success Then
-                                e.Result = strSerial.CommResult
+                            Dim SerialNumberResult As IDADResponse(Of String) = myQUAVARIX.GetSerialNumber
+                            If SerialNumberResult.CommResult <> CommunicationResult.Success Then
+                                e.Result = SerialNumberResult.CommResult
                             Else
-                                strDADSerial = strSerial.Data
+                                strDADSerial = SerialNumberResult.Data
                                 If bw.CancellationPending Then
                                     e.Cancel = True
                                 Else

@@ -5,7 +5,7 @@ Imports System.ServiceModel
 Imports System.Text
 
 Public Class frmFirmwareWizard
-    Dim intLineCount As String = 0
+    Dim intLineCount As Integer = 0
     Dim strBufferLine() As String
     Dim lngBufferStart() As Long
     Dim strPortName As String = ""
@@ -25,7 +25,7 @@ Public Class frmFirmwareWizard
     End Sub
     Private WithEvents bw As BackgroundWorker
 
-    Private Sub Button1_Click_1(sender As Object, e As EventArgs) Handles WizardControl1.NextButton.Click
+    Private Sub WizardControl1_NextButton_Click(sender As Object, e As EventArgs) Handles WizardControl1.NextButton.Click
         WizardControl1.CancelButton.Enabled = False
         Me.Enabled = False
         Dim thrdFlash As New Threading.Thread(AddressOf Me.cmdFlash)
@@ -65,10 +65,10 @@ Public Class frmFirmwareWizard
             binding.BypassProxyOnLocal = False
             binding.TransactionFlow = False
             binding.HostNameComparisonMode = System.ServiceModel.HostNameComparisonMode.StrongWildcard
-            binding.MaxBufferPoolSize = CType(524288, Long)
-            binding.MaxReceivedMessageSize = CType(2000000, Long)
+            binding.MaxBufferPoolSize = 524288
+            binding.MaxReceivedMessageSize = 2000000
             binding.MessageEncoding = System.ServiceModel.WSMessageEncoding.Text
-            binding.TextEncoding = CType(New UTF8Encoding(), System.Text.Encoding)
+            binding.TextEncoding = New UTF8Encoding()
             binding.UseDefaultWebProxy = True
             binding.AllowCookies = False
             binding.ReaderQuotas = New System.Xml.XmlDictionaryReaderQuotas() With {
@@ -80,19 +80,19 @@ Public Class frmFirmwareWizard
             }
             EndpointAddress = New System.ServiceModel.EndpointAddress(New Uri("https://dadapp.example/DADApp/QUAVARIXServiceLibrary.QUAVARIXLoggingService.svc/wsHTTPSEndPoint"), System.ServiceModel.EndpointIdentity.CreateDnsIdentity("localhost"), New System.ServiceModel.Channels.AddressHeader(-1) {})
             Dim theService As DADServiceReferences.IWEPDADLoggingService = New DADServiceReferences.QUAVARIXLoggingServiceClient(binding, EndpointAddress)
-            Dim objUploadFirmware As New QUAVARIX.DADServiceReferences.FirmwareUpdate
+            Dim objFirmwareUpdate As QUAVARIX.DADServiceReferences.FirmwareUpdate
 
-            objUploadFirmware = theService.UpdateFirmware("WP000428", "1.05.8", "1.05.8")
+            objFirmwareUpdate = theService.UpdateFirmware("WP000428", "1.05.8", "1.05.8")
 
-            If IsNothing(objUploadFirmware) Then
+            If IsNothing(objFirmwareUpdate) Then
                 MsgBox("No firmware was found for this DAD.")
                 Me.Close()
                 Exit Sub
             End If
 
-            Dim strThing() As String
-            strThing = Split(objUploadFirmware.Firmware, vbCrLf)
-            For Each s As String In strThing
+            Dim strLines() As String
+            strLines = Split(objFirmwareUpdate.Firmware, vbCrLf)
+            For Each s As String In strLines
 
 
                 If String.IsNullOrWhiteSpace(s) Then
@@ -169,7 +169,7 @@ Public Class frmFirmwareWizard
                 strBufferLine(intLineCount - 1) = strNewLine
             Next
             Dim strTemp As String = ""
-            strTemp = strTemp + "Server Version: [" + objUploadFirmware.FirmwareVersion.ToString + "]" & vbCrLf
+            strTemp = strTemp + "Server Version: [" + objFirmwareUpdate.FirmwareVersion.ToString + "]" & vbCrLf
             strTemp = strTemp + "Line count: [" & intLineCount & "]" & vbCrLf
             strTemp = strTemp + "# Ascii Characters: [" & i & "]" & vbCrLf
             strTemp = strTemp + "Payload Size: [" & intDataPayloadSize & "]" & vbCrLf
@@ -202,7 +202,6 @@ Public Class frmFirmwareWizard
                 End If
             Next
         Catch err As Exception
-            Dim eh As Exception = err
         End Try
 
         Dim MSComm1 As New System.IO.Ports.SerialPort
@@ -264,7 +263,7 @@ Public Class frmFirmwareWizard
         Dim strNewResponse As String
         Dim tickStart As Long
         Dim tickMax As Long
-        Dim intPercent As Double
+        Dim dblPercent As Double
 
         For intTryNumber = 1 To intMaxTries
 
@@ -280,10 +279,10 @@ Public Class frmFirmwareWizard
             tickStart = Environment.TickCount
             tickMax = 15000
 
-            intPercent = 0.0
-            Do Until intPercent >= 100.0
-                intPercent = Convert.ToDouble(Environment.TickCount - tickStart) / Convert.ToDouble(tickMax) * 100.0
-                If intPercent > 100.0 Then intPercent = 100.0
+            dblPercent = 0.0
+            Do Until dblPercent >= 100.0
+                dblPercent = Convert.ToDouble(Environment.TickCount - tickStart) / Convert.ToDouble(tickMax) * 100.0
+                If dblPercent > 100.0 Then dblPercent = 100.0
 
                 If MSComm1.BytesToRead > 0 Then
                     Try

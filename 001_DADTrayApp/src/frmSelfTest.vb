@@ -31,7 +31,7 @@ Public Class frmSelfTest
         ' Add any initialization after the InitializeComponent() call.
         Me.Icon = My.Resources.TrayIcon
     End Sub
-    Private Sub frmQuicktest_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmSelfTest_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         ' This replaces the designer's running text with the instruction shown before a test
         ' starts.
@@ -39,7 +39,7 @@ Public Class frmSelfTest
 
     End Sub
     Private WithEvents bw As BackgroundWorker
-    Private Sub frmQuicktest_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmSelfTest_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If Not bw Is Nothing Then
             ' CancelAsync only sets CancellationPending. It does not wait, and the worker stops at
             ' its next check.
@@ -201,8 +201,8 @@ Public Class frmSelfTest
             ProgressIndicator1.Text = e.Error.Message
 
         ElseIf e.Cancelled Then
-            Dim CommError2 As String
-            CommError2 = myQUAVARIX.VendorLog
+            Dim strVendorLog As String
+            strVendorLog = myQUAVARIX.VendorLog
 
             ProgressIndicator1.Text = "Self-Test Aborted"
 
@@ -214,8 +214,8 @@ Public Class frmSelfTest
                 ProgressIndicator1.CircleColor = Color.Red
 
 
-                Dim CommError3 As String
-                CommError3 = myQUAVARIX.VendorLog
+                Dim strVendorLog As String
+                strVendorLog = myQUAVARIX.VendorLog
 
                 ' A code not listed here leaves the text as the last progress message, with the
                 ' circle already red.
@@ -264,8 +264,8 @@ Public Class frmSelfTest
                 SelfTestNameProtocol8 = myQUAVARIX.SelfTestNameProtocol8
                 SelfTestNameProtocol9 = myQUAVARIX.SelfTestNameProtocol9
 
-                Dim LasError As String
-                LasError = myQUAVARIX.VendorLog
+                Dim strVendorLog As String
+                strVendorLog = myQUAVARIX.VendorLog
 
                 ' Only Fail and Pass change the colour and text. Any other value keeps the blue
                 ' circle and the last progress message.

@@ -47,7 +47,7 @@ Public Class frmVehicleData
             System.Threading.Thread.CurrentThread.CurrentUICulture.ToString = "es-ES" Then
             ' SelectedItem is a KeyValuePair from the dictionary bound in LoadMarcas. Its Key is
             ' the make code that filters submarca.
-            LoadSumbarcas(comboMake.SelectedItem.Key)
+            LoadSubmarcas(comboMake.SelectedItem.Key)
 
         End If
     End Sub
@@ -56,7 +56,6 @@ Public Class frmVehicleData
     Private Sub LoadMarcas()
         Dim direccion As String = Application.StartupPath + "\Data\"
         Dim filedbf As String = "marca"
-        Dim pantalla As String = "pantalla"
 
         Dim strconsult As String = "SELECT * FROM " + filedbf
 
@@ -95,7 +94,7 @@ Public Class frmVehicleData
 
     End Sub
 
-    Private Sub LoadSumbarcas(ByVal intmarca As Integer)
+    Private Sub LoadSubmarcas(ByVal intmarca As Integer)
         Dim direccion As String = Application.StartupPath + "\Data\"
         Dim filedbf As String = "submarca"
 
