@@ -1,8 +1,8 @@
-' clsJ1979 fed as WEPIDAD.6's myDecoderFactory_MessageDecoded feeds it: the decoded data bytes
+' clsJ1979 fed as WEPIDAD.J1979Events's myDecoderFactory_MessageDecoded feeds it: the decoded data bytes
 ' (service byte first) in res_service_specific_data_byte sized to the reply, ECU and IsCAN set.
 Public Class J1979Tests
 
-    ' DADDataPath loads the lookup tables (DADData.csv, J2012PCodes.csv) as WEPIDAD.6 does before decoding.
+    ' DADDataPath loads the lookup tables (DADData.csv, J2012PCodes.csv) as WEPIDAD.J1979Events does before decoding.
     Private Shared Function NewJ1979(bIsCAN As Boolean, strReply As String) As clsJ1979
         Dim j As New clsJ1979 With {.IsCAN = bIsCAN, .ECU = {&H7, &HE8}, .DADDataPath = ""}
         j.res_service_specific_data_byte = strReply.Split(" "c).Select(Function(s) Convert.ToByte(s, 16)).ToArray()

@@ -1,5 +1,5 @@
 ' Stand-in for the logging and firmware service (contract IWEPDADLoggingService, the library's own
-' interface in 002_QUAVARIX/src/DADServiceReferences). It keeps what it receives in a folder of
+' interface in QUAVARIX/DADServiceReferences). It keeps what it receives in a folder of
 ' XML files, one per call, named by a key: UploadLogDataGuid's file is named by the session key it
 ' returns. UpdateFirmware serves the firmware file given at start; its version is the part of the
 ' file name after the last "-" (DAD-1.06.0.hex gives 1.06.0).
